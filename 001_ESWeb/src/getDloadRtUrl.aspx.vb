@@ -1,0 +1,82 @@
+Public Class getDloadRtUrl
+    Inherits System.Web.UI.Page
+
+    '用户自定义变量
+    Public mRm As System.Resources.ResourceManager
+    Public mName As String
+    Private thisConn As inc.connInfo
+    Private thisBookData As inc.bookData
+    Private mhBookDatas As Hashtable
+
+#Region " Web 窗体设计器生成的代码 "
+
+    '该调用是 Web 窗体设计器所必需的。
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    '注意: 以下占位符声明是 Web 窗体设计器所必需的。
+    '请勿删除或移动它。
+    Private designerPlaceholderDeclaration As System.Object
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: Web 窗体设计器要求此方法调用
+        '请勿使用代码编辑器修改它。
+        InitializeComponent()
+
+        mRm = CType(Me.Application("RM"), System.Resources.ResourceManager)
+        mName = System.Threading.Thread.CurrentThread.CurrentUICulture.Name.ToLower
+        If mRm Is Nothing Then
+            errWindow.errDebug(Me, "-32", "Localized resources were not available.<p>Please contact the administrator.", True)
+        Else
+            Me.thisConn = CType(Me.Session("conn"), inc.connInfo)
+            If Me.thisConn Is Nothing Then
+                Me.thisConn = New inc.connInfo
+            End If
+        End If
+    End Sub
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+
+        Dim objRtn As New Hashtable
+        Dim rtnStr As String = "{isOk:false,errNum:-2,errMsg:'error'}"
+
+        If Session("conn") Is Nothing Then
+            objRtn.Add("isOk", False)
+            objRtn.Add("errNum", -2)
+            objRtn.Add("errMsg", mRm.GetString("00272"))
+            rtnStr = ToJson(objRtn, False)
+            Response.Write(rtnStr)
+            Response.Flush()
+            Response.Close()
+            Exit Sub
+        End If
+        If Request.Item("sTid").Trim = "" Then Exit Sub
+        Dim strCfgPath As String = Server.MapPath("../chart")
+        Dim strRtPath As String = ""
+        Dim strRtPathEx As String = "../chart"
+        Randomize()
+        Dim strExportFileName As String
+        strExportFileName = Timer & Rnd() & ".xls"
+        strRtPath = strRtPathEx & "/" & strExportFileName
+
+        Dim m_ESObjMgr As ESSvr.ESMgr
+        m_ESObjMgr = New ESSvr.ESMgr
+        m_ESObjMgr.connect(thisConn.Server, thisConn.DBName, "")
+        If (Not m_ESObjMgr.ExportRep(Request.Item("sTid").Trim, strCfgPath & "/" & strExportFileName)) Then
+            errWindow.errDebug(Me, (m_ESObjMgr.errNumber + 2147221504), m_ESObjMgr.ErrDescription, True)
+            m_ESObjMgr = Nothing
+            Exit Sub
+        End If
+        m_ESObjMgr = Nothing
+        objRtn.Add("isOk", True)
+        objRtn.Add("sRturl", strRtPath)
+
+        rtnStr = ToJson(objRtn, False)
+        Response.Write(rtnStr)
+        Response.Flush()
+        Response.Close()
+    End Sub
+
+End Class

@@ -1,0 +1,459 @@
+Option Strict Off
+Option Explicit On 
+
+Imports System.Xml
+
+
+''' <summary>
+''' Holds one cell grid per sheet as nested ArrayLists, indexed moArrV(sheet)(row)(col) with 0-based
+''' sheets and row and column numbers used as given in the XML. Clear must run before Update or
+''' UpdateByFieldList, because those index into the grid without bounds checks.
+''' </summary>
+Public Class ReportDataArray
+
+    Private moArrV As New ArrayList ' ArrayList is more dynamic than array, this array contains all data of report.
+    Private moReport As ReportToFill
+
+    Public Property ArrV() As ArrayList
+        Get
+            Return moArrV
+        End Get
+        Set(ByVal Value As ArrayList)
+            moArrV = Value
+        End Set
+    End Property
+
+    Public Sub New(ByRef Report As ReportToFill)
+        moReport = Report
+    End Sub
+
+    ''' <summary>
+    ''' Rebuilds every sheet grid, filled with "", and large enough for the sheet's layout extent
+    ''' and for every field and block end found in the definitions.
+    ''' </summary>
+    Public Sub Clear()
+        Dim liCount As Integer
+        Dim rows, cols As Long
+        Dim tableElement As XmlElement
+        Dim arrC, arrR As ArrayList
+        Dim iR, iC As Object
+        Dim liR, liC As Integer
+        Dim oVNode As XmlElement
+        Try
+
+            moArrV.Clear()
+            For liCount = 0 To moReport.moBkRoot.ChildNodes.Count - 1
+                ' Sheets are looked up by a 1-based i attribute, one for each child of moBkRoot.
+                tableElement = moReport.moBkRoot.SelectSingleNode("sh[@i=" & liCount + 1 & "]")
+                ' Last used column is first plus count minus one. For example, c1=2 and cn=5 give
+                ' column 6.
+                cols = CType(tableElement.GetAttribute("c1"), Long) + CType(tableElement.GetAttribute("cn"), Long) - 1
+                rows = CType(tableElement.GetAttribute("r1"), Long) + CType(tableElement.GetAttribute("rn"), Long) - 1
+
+                ' A sheet with zero rows or columns ends the whole method, so neither it nor any
+                ' later sheet gets a grid.
+                If rows = 0 Or cols = 0 Then Return
+
+                ' The extra 1 lets the 1-based last row and column be used directly as indexes.
+                iR = rows + 1
+                iC = cols + 1
+
+                ' Selects the t of this sheet whose r2 is not smaller than that of any sibling of
+                ' the same sheet, which is the largest r2. XPath 1.0 compares these values as
+                ' numbers, and on a tie the first such node in document order is returned.
+                oVNode = moReport.moTsNode.SelectSingleNode( _
+                    "t[@sh='" & (liCount + 1) & "' and not(@r2 < preceding-sibling::t[@sh='" & (liCount + 1) & "']/@r2) and not(@r2 < following-sibling::t[@sh='" & (liCount + 1) & "']/@r2)]")
+
+                If Not oVNode Is Nothing Then
+                    iR = Math.Max(iR, CType(oVNode.GetAttribute("r2"), Long))
+                End If
+
+                oVNode = moReport.moTsNode.SelectSingleNode( _
+                    "t[@sh='" & (liCount + 1) & "' and not(@c2 < preceding-sibling::t[@sh='" & (liCount + 1) & "']/@c2) and not(@c2 < following-sibling::t[@sh='" & (liCount + 1) & "']/@c2)]")
+
+                If Not oVNode Is Nothing Then
+                    iC = Math.Max(iC, CType(oVNode.GetAttribute("c2"), Long))
+                End If
+
+                If Not moReport.moFsRoot Is Nothing Then
+                    If moReport.moFsRoot.ChildNodes.Count > 0 Then
+                        ' Same maximum search over pc definitions at any depth. It ignores pc
+                        ' nodes whose value is not positive, so unset extents cannot win.
+                        oVNode = moReport.moFsRoot.SelectSingleNode( _
+                            ".//pc[@sh='" & (liCount + 1) & "' and @r2>0 and not(@r2 < preceding::pc[@sh='" & (liCount + 1) & "' and @r2>0]/@r2) and not (@r2 <following::pc[@sh='" & (liCount + 1) & "' and @r2>0]/@r2)]")
+
+                        If Not oVNode Is Nothing Then
+                            iR = Math.Max(iR, CType(oVNode.GetAttribute("r2"), Long))
+                        End If
+
+                        oVNode = moReport.moFsRoot.SelectSingleNode( _
+                            ".//pc[@sh='" & (liCount + 1) & "' and @c2>0 and not(@c2 < preceding::pc[@sh='" & (liCount + 1) & "' and @c2>0]/@c2) and not (@c2 <following::pc[@sh='" & (liCount + 1) & "' and @c2>0]/@c2)]")
+                        If Not oVNode Is Nothing Then
+                            iC = Math.Max(iC, CType(oVNode.GetAttribute("c2"), Long))
+                        End If
+
+                        ' The r2_n and c2_n extents are taken into account the same way as r2 and
+                        ' c2.
+                        oVNode = moReport.moFsRoot.SelectSingleNode( _
+                            ".//pc[@sh='" & (liCount + 1) & "' and @r2_n>0 and not(@r2_n < preceding::pc[@sh='" & (liCount + 1) & "' and @r2_n>0]/@r2_n) and not(@r2_n < following::pc[@sh='" & (liCount + 1) & "' and @r2_n>0]/@r2_n)]")
+                        If Not oVNode Is Nothing Then
+                            iR = Math.Max(iR, CType(oVNode.GetAttribute("r2_n"), Long))
+                        End If
+
+                        oVNode = moReport.moFsRoot.SelectSingleNode( _
+                            ".//pc[@sh='" & (liCount + 1) & "' and @c2_n>0 and not(@c2_n < preceding::pc[@sh='" & (liCount + 1) & "' and @c2_n>0]/@c2_n) and not(@c2_n < following::pc[@sh='" & (liCount + 1) & "' and @c2_n>0]/@c2_n)]")
+                        If Not oVNode Is Nothing Then
+                            iC = Math.Max(iC, CType(oVNode.GetAttribute("c2_n"), Long))
+                        End If
+                    End If
+                End If
+
+                arrR = New ArrayList
+                moArrV.Add(arrR)
+                ' Inclusive bounds: iR=13 gives 14 row lists, indexes 0 to 13.
+                For liR = 0 To iR
+                    arrC = New ArrayList
+                    arrR.Add(arrC)
+                    For liC = 0 To iC
+                        arrC.Add("")
+                    Next liC
+                Next liR
+            Next
+        Catch oEx As XmlException
+            Throw oEx
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' Writes collected values into the grids. Fixed values from WebContent/cs go first, so the
+    ''' data pass below can fall back to them when it has an empty or "0" value.
+    ''' </summary>
+    Public Sub Update()
+        Dim cols As Long
+        Dim rows As Long
+        Dim iSheet As Integer
+        Dim valueTable As XmlElement = moReport.moTpRoot.SelectSingleNode("WebContent/cs")
+        Dim sectionTypeE, reportDefE As XmlElement
+        Dim sectionTypeElement, cell As XmlElement
+        Dim processMode As Integer
+        Dim fieldExpectedElement As XmlElement
+        Dim blockInstance As Integer
+        Dim id, value As String
+        Dim sectionTypeElementL As XmlNodeList
+        Dim removedCells As ArrayList
+
+        If valueTable Is Nothing Then Return
+
+        For Each sectionTypeElement In valueTable.ChildNodes
+            iSheet = CInt(sectionTypeElement.GetAttribute("i") - 1)
+            For Each reportDefE In sectionTypeElement.ChildNodes
+                rows = CType(reportDefE.GetAttribute("r1"), Long)
+                cols = CType(reportDefE.GetAttribute("c1"), Long)
+                If reportDefE.SelectSingleNode("val") IsNot Nothing Then
+                    value = CType(reportDefE.SelectSingleNode("val"), XmlElement).GetAttribute("v")
+                    ' Fixed values are stored as given, with no date or number formatting.
+                    moArrV.Item(iSheet).Item(rows).Item(cols) = value
+                End If
+            Next
+
+        Next
+
+        sectionTypeElementL = moReport.moRcRoot.GetElementsByTagName("t")
+        For Each reportRowE As XmlElement In sectionTypeElementL
+            id = reportRowE.GetAttribute("i")
+
+            fieldExpectedElement =
+                CType(moReport.moTsNode.SelectSingleNode("t[@i='" & id & "']"), XmlElement)
+            iSheet = CInt(fieldExpectedElement.GetAttribute("sh") - 1)
+            processMode = CInt(fieldExpectedElement.GetAttribute("s"))
+
+            ' Process mode s: 0 keeps the field at its defined cell, 1 repeats blocks downward, 2
+            ' repeats blocks rightward, and 3 is a cross table placed by x/y coordinates.
+            If processMode = 3 Then
+                UpdateForCrossTable(reportRowE, fieldExpectedElement, iSheet,
+                                    moReport.msRules)
+                Continue For
+            End If
+
+            For Each blockInstanceElem As XmlElement In reportRowE.ChildNodes
+                blockInstance = CInt(blockInstanceElem.GetAttribute("n"))
+                ' Cells whose field id has no definition are collected here and removed after the
+                ' loop. Removing them while enumerating ChildNodes would disturb the For Each. The
+                ' removal changes the data document itself.
+                removedCells = New ArrayList
+
+                For Each cell In blockInstanceElem.ChildNodes
+
+                    id = cell.GetAttribute("i")
+                    sectionTypeE = CType(moReport.moTsNode.SelectSingleNode("t/f[@i='" & id & "']"),
+                                         XmlElement)
+                    If sectionTypeE Is Nothing Then
+                        removedCells.Add(cell)
+                        Continue For
+                    End If
+                    rows = CType(sectionTypeE.GetAttribute("r1"), Long)
+                    cols = CType(sectionTypeE.GetAttribute("c1"), Long)
+                    Select Case processMode
+                        Case 0 ' set value 
+                        Case 1
+                            ' Block instance n is 1-based. A field at row 5 in instance 3 lands on
+                            ' row 7.
+                            rows += blockInstance - 1
+                        Case 2
+                            cols += blockInstance - 1
+                        Case 3
+
+                    End Select
+                    UpdateArrayElement(cell, iSheet, rows, cols, moReport.msRules)
+                Next
+
+                For Each removedCell As XmlElement In removedCells
+                    blockInstanceElem.RemoveChild(removedCell)
+                Next
+            Next
+
+        Next reportRowE
+
+    End Sub
+
+    ''' <summary>
+    ''' Places one data value in the grid. Along the way it gathers that field's validation rules
+    ''' and formats dates and numbers by the bt type.
+    ''' </summary>
+    Private Sub UpdateArrayElement(oVNode As XmlElement, sheetNo As Integer,
+                                   r As Integer, c As Integer, ByRef rules As String)
+        Dim blnUseOrigV As Boolean = False
+        Dim ruleExists As Boolean
+        Dim iBT As Integer
+        Dim value As String, origV As String
+        Dim id As String, ruleNode As XmlElement
+        Dim ruleString As String
+
+
+        value = oVNode.GetAttribute("v")
+        origV = value
+        iBT = CInt(oVNode.GetAttribute("bt"))
+        id = oVNode.GetAttribute("i")
+
+        ruleExists = False
+        ' Both branches test the same thing: rules are gathered only for a non-empty value other
+        ' than "0", and only from the incoming value, before any fallback below.
+        If iBT = 1 And value <> "0" And value <> "" Then
+            ruleExists = True
+        ElseIf value <> "" And value <> "0" Then
+            ruleExists = True
+        End If
+
+        If ruleExists Then
+
+            ruleNode = CType(moReport.moTsNode.SelectSingleNode("t/f[@i='" & id & "' and @rules!='']"),
+                XmlElement)
+
+            If ruleNode IsNot Nothing Then
+
+                ruleString = ruleNode.GetAttribute("rules")
+                ' Rules are appended to moReport.msRules as a comma-separated list.
+                Util.AppendItemToList(ruleString, moReport.msRules, ",")
+            End If
+        End If
+
+        ' An empty or "0" value keeps what is already in the grid, and that value is also written
+        ' back into the data node's v attribute.
+        If value = "" Or value = "0" Then
+
+            If moArrV.Item(sheetNo).Item(CInt(r)).Item(CInt(c)) <> "" _
+                And moArrV.Item(sheetNo).Item(CInt(r)).Item(CInt(c)) <> "0" Then
+
+                value = CStr(moArrV.Item(sheetNo).Item(CInt(r)).Item(CInt(c)))
+
+                oVNode.SetAttribute("v", value)
+            End If
+        End If
+
+        ' Formatting comes after the fallback so that kept grid values are formatted too. Types 6
+        ' and 7 are stored raw. bt 3 turns a numeric serial into a date through Util.NumToDate,
+        ' and bt 1 reformats numbers with Format.
+        If value <> "" And iBT <> 7 And
+            iBT <> 6 Then
+            If iBT = 3 And IsNumeric(value) Then
+                value = Util.NumToDate(CType(value, Double))
+            Else
+                If iBT = 1 And IsNumeric(value) Then
+                    value = Format(CType(value, Double), "")
+                End If
+            End If
+        End If
+        moArrV.Item(sheetNo).Item(r).Item(c) = value
+
+    End Sub
+
+    ''' <summary>
+    ''' The f with hm=0 is the anchor. Its r1 and c1 select which header values belong to the cross
+    ''' table.
+    ''' </summary>
+    Private Sub UpdateForCrossTable(oValTNode As XmlElement, oTNode As XmlElement, sheetNo As Integer,
+                                      ByRef rules As String)
+        Dim id As Integer, hm As Integer
+        Dim rowValue, rowTitle As XmlElement
+        Dim fTNode As XmlElement
+        Dim ch As Long, cv As Long
+        Dim rows, cols, r2, c2 As Long
+        fTNode = CType(oTNode.SelectSingleNode("f[@hm=0]"),
+           XmlElement)
+        rows = CType(fTNode.GetAttribute("r1"), Long)
+        cols = CType(fTNode.GetAttribute("c1"), Long)
+        Dim oValRows As XmlNodeList
+        For Each rowTitle In oTNode
+            hm = CInt(rowTitle.GetAttribute("hm"))
+            id = CInt(rowTitle.GetAttribute("i"))
+            ' Row titles keep their own column c1. Only values whose row y equals the anchor
+            ' column are taken, and each is placed on the row x of that row.
+            If hm = 1 Then
+                c2 = CLng(rowTitle.GetAttribute("c1"))
+                oValRows = oValTNode.SelectNodes("r/f[@i='" & id & "' and ../@y='" & cols & "']")
+                For Each rowValue In oValRows
+                    ch = CType(CType(rowValue.ParentNode, XmlElement).GetAttribute("x"), Long)
+                    UpdateArrayElement(rowValue, sheetNo, ch, c2, rules)
+                Next rowValue
+            ElseIf hm = 2 Then
+                ch = CType(rowTitle.GetAttribute("r1"), Long)
+                oValRows = oValTNode.SelectNodes("r/f[@i='" & id & "' and ../@x='" & rows & "']")
+                For Each rowValue In oValRows
+                    c2 = CType(CType(rowValue.ParentNode, XmlElement).GetAttribute("y"), Long)
+                    UpdateArrayElement(rowValue, sheetNo, ch, c2, rules)
+                Next rowValue
+            ElseIf hm = 0 Then
+                oValRows = oValTNode.SelectNodes("r/f[@i='" & id & "']")
+                For Each rowValue In oValRows
+                    ch = CType(CType(rowValue.ParentNode, XmlElement).GetAttribute("x"), Long)
+                    cv = CType(CType(rowValue.ParentNode, XmlElement).GetAttribute("y"), Long)
+                    UpdateArrayElement(rowValue, sheetNo, ch, cv, rules)
+                Next rowValue
+            End If
+
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Rewrites the grid cells of the listed fields from moRcRoot. fldLst is a comma-separated list
+    ''' of field ids.
+    ''' </summary>
+    Public Sub UpdateByFieldList(fldLst As String, flds_ops As String)
+        Dim row1, col1, row2, col2, r, r2, c, c2 As Integer
+        Dim bt As Integer
+        Dim idNodeSet As XmlNodeList
+        Dim sheetNo As Integer
+        Dim id As String
+        Dim blockMode, hm As Integer
+        Dim cN As XmlElement
+        ' Wrapping both the list and the id in commas matches whole ids only. For example, "1,12"
+        ' matches id 12 but not id 2.
+        idNodeSet = moReport.moTpRoot.SelectNodes(
+            "ts/t/f[contains('," & fldLst & ",',concat(',',@i,','))]")
+        Dim rowNodeSet1, rowNodeSet2 As XmlNodeList
+        Dim blkN1, blkN2 As XmlElement
+        Dim value As String
+        For Each oTNode As XmlElement In idNodeSet
+
+            id = oTNode.GetAttribute("i")
+            blockMode = CInt(CType(oTNode.ParentNode, XmlElement).GetAttribute("s"))
+            sheetNo = CInt(
+                CType(CType(oTNode, XmlElement).ParentNode, XmlElement).GetAttribute("sh") - 1)
+            row1 = CInt(oTNode.GetAttribute("r1"))
+            col1 = CInt(oTNode.GetAttribute("c1"))
+            row2 = CInt(oTNode.GetAttribute("r2"))
+            col2 = CInt(oTNode.GetAttribute("c2"))
+            r = row1
+            r2 = row2
+            c = col1
+            c2 = col2
+            hm = CInt(oTNode.GetAttribute("hm"))
+
+            If hm = 1 Then
+                rowNodeSet1 = moReport.moRcRoot.SelectNodes(
+                                       "d/t/r/f[@i='" & id & "' and ../@y='" & col1 & "']")
+            ElseIf hm = 2 Then
+                rowNodeSet1 = moReport.moRcRoot.SelectNodes(
+                                    "d/t/r/f[@i='" & id & "' and ../@x='" & r & "']")
+            Else
+                rowNodeSet1 = moReport.moRcRoot.SelectNodes(
+                                    "d/t/r/f[@i='" & id & "']")
+            End If
+            blkN1 = Nothing
+            blkN2 = Nothing
+
+            For Each cN In rowNodeSet1
+                blkN1 = CType(cN.ParentNode, XmlElement)
+
+                ' Mode 1 takes the row from x, or else from r1 plus n minus 1, and keeps the
+                ' field's column span. Mode 2 does the same for the column from y.
+                Select Case blockMode
+                    Case 0
+                    Case 1
+                        If blkN1.Attributes.GetNamedItem("x") IsNot Nothing Then
+                            r = CInt(blkN1.GetAttribute("x"))
+                        Else
+                            r = CInt(row1 + CType(blkN1.GetAttribute("n"), Double) - 1)
+                        End If
+                        r2 = r
+                    Case 2
+                        If blkN1.Attributes.GetNamedItem("y") IsNot Nothing Then
+                            c = CInt(blkN1.GetAttribute("y"))
+                        Else
+                            c = CInt(col1 + CType(blkN1.GetAttribute("n"), Double) - 1)
+                        End If
+                        c2 = c
+                    Case 3
+                        If hm = 1 Then
+                            r = CInt(blkN1.GetAttribute("x"))
+                            r2 = r
+                        ElseIf hm = 2 Then
+                            c = CInt(blkN1.GetAttribute("y"))
+                            c2 = c
+                        Else
+                            r = CInt(blkN1.GetAttribute("x"))
+                            c = CInt(blkN1.GetAttribute("y"))
+                            r2 = r
+                            c2 = c
+                        End If
+                End Select
+
+
+                value = cN.GetAttribute("v")
+                bt = CInt(cN.GetAttribute("bt"))
+                id = cN.GetAttribute("i")
+
+                If value <> "" And bt <> 7 And
+                    bt <> 6 Then
+                    If bt = 3 And IsNumeric(value) Then
+                        value = Util.NumToDate(CType(value, Double))
+                    Else
+                        If bt = 1 And IsNumeric(value) Then
+                            value = Format(CType(value, Double), "")
+                        End If
+                    End If
+                End If
+
+                Dim blNum As Boolean = False
+                If bt = 1 Then
+                    blNum = True
+                End If
+                ' A bt 1 field always stores a number, so a non-numeric value becomes 0.
+                If blNum AndAlso Not IsNumeric(value) Then
+                    value = 0
+                End If
+
+
+                ' The value fills every cell of the inclusive range. In mode 0 that is the field's
+                ' whole r1..r2 by c1..c2 area.
+                For ri As Integer = r To r2
+                    For ci As Integer = c To c2
+                        moArrV.Item(sheetNo).Item(ri).Item(ci) = value
+                    Next
+                Next
+            Next
+        Next
+    End Sub
+
+End Class
