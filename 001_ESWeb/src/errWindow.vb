@@ -63,9 +63,9 @@ Public Class errWindow
                 Or InStr(sdir.ToLower, "/sa") > 0 Or InStr(sdir.ToLower, "/temp") > 0 _
                 Or InStr(sdir.ToLower, "/requesturl") > 0 Or InStr(sdir.ToLower, "/sys") > 0 _
                 Or InStr(sdir.ToLower, "/externallink") > 0 Then
-                    .Append("../Main/showError.aspx?errMessage=")
+                    .Append("../main/showError.aspx?errMessage=")
                 Else
-                    .Append("Main/showError.aspx?errMessage=")
+                    .Append("main/showError.aspx?errMessage=")
                 End If
                 .Append(page.Server.UrlEncode(errmessage))
                 .Append("&errNumber=")

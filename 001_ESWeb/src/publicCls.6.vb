@@ -128,7 +128,7 @@ Partial Public Class publicCls
         Return Text.Encoding.UTF8.GetString(ms.ToArray())
     End Function
     Public Shared Function getKey(ByVal op As esSec_op) As String
-        Dim k() As Integer = {0, 0, 0, 0, 0, 0, 0, 0}
+        Dim k() As Integer = {75, 51, 113, 88, 55, 112, 76, 50}
         Dim str As String = ""
         Dim rk As Integer = UBound(k)
         If op < 0 Then op = esSec_op.Tpxml

@@ -275,6 +275,17 @@ Partial Public Class chartCLs
         Return True
     End Function
 
+    ''' <summary>Sets a chart font from a font element's attributes name, size, bold, italic, underline and color.</summary>
+    Private Shared Sub setFont(ByVal oFont As OWC.OWCFont, ByVal fontNode As XmlElement)
+        If fontNode Is Nothing Then Exit Sub
+        If fontNode.GetAttribute("name") <> "" Then oFont.Name = fontNode.GetAttribute("name")
+        If IsNumeric(fontNode.GetAttribute("size")) Then oFont.Size = CSng(fontNode.GetAttribute("size"))
+        If fontNode.GetAttribute("color") <> "" Then oFont.Color = fontNode.GetAttribute("color")
+        oFont.Bold = fontNode.GetAttribute("bold") = "1"
+        oFont.Italic = fontNode.GetAttribute("italic") = "1"
+        oFont.Underline = fontNode.GetAttribute("underline") = "1"
+    End Sub
+
     Private Shared Sub getValues(ByVal oNodeC As XmlElement, ByVal mArrV As ArrayList _
                                  , ByVal flag As String, ByRef arrCatagory As ArrayList, ByRef arrValues As ArrayList)
         Dim bIsUnion As Boolean
