@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Builds every part in the build and runs all tests (xunit under Mono; page tests start the site
-# on port 8095 with start.sh).
+# on port ${TEST_PORT:-8095} with start.sh).
 set -eu
 top=$(cd "$(dirname "$0")" && pwd)
 cd "$top"

@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>The site, started once for all page tests with the README's start script (start.sh).</summary>
 Public Class Site
     Implements IDisposable
-    Public Const Port As Integer = 8095
+    ''' <summary>TEST_PORT, or 8095.</summary>
+    Public Shared ReadOnly Port As Integer = CInt(If(Environment.GetEnvironmentVariable("TEST_PORT"), "8095"))
     Public Shared ReadOnly Root As String = "http://127.0.0.1:" & Port & "/"
     Private ReadOnly mProc As Process
 
