@@ -1,6 +1,6 @@
 ' Stand-in for the application server's database (not the real server): one in-memory DataSet,
-' loaded on first use from data/store.xml beside this assembly and shared by every caller in the
-' process. Writes change it and are lost at restart.
+' loaded on first use from the files data/*.xml beside this assembly and shared by every caller in
+' the process. Writes change it and are lost at restart.
 Imports System.Data
 Imports System.IO
 
@@ -20,8 +20,11 @@ Friend Module Store
             If mData Is Nothing Then
                 Dim ds As New DataSet("store")
                 Dim dir As String = Path.GetDirectoryName(New Uri(GetType(Store).Assembly.CodeBase).LocalPath)
-                Dim file As String = Path.Combine(Path.Combine(dir, "data"), "store.xml")
-                If System.IO.File.Exists(file) Then ds.ReadXml(file)
+                For Each file As String In Directory.GetFiles(Path.Combine(dir, "data"), "*.xml")
+                    Dim part As New DataSet("store")
+                    part.ReadXml(file)
+                    ds.Merge(part, False, MissingSchemaAction.Add)
+                Next
                 mData = ds
             End If
             Return mData
