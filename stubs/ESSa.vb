@@ -79,9 +79,10 @@ Namespace ESSa
                 If FindOne("users", "login", Login) IsNot Nothing Then Return Fail(-4, "The login is taken: " & Login)
                 Dim d As DataRow = FindOne("departments", "id", dept)
                 If d Is Nothing Then d = FindOne("departments", "name", dept)
+                If d Is Nothing AndAlso isOuter Then d = FindOne("departments", "isOuter", "1")
                 Dim r As DataRow = Store.Add("users", "name", Name, "login", Login, "pwd", Pwd, "deptId", IIf(d Is Nothing, "", Txt(d, "id")),
                     "attr", attr, "isOuter", IIf(isOuter, "1", "0"), "company", company, "Address", Address, "telePhone", telePhone,
-                    "zipcode", zipcode, "MobilePhone", MobilePhone, "Email", Email, "uType", 1, "validDay", -1)
+                    "zipcode", zipcode, "MobilePhone", MobilePhone, "Email", Email, "uType", 0, "validDay", -1)
                 Id = Num(r, "id")
             End SyncLock
             Return True

@@ -59,7 +59,7 @@ Public Class customLogin
                     publicCls.logout(Me, mRm)
                 End If
 
-                Session.Abandon()
+                Session.Clear()
 
             End If
             Dim sUID As String = ""

@@ -1,0 +1,58 @@
+Imports Xunit
+
+<Collection("site")>
+Public Class UserRegTests
+    Private Shared ReadOnly Rm As New Resources.ResourceManager("ESWeb.res", GetType(ESWeb.Global).Assembly)
+
+    ''' <summary>Fills main/userreq.aspx as a user would (inner users first switch the radio) and submits it.</summary>
+    Friend Shared Function Register(ByVal b As Browser, ByVal login As String, ByVal pwd As String, ByVal outer As Boolean, Optional ByVal email As String = "x@example.test", Optional ByVal name As String = Nothing) As String
+        Dim page As String = b.Get("main/userreq.aspx")
+        If Not outer Then page = b.PostBack(page, "main/userreq.aspx", "__EVENTTARGET", "rdoInner", "userType", "rdoInner")
+        Return b.PostBack(page, "main/userreq.aspx", "userType", If(outer, "rdoOuter", "rdoInner"), "txtName", If(name, login & " name"),
+            "txtLogin", login, "txtPwd", pwd, "txtCompany", "Acme", "txtAddress", "1 Main St", "txtZipcode", "12345",
+            "txtTelePhone", "555 0100", "txtDept", "Head Office", "txtMobile", "555 0101", "txtEmail", email,
+            "txtattribute", "", "btnSubmit", "Submit")
+    End Function
+
+    Friend Shared Function NewLogin(ByVal prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    <Fact>
+    Public Sub RegistersAnOuterUserWhoCanThenLogIn()
+        Dim login As String = NewLogin("out")
+        Dim page As String = Register(New Browser(), login, "pw1", True)
+        Assert.Contains(Rm.GetString("00346") & "Your account can be used at once.", page)
+        Assert.Contains("{""isOk"":true}", CustomLoginTests.Login(New Browser(), login, "pw1"))
+    End Sub
+
+    <Fact>
+    Public Sub RegistersAnInnerUserWithDepartmentAndNoEmail()
+        Dim login As String = NewLogin("in")
+        Dim page As String = Register(New Browser(), login, "pw1", False, "")
+        Assert.DoesNotContain("id=""tCom""", page)
+        Assert.Contains(Rm.GetString("00346"), page)
+        Assert.Contains("{""isOk"":true}", CustomLoginTests.Login(New Browser(), login, "pw1"))
+    End Sub
+
+    <Fact>
+    Public Sub RefusesATakenNameOrLogin()
+        Dim login As String = NewLogin("dup")
+        Register(New Browser(), login, "pw1", True)
+        Dim page As String = Register(New Browser(), login, "pw2", True, name:="Other " & login)
+        Assert.Contains(Rm.GetString("00345"), page)
+        Assert.DoesNotContain(Rm.GetString("00346"), page)
+        page = Register(New Browser(), login & "b", "pw2", True, name:=login & " name")
+        Assert.Contains(Rm.GetString("00344"), page)
+        Assert.DoesNotContain(Rm.GetString("00346"), page)
+    End Sub
+
+    <Fact>
+    Public Sub StopsAnOuterUserWithoutEmail()
+        Dim login As String = NewLogin("noem")
+        Dim page As String = Register(New Browser(), login, "pw1", True, "")
+        Assert.Contains("<li>" & Rm.GetString("00341") & "</li>", page)
+        Assert.DoesNotContain(Rm.GetString("00346"), page)
+        Assert.Contains("""isOk"":false", CustomLoginTests.Login(New Browser(), login, "pw1"))
+    End Sub
+End Class
