@@ -362,7 +362,7 @@ Public Class index
 
         innerScript(Me, sScript, "JavaScript", "showMsgClientScript", False, 0)
 
-        login(thisConn, user, strSession, Not bSession, Me, mRm, userIp)
+        publicCls.login(thisConn, user, strSession, Not bSession, Me, mRm, userIp)
 
 
         '在cookie中保存用户id

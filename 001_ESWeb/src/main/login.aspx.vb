@@ -246,7 +246,7 @@ Public Class Login
                 End If
             End If
             errWindow.innerScript(Me, ScriptString, "JavaScript", "showMsgClientScript", True, 0)
-            login(thisConn, oUser, sSessionsID, Not bWorkByReplacer, Me, mRm, sUserClientAddr)
+            publicCls.login(thisConn, oUser, sSessionsID, Not bWorkByReplacer, Me, mRm, sUserClientAddr)
         End If
     End Sub
 
