@@ -4,30 +4,42 @@ Imports Xunit
 Public Class ChgPwdTests
     Private Shared ReadOnly Rm As New Resources.ResourceManager("ESWeb.res", GetType(ESWeb.Global).Assembly)
 
-    Private Shared Function Change(ByVal b As Browser, ByVal oldPwd As String, ByVal newPwd As String, ByVal newPwd1 As String) As String
-        Dim page As String = b.Get("sa/chgPwd.aspx")
-        Return b.PostBack(page, "sa/chgPwd.aspx", "txtOldPwd", oldPwd, "txtNewPwd", newPwd, "txtNewPwd1", newPwd1, "btnOk", "OK")
+    Private Shared Function Change(ByVal b As Browser, ByVal url As String, ByVal oldPwd As String, ByVal newPwd As String, ByVal newPwd1 As String) As String
+        Dim page As String = b.Get(url)
+        Return b.PostBack(page, url, "txtOldPwd", oldPwd, "txtNewPwd", newPwd, "txtNewPwd1", newPwd1, "btnOk", "OK")
     End Function
 
     <Fact>
     Public Sub ChangesThePasswordSoOnlyTheNewOneLogsIn()
-        Dim login As String = UserRegTests.NewLogin("cp")
-        UserRegTests.Register(New Browser(), login, "old1", True)
+        Dim uid As String = UserRegTests.NewLogin("cp")
+        UserRegTests.Register(New Browser(), uid, "old1", True)
         Dim b As New Browser()
-        CustomLoginTests.Login(b, login, "old1")
-        Assert.Contains(">" & Rm.GetString("00060") & "<", Change(b, "old1", "new1", "new1"))
-        Assert.Equal("{""isOk"":true}", CustomLoginTests.Login(New Browser(), login, "new1"))
-        Assert.Contains("""isOk"":false", CustomLoginTests.Login(New Browser(), login, "old1"))
+        UserRegTests.LogIn(b, uid, "old1")
+        Assert.Contains(">" & Rm.GetString("00060") & "<", Change(b, "sa/chgPwd.aspx", "old1", "new1", "new1"))
+        Assert.Contains("location.href='frameset.aspx'", UserRegTests.LogIn(New Browser(), uid, "new1"))
+        Assert.DoesNotContain("frameset.aspx", UserRegTests.LogIn(New Browser(), uid, "old1"))
     End Sub
 
     <Fact>
     Public Sub RefusesAWrongOldPasswordAndAMismatchedConfirmation()
-        Dim login As String = UserRegTests.NewLogin("cpw")
-        UserRegTests.Register(New Browser(), login, "old1", True)
+        Dim uid As String = UserRegTests.NewLogin("cpw")
+        UserRegTests.Register(New Browser(), uid, "old1", True)
         Dim b As New Browser()
-        CustomLoginTests.Login(b, login, "old1")
-        Assert.Contains(">The old password is wrong.<", Change(b, "bad", "new1", "new1"))
-        Assert.Contains(">" & Rm.GetString("00059") & "<", Change(b, "old1", "new1", "new2"))
-        Assert.Equal("{""isOk"":true}", CustomLoginTests.Login(New Browser(), login, "old1"))
+        UserRegTests.LogIn(b, uid, "old1")
+        Assert.Contains(">The old password is wrong.<", Change(b, "sa/chgPwd.aspx", "bad", "new1", "new1"))
+        Assert.Contains(">" & Rm.GetString("00059") & "<", Change(b, "sa/chgPwd.aspx", "old1", "new1", "new2"))
+        Assert.Contains("location.href='frameset.aspx'", UserRegTests.LogIn(New Browser(), uid, "old1"))
+    End Sub
+
+    <Fact>
+    Public Sub AnExpiredPasswordOpensTheFormAtLoginAndIsChangedThere()
+        ' erin (stubs/data/chgpwd.xml) is read by this test only.
+        Dim b As New Browser()
+        Dim page As String = UserRegTests.LogIn(b, "erin", "erin123")
+        Assert.Contains("window.open('../sa/chgPwd.aspx?exp=1'", page)
+        Assert.Contains(">" & Rm.GetString("00288") & "<", b.Get("sa/chgPwd.aspx?exp=1"))
+        Assert.Contains(">" & Rm.GetString("00060") & "<", Change(b, "sa/chgPwd.aspx?exp=1", "erin123", "erin456", "erin456"))
+        page = b.PostBack(page, "main/login.aspx", "txtUid", "erin", "txtPwd", "erin456", "btnSubmit", "Login")
+        Assert.Contains("location.href='frameset.aspx'", page)
     End Sub
 End Class

@@ -14,45 +14,51 @@ Public Class UserRegTests
             "txtattribute", "", "btnSubmit", "Submit")
     End Function
 
+    ''' <summary>Logs in at main/login.aspx and returns the answer (it sends a good login to frameset.aspx).</summary>
+    Friend Shared Function LogIn(ByVal b As Browser, ByVal uid As String, ByVal pwd As String) As String
+        Dim page As String = b.Get("main/login.aspx")
+        Return b.PostBack(page, "main/login.aspx", "txtUid", uid, "txtPwd", pwd, "btnSubmit", "Login")
+    End Function
+
     Friend Shared Function NewLogin(ByVal prefix As String) As String
         Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
     <Fact>
     Public Sub RegistersAnOuterUserWhoCanThenLogIn()
-        Dim login As String = NewLogin("out")
-        Dim page As String = Register(New Browser(), login, "pw1", True)
+        Dim uid As String = NewLogin("out")
+        Dim page As String = Register(New Browser(), uid, "pw1", True)
         Assert.Contains(Rm.GetString("00346") & "Your account can be used at once.", page)
-        Assert.Contains("{""isOk"":true}", CustomLoginTests.Login(New Browser(), login, "pw1"))
+        Assert.Contains("location.href='frameset.aspx'", LogIn(New Browser(), uid, "pw1"))
     End Sub
 
     <Fact>
     Public Sub RegistersAnInnerUserWithDepartmentAndNoEmail()
-        Dim login As String = NewLogin("in")
-        Dim page As String = Register(New Browser(), login, "pw1", False, "")
+        Dim uid As String = NewLogin("in")
+        Dim page As String = Register(New Browser(), uid, "pw1", False, "")
         Assert.DoesNotContain("id=""tCom""", page)
         Assert.Contains(Rm.GetString("00346"), page)
-        Assert.Contains("{""isOk"":true}", CustomLoginTests.Login(New Browser(), login, "pw1"))
+        Assert.Contains("location.href='frameset.aspx'", LogIn(New Browser(), uid, "pw1"))
     End Sub
 
     <Fact>
     Public Sub RefusesATakenNameOrLogin()
-        Dim login As String = NewLogin("dup")
-        Register(New Browser(), login, "pw1", True)
-        Dim page As String = Register(New Browser(), login, "pw2", True, name:="Other " & login)
+        Dim uid As String = NewLogin("dup")
+        Register(New Browser(), uid, "pw1", True)
+        Dim page As String = Register(New Browser(), uid, "pw2", True, name:="Other " & uid)
         Assert.Contains(Rm.GetString("00345"), page)
         Assert.DoesNotContain(Rm.GetString("00346"), page)
-        page = Register(New Browser(), login & "b", "pw2", True, name:=login & " name")
+        page = Register(New Browser(), uid & "b", "pw2", True, name:=uid & " name")
         Assert.Contains(Rm.GetString("00344"), page)
         Assert.DoesNotContain(Rm.GetString("00346"), page)
     End Sub
 
     <Fact>
     Public Sub StopsAnOuterUserWithoutEmail()
-        Dim login As String = NewLogin("noem")
-        Dim page As String = Register(New Browser(), login, "pw1", True, "")
+        Dim uid As String = NewLogin("noem")
+        Dim page As String = Register(New Browser(), uid, "pw1", True, "")
         Assert.Contains("<li>" & Rm.GetString("00341") & "</li>", page)
         Assert.DoesNotContain(Rm.GetString("00346"), page)
-        Assert.Contains("""isOk"":false", CustomLoginTests.Login(New Browser(), login, "pw1"))
+        Assert.DoesNotContain("frameset.aspx", LogIn(New Browser(), uid, "pw1"))
     End Sub
 End Class
