@@ -47,10 +47,19 @@ Public Class selectReplacer
                 bHad = True
             End If
             If bHad = False Then
-                Response.Redirect("Frameset.aspx")
+                Response.Redirect("frameset.aspx")
             End If
         End If
 
+    End Sub
+
+    ' The chosen user is the one this session now works for.
+    Private Sub cboReplacer_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboReplacer.SelectedIndexChanged
+        thisConn.workByReplacer = True
+        thisConn.replacerId = CLng(cboReplacer.SelectedValue)
+        thisConn.replacerName = cboReplacer.SelectedItem.Text
+        Session("conn") = thisConn
+        Response.Redirect("frameset.aspx")
     End Sub
 
 End Class

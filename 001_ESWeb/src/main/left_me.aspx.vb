@@ -65,7 +65,7 @@ Public Class left_me
                 intIndex = intIndex + 1
                 m(0, intIndex) = mRm.GetString("00012")
                 m(1, intIndex) = mRm.GetString("00044")
-                m(2, intIndex) = "../sa/chgpwd.aspx"
+                m(2, intIndex) = "../sa/chgPwd.aspx"
 
                 intIndex = intIndex + 1
                 m(0, intIndex) = mRm.GetString("00576")
