@@ -15,6 +15,8 @@ Public Class ChgPwdTests
         UserRegTests.Register(New Browser(), uid, "old1", True)
         Dim b As New Browser()
         UserRegTests.LogIn(b, uid, "old1")
+        Assert.Contains("src=""left_me.aspx""", b.Get("main/frameset.aspx"))
+        Assert.Contains("href=../sa/chgPwd.aspx ", b.Get("main/left_me.aspx"))
         Assert.Contains(">" & Rm.GetString("00060") & "<", Change(b, "sa/chgPwd.aspx", "old1", "new1", "new1"))
         Assert.Contains("location.href='frameset.aspx'", UserRegTests.LogIn(New Browser(), uid, "new1"))
         Assert.DoesNotContain("frameset.aspx", UserRegTests.LogIn(New Browser(), uid, "old1"))
@@ -29,6 +31,16 @@ Public Class ChgPwdTests
         Assert.Contains(">The old password is wrong.<", Change(b, "sa/chgPwd.aspx", "bad", "new1", "new1"))
         Assert.Contains(">" & Rm.GetString("00059") & "<", Change(b, "sa/chgPwd.aspx", "old1", "new1", "new2"))
         Assert.Contains("location.href='frameset.aspx'", UserRegTests.LogIn(New Browser(), uid, "old1"))
+    End Sub
+
+    <Fact>
+    Public Sub AUserWhoMayNotChangeThePasswordGetsNoMenuEntry()
+        ' carl (stubs/data/chgpwd.xml, PwdNoChange) is read by this test only.
+        Dim b As New Browser()
+        UserRegTests.LogIn(b, "carl", "carl123")
+        Dim menu As String = b.Get("main/left_me.aspx")
+        Assert.Contains("../Agent/AgentSet.aspx", menu)
+        Assert.DoesNotContain("chgPwd", menu)
     End Sub
 
     <Fact>

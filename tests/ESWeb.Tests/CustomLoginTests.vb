@@ -11,8 +11,8 @@ Public Class CustomLoginTests
         Dim b As New Browser()
         Assert.Matches("^\{""isOk"":false,""errMsg"":""[^""]+""\}$", Login(b, "alice", "wrong"))
         Assert.Equal("{""isOk"":true}", Login(b, "alice", "alice123"))
-        Assert.Contains("name=""leftFrame""", b.Get("main/frameset.aspx"))
-        Assert.Contains("id=""txtOldPwd""", b.Get("sa/chgPwd.aspx"))
+        Assert.Contains("src=""left_me.aspx""", b.Get("main/frameset.aspx"))
+        Assert.Contains("href=../sa/chgPwd.aspx ", b.Get("main/left_me.aspx"))
     End Sub
 
     <Fact>
