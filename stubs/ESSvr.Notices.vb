@@ -1,6 +1,6 @@
 ' Stand-in for the application server's ESSvr.Notices and Notice (the notices shown at login),
 ' written from the project's own calls and working over the store (Store.vb, table notices: id,
-' title, createTime, level).
+' title, content, createTime, level).
 Imports System.Data
 
 Namespace ESSvr
@@ -12,7 +12,7 @@ Namespace ESSvr
 
         Public Function GetAll(ByVal level As Integer) As Boolean
             ClearErr()
-            mItems = Find("notices", "level", level).Select(Function(r) New Notice With {.Id = Num(r, "id"), .Title = Txt(r, "title"), .CreateTime = CDate(Txt(r, "createTime"))}).OrderByDescending(Function(n) n.CreateTime).ToList()
+            mItems = Find("notices", "level", level).Select(Function(r) New Notice With {.Id = Num(r, "id"), .Title = Txt(r, "title"), .Content = Txt(r, "content"), .CreateTime = CDate(Txt(r, "createTime"))}).OrderByDescending(Function(n) n.CreateTime).ToList()
             Return True
         End Function
 
@@ -31,6 +31,7 @@ Namespace ESSvr
     Public Class Notice
         Public Id As Long
         Public Title As String = ""
+        Public Content As String = ""
         Public CreateTime As Date
     End Class
 End Namespace

@@ -310,10 +310,7 @@ Public Class index
         '---
         '---检查密码失效期
         If user.validDay = 0 And user.uType = 0 Then
-            thisConn.UserId = user.Id
-            thisConn.UserName = user.Name
-            thisConn.User = user
-            user = Nothing
+            publicCls.login(thisConn, user, strSession, False, Me, mRm, userIp)
             Dim oSession As New ESSa.Sessions
             oSession.connect(thisConn.Server, "")
             oSession.Terminate(strSession)

@@ -217,9 +217,7 @@ Public Class Login
             oUser = Nothing
         Else
             If oUser.validDay = 0 And oUser.uType = 0 Then
-                thisConn.UserId = oUser.Id
-                thisConn.UserName = oUser.Name
-                oUser = Nothing
+                publicCls.login(thisConn, oUser, sSessionsID, False, Me, mRm, sUserClientAddr)
                 Dim SA As ESSa.Sessions
                 SA = New ESSa.Sessions
                 SA.connect(thisConn.Server, "")
@@ -227,7 +225,7 @@ Public Class Login
                 SA = Nothing
                 doError(mRm.GetString("00023") & mRm.GetString("00289"))
                 Session("conn") = thisConn
-                errWindow.innerScript(Me, "window.open('sa/chgPwd.aspx?exp=1','resetpwd','toolbar=0,location=0,status=0,menubar=0,scrollbars=0,resizable=0,width=400,height=320');", "JavaScript", "chkpwd", False, 1)
+                errWindow.innerScript(Me, "window.open('../sa/chgPwd.aspx?exp=1','resetpwd','toolbar=0,location=0,status=0,menubar=0,scrollbars=0,resizable=0,width=400,height=320');", "JavaScript", "chkpwd", False, 1)
                 Exit Sub
             End If
             Dim ScriptString As String = "window.top.location.href='frameset.aspx'"
