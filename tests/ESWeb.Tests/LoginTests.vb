@@ -23,6 +23,7 @@ Public Class LoginTests
         Assert.Contains("name=""leftFrame"" src=""left_begin.aspx""", page)
         Assert.Contains("name=""main"" src=""todolist.aspx""", page)
         Assert.Contains(">Sales Order</a>", b.Get("main/left_begin.aspx"))
+        Assert.Contains("value=""alice"" name=""txtUid""", b.Get("index.aspx"))
     End Sub
 
     <Fact>

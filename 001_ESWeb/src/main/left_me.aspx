@@ -1,7 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb.main.left_me" %>
 <!DOCTYPE html>
 <html>
-<head><title>left_me</title>
+<head><title>My settings</title>
 <script type="text/javascript">
 // Opens or closes group n of the menu (inc.Menu.ShowTree).
 function turnit(n) {

@@ -1,7 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="ESWeb.main.left_sys" %>
 <!DOCTYPE html>
 <html>
-<head><title>left_sys</title>
+<head><title>System</title>
 <script type="text/javascript">
 // Opens or closes group n of the menu (inc.Menu.ShowTree).
 function turnit(n) {
