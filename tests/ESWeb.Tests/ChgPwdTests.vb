@@ -45,13 +45,13 @@ Public Class ChgPwdTests
 
     <Fact>
     Public Sub AnExpiredPasswordOpensTheFormAtLoginAndIsChangedThere()
-        ' erin (stubs/data/chgpwd.xml) is read by this test only.
+        ' eve (stubs/data/chgpwd.xml) is read by this test only.
         Dim b As New Browser()
-        Dim page As String = UserRegTests.LogIn(b, "erin", "erin123")
+        Dim page As String = UserRegTests.LogIn(b, "eve", "eve123")
         Assert.Contains("window.open('../sa/chgPwd.aspx?exp=1'", page)
         Assert.Contains(">" & Rm.GetString("00288") & "<", b.Get("sa/chgPwd.aspx?exp=1"))
-        Assert.Contains(">" & Rm.GetString("00060") & "<", Change(b, "sa/chgPwd.aspx?exp=1", "erin123", "erin456", "erin456"))
-        page = b.PostBack(page, "main/login.aspx", "txtUid", "erin", "txtPwd", "erin456", "btnSubmit", "Login")
+        Assert.Contains(">" & Rm.GetString("00060") & "<", Change(b, "sa/chgPwd.aspx?exp=1", "eve123", "eve456", "eve456"))
+        page = b.PostBack(page, "main/login.aspx", "txtUid", "eve", "txtPwd", "eve456", "btnSubmit", "Login")
         Assert.Contains("location.href='frameset.aspx'", page)
     End Sub
 End Class

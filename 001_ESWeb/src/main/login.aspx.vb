@@ -217,10 +217,7 @@ Public Class Login
             oUser = Nothing
         Else
             If oUser.validDay = 0 And oUser.uType = 0 Then
-                thisConn.UserId = oUser.Id
-                thisConn.UserName = oUser.Name
-                thisConn.User = oUser
-                oUser = Nothing
+                publicCls.login(thisConn, oUser, sSessionsID, False, Me, mRm, sUserClientAddr)
                 Dim SA As ESSa.Sessions
                 SA = New ESSa.Sessions
                 SA.connect(thisConn.Server, "")
