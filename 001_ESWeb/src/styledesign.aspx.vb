@@ -218,59 +218,8 @@ Public Class styledesign
     ''' Hover scripts are added only when alternating colours are off (rdo_yes unchecked).
     ''' </summary>
     Private Sub grid_itemDataBound(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs)
-        If rdo_yes.Checked = True Then
-
-        Else
-            If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.SelectedItem Then
-                ' When the selection and hover colours differ, the scripts compare the row's
-                ' current colour with the lowercased selection colour and leave a row showing the
-                ' selection colour alone.
-                If txt_sel1.Text.ToString.Trim.ToLower <> txt_sel2.Text.ToString.Trim.ToLower Then
-                    e.Item.Attributes.Add("onmouseover", "if('" & JsString(txt_sel1.Text.ToString.Trim.ToLower) & "'!=this.style.backgroundColor){this.style.backgroundColor='" & JsString(txt_sel2.Text.ToString.Trim) & "'}")
-                    e.Item.Attributes.Add("onmouseout", "if('" & JsString(txt_sel1.Text.ToString.Trim.ToLower) & "'!=this.style.backgroundColor){this.style.backgroundColor='" & JsString(txt_colbgcolor.Text.ToString.Trim) & "'}")
-                Else
-                    ' With equal colours that comparison cannot tell the selected row apart, so
-                    ' the selected row instead gets no onmouseout and keeps its colour after the
-                    ' pointer leaves.
-                    e.Item.Attributes.Add("onmouseover", "this.style.backgroundColor='" & JsString(txt_sel2.Text.ToString.Trim) & "'")
-                    ' SelectedIndex here is the value from before this bind, because the clamp at
-                    ' the end of grid_itemData runs after DataBind.
-                    If dbgrid1.SelectedIndex <> e.Item.ItemIndex Then
-                        e.Item.Attributes.Add("onmouseout", "this.style.backgroundColor='" & JsString(txt_colbgcolor.Text.ToString.Trim) & "'")
-                    End If
-
-                End If
-            End If
-        End If
-
-        ' Sums the byte length of every cell's text under Encoding.Default, the system ANSI code
-        ' page. Under a double-byte code page a CJK character counts 2 and an ASCII character 1,
-        ' so "Admin" plus two CJK characters gives 9.
-        Dim tb As Integer = 0
-        Dim beishu As Integer = e.Item.Cells.Count
-        Dim k As Integer
-        For k = 0 To beishu - 1
-            Dim code As Encoding = Encoding.Default
-            tb = tb + code.GetByteCount(e.Item.Cells(k).Text)
-        Next
-        ' Stored as text; grid_itemData reads it back with Val to find the widest row.
-        varrayList.Add(tb.ToString)
-
+        publicCls.gridItemDataBound(e, rdo_yes.Checked, txt_sel1.Text, txt_sel2.Text, txt_colbgcolor.Text, dbgrid1.SelectedIndex, varrayList)
     End Sub
-    Private Function JsString(ByVal value As String) As String
-        Dim sb As New StringBuilder
-        Dim ch As Char
-        For Each ch In value
-            If ch = "\"c Then
-                sb.Append("\\")
-            ElseIf ch = "'"c Or ch = """"c Or ch = "<"c Or ch = ">"c Or ch = "&"c Or AscW(ch) < 32 Then
-                sb.Append("\u" & AscW(ch).ToString("x4"))
-            Else
-                sb.Append(ch)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
     ''' <summary>
     ''' grid_itemData also runs from Page_Load on every postback, so this call binds the grid a
     ''' second time within the request.

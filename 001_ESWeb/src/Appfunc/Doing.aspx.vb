@@ -357,6 +357,10 @@ Partial Public Class Doing
         End Select
     End Sub
 
+    Private Sub grid_itemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
+        publicCls.gridItemDataBound(e, thisstyle.turnflag = "1", thisstyle.thselBgColor, thisstyle.thoverColor, thisstyle.thoutColor, sender.SelectedIndex, varrayList)
+    End Sub
+
     ''' <summary>
     ''' Copies the user's saved style onto the grid's header and item styles.
     ''' </summary>

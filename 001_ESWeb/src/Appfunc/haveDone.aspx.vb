@@ -854,6 +854,10 @@ errHandle:
         Response.Redirect("dataCond.aspx?aepUrl=" & aepUrl)
     End Sub
 
+    Private Sub grid_itemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
+        publicCls.gridItemDataBound(e, thisstyle.turnflag = "1", thisstyle.thselBgColor, thisstyle.thoverColor, thisstyle.thoutColor, sender.SelectedIndex, varrayList)
+    End Sub
+
     ''' <summary>
     ''' 根据列表风格设置类初始化DataGrid
     ''' </summary>

@@ -163,7 +163,7 @@ Partial Public Class todolist
         Dim l_obj_tmp As ESSvr.workItems
         Dim l_Str As String
 
-        aepUrl = "../Main/todolist.aspx"
+        aepUrl = "../main/todolist.aspx"
         If Not System.Configuration.ConfigurationSettings.AppSettings("dataMaxLen") Is Nothing AndAlso IsNumeric(System.Configuration.ConfigurationSettings.AppSettings("dataMaxLen")) Then
             mIMaxLen = System.Configuration.ConfigurationSettings.AppSettings("dataMaxLen")
         End If
@@ -511,7 +511,7 @@ gridFailed:
                 End If
                 .Attributes.Add("style", "border:1px;margin-top: 20px;margin-left: 20px;margin-bottom: 10px;border-top:1px #666 solid;border-right:1px #666 solid;border-left:1px #666 solid")
             End With
-        Catch eXml As Xml.XmlException
+        Catch eXml As System.Xml.XmlException
             errWindow.errDebug(Me, eXml.LineNumber, eXml.Message, True)
             Me.lblRecordNum.Text = 0
             Me.ViewState.Item("PageCount") = 1
@@ -766,7 +766,7 @@ clearCollection:
 
     Private Sub dbGrid_ItemCommand(ByVal source As System.Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dbGrid1.ItemCommand
         Dim item As DataGridItem = e.Item
-        Dim l_Xmle_Op As Xml.XmlElement
+        Dim l_Xmle_Op As System.Xml.XmlElement
         l_Xmle_Op = Session("goOp")
 
         Dim l_Str_WiId As String = CType(e.Item, Web.UI.WebControls.TableRow).Cells(Me.ViewState.Item("WiIdColIndex") + miFixCol).Text
@@ -829,6 +829,10 @@ bye:
     Private Sub btnGotoCond_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGotoCond.Click
 
         Response.Redirect("../Appfunc/dataCond.aspx?aepUrl=" & (aepUrl))
+    End Sub
+
+    Private Sub grid_itemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
+        publicCls.gridItemDataBound(e, thisstyle.turnflag = "1", thisstyle.thselBgColor, thisstyle.thoverColor, thisstyle.thoutColor, sender.SelectedIndex, varrayList)
     End Sub
 
     Public Sub DataStyleSet(ByVal g As System.Web.UI.WebControls.DataGrid)
