@@ -21,7 +21,7 @@
 <asp:LinkButton id="btnNext" runat="server" OnCommand="PageChange" CommandArgument="next">Next</asp:LinkButton><asp:Label id="lblNext" runat="server">Next</asp:Label>
 <asp:LinkButton id="btnLast" runat="server" OnCommand="PageChange" CommandArgument="last">Last</asp:LinkButton><asp:Label id="lblLast" runat="server">Last</asp:Label>
 <asp:TextBox id="txtCurPage" runat="server" Columns="3"></asp:TextBox><asp:Button id="btnGo" runat="server" Text="Go"></asp:Button></p>
-<asp:Panel id="panelMain" runat="server"></asp:Panel>
+<asp:Panel id="panelMain" runat="server" EnableViewState="False"></asp:Panel>
 </form>
 </body>
 </html>
