@@ -61,7 +61,8 @@ Namespace ESData
         ''' One page of the table's rows that pass filter (conditions on the columns F&lt;field id&gt;):
         ''' with kind 1 or 2, only of cases with a work item of task tid of the user to do (1) or
         ''' handled (2), and then the work item's columns follow, which hiddenCols names
-        ''' ("first|1|2|…", counted from the first of them) for the page to hide.
+        ''' ("n|1|2|…": n is the count of the columns before them) for the page to hide. A failure
+        ''' gives a closed recordset.
         ''' </summary>
         Public Function getData_1(ByVal tableId As Integer, ByVal filter As String, ByVal a As String, ByVal userId As Long, ByVal b As Integer,
                                   ByVal fld As String, ByVal dir As Integer, ByVal pageSize As Integer, ByVal page As Integer, ByRef recordNum As Long,
@@ -76,7 +77,7 @@ Namespace ESData
                     rows = rows.Where(Function(r) passed.Contains(r)).ToArray()
                 Catch ex As Exception
                     Fail(-47, "The condition is wrong: " & ex.Message)
-                    Return Nothing
+                    Return New ADODB.Recordset
                 End Try
             End If
             Dim t As DataTable
@@ -85,7 +86,7 @@ Namespace ESData
                 hiddenCols = ""
             Else
                 t = FieldTable(New DataRow() {}, "_wiId", "_rcId", "rtUid", "_state1", "_wino")
-                hiddenCols = (t.Columns.Count - 4) & "|1|2|3|4|5"
+                hiddenCols = (t.Columns.Count - 5) & "|1|2|3|4|5"
                 For Each w As DataRow In ESSvr.workItems.Rows(userId, CInt(IIf(kind = 2, 2, 0)), CStr(tid))
                     For Each r As DataRow In rows.Where(Function(x) Txt(x, "rcId") = Txt(w, "rcId"))
                         Dim row As DataRow = t.Rows.Add(FieldTable(New DataRow() {r}).Rows(0).ItemArray)
@@ -101,7 +102,7 @@ Namespace ESData
             t = wis.Sorted(t, fld, dir)
             If t Is Nothing Then
                 Fail(wis.errNumber, wis.errDescription)
-                Return Nothing
+                Return New ADODB.Recordset
             End If
             Return New ADODB.Recordset(ESSvr.workItems.Paged(t, pageSize, page, recordNum))
         End Function

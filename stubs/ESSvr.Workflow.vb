@@ -114,14 +114,14 @@ Namespace ESSvr
 
         ''' <summary>
         ''' One page of the user's work items of a kind (0 to do, 2 handled), or of the user acted for
-        ''' when byReplacer is 1; recordNum gets the count of all.
+        ''' when byReplacer is 1; recordNum gets the count of all. A failure gives a closed recordset.
         ''' </summary>
         Public Function GetList(ByVal userId As Long, ByVal kind As Integer, ByVal fld As String, ByVal dir As Integer, ByVal tid As String, ByVal cols As String,
                                 ByVal pageSize As Integer, ByVal page As Integer, ByRef recordNum As Long, ByVal byReplacer As Short, ByVal replacerId As Long) As ADODB.Recordset
             ClearErr()
             If byReplacer = 1 Then userId = replacerId
             Dim t As DataTable = Sorted(ItemTable(Rows(userId, kind, tid), kind), fld, dir)
-            If t Is Nothing Then Return Nothing
+            If t Is Nothing Then Return New ADODB.Recordset
             Return New ADODB.Recordset(Paged(t, pageSize, page, recordNum))
         End Function
 

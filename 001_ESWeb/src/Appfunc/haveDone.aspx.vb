@@ -331,8 +331,8 @@ Partial Public Class haveDone
                 '指定card之后显示所过程数据	
                 tmpTab.Connect(thisConn.Server, thisConn.DBName)
                 rs = wss.GetList(thisConn.UserId, 2, msOrdByFld, miOrdBy, CType(IIf(miTid = 0, "", miTid), String), "*", iTn, CInt(ViewState("CurrentPageIndex") + 1), lRecordNum, CType(IIf(thisConn.workByReplacer, 1, 0), Short), thisConn.replacerId)
-                If tmpTab.errNumber <> 0 Then
-                    errWindow.errDebug(Me, tmpTab.errNumber - vbObjectError, tmpTab.errDescription, True)
+                If wss.errNumber <> 0 Then
+                    errWindow.errDebug(Me, wss.errNumber - vbObjectError, wss.ErrDescription, True)
                     GoTo errHandle
                 End If
                 '待办视图中，当取第一个表的数据时不会存在待办事宜中不显示的内容
