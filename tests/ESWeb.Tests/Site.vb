@@ -48,6 +48,9 @@ Public Class Browser
     Public ReadOnly Cookies As New CookieContainer
     Public LastUrl As String
     Public Referer As String
+    ''' <summary>False: a redirect comes back as it is, its target in Location.</summary>
+    Public FollowRedirects As Boolean = True
+    Public Location As String
 
     Public Function [Get](ByVal url As String) As String
         Return Send(url, Nothing)
@@ -76,6 +79,7 @@ Public Class Browser
         Dim req As HttpWebRequest = CType(WebRequest.Create(New Uri(New Uri(Site.Root), url)), HttpWebRequest)
         req.CookieContainer = Cookies
         req.Timeout = 120000
+        req.AllowAutoRedirect = FollowRedirects
         If Referer IsNot Nothing Then req.Referer = Referer
         If body IsNot Nothing Then
             req.Method = "POST"
@@ -87,6 +91,7 @@ Public Class Browser
         End If
         Using resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse)
             LastUrl = resp.ResponseUri.ToString()
+            Location = resp.Headers("Location")
             Using r As New StreamReader(resp.GetResponseStream(), Encoding.UTF8)
                 Return r.ReadToEnd()
             End Using

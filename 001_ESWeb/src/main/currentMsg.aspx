@@ -3,15 +3,13 @@
 <html>
 <head><title>New messages</title>
 <script type="text/javascript">
+// The frameset keeps this page in a hidden frame: the new messages pop up as an alert.
 function popmsg(title, details) {
-  var d = document.getElementById("msg");
-  d.innerHTML = title + "<br>" + details;
-  d.style.display = "block";
+  alert(title + "\n" + details.replace(/<br>/g, "\n"));
 }
 </script>
 </head>
 <body>
-<div id="msg" style="display:none"></div>
 <form id="Form1" method="post" runat="server"></form>
 <script type="text/javascript">
 setTimeout(function () { document.forms[0].submit(); }, <%# ViewState["SearchMsgTime"] %> * 1000);

@@ -8,9 +8,10 @@
     <frame name="meFrame" src="left_me.aspx" />
     <frame name="sysFrame" src="left_sys.aspx" />
   </frameset>
-  <frameset rows="*,30">
+  <frameset rows="*,30,0">
     <frame name="main" src="todolist.aspx" />
     <frame name="bottomFrame" src="tail.aspx" scrolling="no" />
+    <frame name="msgFrame" src="currentMsg.aspx" />
   </frameset>
 </frameset>
 </html>
