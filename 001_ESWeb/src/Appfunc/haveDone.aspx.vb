@@ -331,8 +331,8 @@ Partial Public Class haveDone
                 '指定card之后显示所过程数据	
                 tmpTab.Connect(thisConn.Server, thisConn.DBName)
                 rs = wss.GetList(thisConn.UserId, 2, msOrdByFld, miOrdBy, CType(IIf(miTid = 0, "", miTid), String), "*", iTn, CInt(ViewState("CurrentPageIndex") + 1), lRecordNum, CType(IIf(thisConn.workByReplacer, 1, 0), Short), thisConn.replacerId)
-                If tmpTab.errNumber <> 0 Then
-                    errWindow.errDebug(Me, tmpTab.errNumber - vbObjectError, tmpTab.errDescription, True)
+                If wss.errNumber <> 0 Then
+                    errWindow.errDebug(Me, wss.errNumber - vbObjectError, wss.ErrDescription, True)
                     GoTo errHandle
                 End If
                 '待办视图中，当取第一个表的数据时不会存在待办事宜中不显示的内容
@@ -852,6 +852,10 @@ errHandle:
     End Sub
     Private Sub btnGotoCond_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGotoCond.Click
         Response.Redirect("dataCond.aspx?aepUrl=" & aepUrl)
+    End Sub
+
+    Private Sub grid_itemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
+        publicCls.gridItemDataBound(e, thisstyle.turnflag = "1", thisstyle.thselBgColor, thisstyle.thoverColor, thisstyle.thoutColor, sender.SelectedIndex, varrayList)
     End Sub
 
     ''' <summary>
