@@ -11,8 +11,7 @@ Public Class WorkListTests
 
     Private Shared Function LogIn(ByVal user As String, ByVal pwd As String) As Browser
         Dim b As New Browser
-        Dim page As String = b.Get("main/login.aspx")
-        b.PostBack(page, "main/login.aspx", "txtUid", user, "txtPwd", pwd, "txtServerName", "(local)", "btnSubmit", "Login")
+        UserRegTests.LogIn(b, user, pwd)
         Return b
     End Function
 
