@@ -1,6 +1,6 @@
 Imports System.Xml
 Imports System.Data
-Imports ESSvr = ESSvr
+Imports ESSvr
 Imports System.Resources
 Public Class ProcStateMain
     Inherits System.Web.UI.Page
@@ -33,7 +33,7 @@ Public Class ProcStateMain
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'check the session var exist
-        If Session.Item("UserId") Is Nothing Then
+        If Session.Item("conn") Is Nothing Then
             errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
             Return
         End If
@@ -57,7 +57,7 @@ Public Class ProcStateMain
         'get all wis
         Dim pis As ESSvr.procInst = New ESSvr.procInstClass
         Dim sXvpi As String = ""
-        If Not pis.Connect(Session("ServerName"), Session("DBName")) Then
+        If Not pis.Connect(Session("conn").Server, Session("conn").DBName) Then
             errWindow.errDebug(Me, pis.errNumber - vbObjectError, pis.errDescription, True)
             Return
         End If

@@ -312,6 +312,31 @@ Partial Public Class publicCls
         Return s
     End Function
 
+    ''' <summary>
+    ''' An element as JSON text: its attributes as string members, its child elements as arrays
+    ''' under their tag names and its own text as "#text". A single quote is written \u0027, so the
+    ''' text also fits in a quoted script string.
+    ''' </summary>
+    Public Shared Function Xml2Json(ByVal elem As XmlElement) As String
+        Dim parts As New ArrayList
+        For Each a As XmlAttribute In elem.Attributes
+            parts.Add(toJSON_toString(a.Name, False) & ":" & toJSON_toString(a.Value, False))
+        Next
+        Dim names As New ArrayList
+        For Each c As XmlNode In elem.ChildNodes
+            If c.NodeType = XmlNodeType.Element AndAlso Not names.Contains(c.Name) Then names.Add(c.Name)
+        Next
+        For Each n As String In names
+            Dim items As New ArrayList
+            For Each c As XmlElement In elem.SelectNodes(n)
+                items.Add(Xml2Json(c))
+            Next
+            parts.Add(toJSON_toString(n, False) & ":[" & String.Join(",", CType(items.ToArray(GetType(String)), String())) & "]")
+        Next
+        If names.Count = 0 AndAlso elem.InnerText.Trim <> "" Then parts.Add("""#text"":" & toJSON_toString(elem.InnerText, False))
+        Return ("{" & String.Join(",", CType(parts.ToArray(GetType(String)), String())) & "}").Replace("'", "\u0027")
+    End Function
+
     Public Shared Function JSONto(ByVal source As String) As Object
         '从定格式的Json串取出值
         Dim isArr As Boolean = False

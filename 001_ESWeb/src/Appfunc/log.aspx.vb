@@ -31,7 +31,7 @@ Partial Public Class log
         End If
 
         thisConn = Session("conn")
-        If thisConn Is Nothing Then
+        If Session("conn") Is Nothing Then
             thisConn = New inc.connInfo
         End If
 
@@ -202,6 +202,43 @@ Partial Public Class log
             txtSortField.Value = Session.Item("sort")
             setDbGrid1()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Fills dbGrid1 with the current page of the log entries of the operator, period, description
+    ''' and template kept in ViewState, sorted as txtSortField says, then refreshes the pager.
+    ''' </summary>
+    Private Sub setDbGrid1()
+        Dim oMgr As New ESSvr.ESMgr
+        Dim rs As ADODB.Recordset
+        Dim lRecordNum As Long = 0
+        Dim iPageSize As Integer = CInt(CType(Session("GridStyleStructure"), inc.styleInfo).pageSize)
+        getOrderInfo(txtSortField.Value, sOrdByFld, iOrdBy)
+        oMgr.connect(thisConn.Server, thisConn.DBName)
+        rs = oMgr.GetLogList(ViewState("operator"), ViewState("startdate"), ViewState("enddate"), ViewState("desc"), ViewState("rtid"), sOrdByFld, iOrdBy, iPageSize, ViewState("CurrentPageIndex") + 1, lRecordNum)
+        If oMgr.errNumber <> 0 Then
+            errWindow.errDebug(Me, oMgr.errNumber - vbObjectError, oMgr.ErrDescription, True)
+        End If
+        Dim dt As New Data.DataTable
+        Dim i As Integer
+        For i = 0 To rs.Fields.Count - 1
+            dt.Columns.Add(rs.Fields(i).Name)
+        Next
+        While Not rs.EOF
+            Dim dr As Data.DataRow = dt.NewRow
+            For i = 0 To rs.Fields.Count - 1
+                dr(i) = rs.Fields(i).Value
+            Next
+            dt.Rows.Add(dr)
+            rs.MoveNext()
+        End While
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+        lblRecordNum.Text = lRecordNum
+        ViewState("PageCount") = Math.Max(1, Math.Ceiling(lRecordNum / iPageSize))
+        dbGrid1.DataSource = dt
+        dbGrid1.DataBind()
+        setGridHeaderText(dbGrid1, txtSortField.Value)
+        ShowButton()
     End Sub
 
 End Class

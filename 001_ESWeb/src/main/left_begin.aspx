@@ -17,6 +17,7 @@ function initTree() {
 <li><a href="todolist.aspx" target="main">To-do</a></li>
 <li><a href="../Appfunc/Doing.aspx" target="main">Doing</a></li>
 <li><a href="../Appfunc/haveDone.aspx" target="main">Have done</a></li>
+<li><a href="left_log.aspx">Operation log</a></li>
 </ul>
 <b><%# mRm.GetString("00589") %></b>
 <iewc:TreeView id="tvTreeView" runat="server" />
