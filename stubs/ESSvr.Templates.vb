@@ -21,6 +21,29 @@ Namespace ESSvr
             Next
             Return rts
         End Function
+
+        ''' <summary>
+        ''' The rights of userId on template rtId, each 1 or 0: read (may fill new cases), upd and
+        ''' del (may change and delete its cases). An administrator has all; another user has those
+        ''' of the store's acl row (rtId, userId, read, upd, del), else read when the template is his.
+        ''' </summary>
+        Public Function GetUserAclAdv(ByVal rtId As String, ByVal userId As Long, ByRef read As Integer, ByRef upd As Integer, ByRef del As Integer) As Boolean
+            ClearErr()
+            Dim t As DataRow = FindOne("templates", "id", rtId)
+            If t Is Nothing Then Return Fail(-46, "No template " & rtId)
+            read = 0 : upd = 0 : del = 0
+            If Flag(FindOne("users", "id", userId), "isAdministrator") Then
+                read = 1 : upd = 1 : del = 1
+                Return True
+            End If
+            Dim acl As DataRow = Find("acl", "rtId", rtId).FirstOrDefault(Function(r) Num(r, "userId") = userId)
+            If acl IsNot Nothing Then
+                read = CInt(Num(acl, "read")) : upd = CInt(Num(acl, "upd")) : del = CInt(Num(acl, "del"))
+            ElseIf Txt(t, "users") = "" OrElse Split(Txt(t, "users"), ",").Contains(CStr(userId)) Then
+                read = 1
+            End If
+            Return True
+        End Function
     End Class
 
     Public Class ACMgrClass
@@ -41,5 +64,20 @@ Namespace ESSvr
         Public Name As String = ""
         Public directory As String = ""
         Public fullDirectory As String = ""
+        ''' <summary>1: any user with the right may change a case; 0: only its last filler.</summary>
+        Public multiUpd As Integer
+
+        ''' <summary>Loads the template whose id (key 1) is value.</summary>
+        Public Function GetOne(ByVal key As Integer, ByVal value As Object) As Boolean
+            ClearErr()
+            Dim r As DataRow = FindOne("templates", "id", value)
+            If r Is Nothing Then Return Fail(-46, "No template " & CStr(value))
+            Id = Num(r, "id")
+            Name = Txt(r, "name")
+            directory = Txt(r, "directory")
+            fullDirectory = Txt(r, "fullDirectory")
+            multiUpd = CInt(Num(r, "multiUpd"))
+            Return True
+        End Function
     End Class
 End Namespace

@@ -1,6 +1,7 @@
 Imports ESWeb.inc
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
+Imports Xml = System.Xml
 
 Namespace Appfunc
 #Region " rptCond"
