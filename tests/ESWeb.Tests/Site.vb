@@ -51,6 +51,8 @@ Public Class Browser
     ''' <summary>False: a redirect comes back as it is, its target in Location.</summary>
     Public FollowRedirects As Boolean = True
     Public Location As String
+    ''' <summary>The last response's headers.</summary>
+    Public Headers As WebHeaderCollection
 
     Public Function [Get](ByVal url As String) As String
         Return Send(url, Nothing)
@@ -92,6 +94,7 @@ Public Class Browser
         Using resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse)
             LastUrl = resp.ResponseUri.ToString()
             Location = resp.Headers("Location")
+            Headers = resp.Headers
             Using r As New StreamReader(resp.GetResponseStream(), Encoding.UTF8)
                 Return r.ReadToEnd()
             End Using
