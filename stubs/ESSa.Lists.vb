@@ -42,7 +42,7 @@ Namespace ESSa
     ''' <summary>Users: GetAll fills the list, Item counts from 1.</summary>
     Partial Public Class Users
         Inherits ServerObject
-        Private ReadOnly mItems As New List(Of User)
+        Friend ReadOnly mItems As New List(Of User)
 
         Public ReadOnly Property Count As Integer
             Get
