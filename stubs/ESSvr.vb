@@ -75,14 +75,14 @@ Namespace ESSvr
     Partial Public Class RepCase
         Inherits ServerObject
 
-        ''' <summary>Whether the case is open (state 1) and by whom.</summary>
-        Public Function getOpenState(ByRef state As Integer, ByRef userId As Long, ByRef userName As String, ByRef opened As Boolean, ByVal rcId As String) As Boolean
+        ''' <summary>Whether the case is open (state 1) and by whom, and whether it is locked.</summary>
+        Public Function getOpenState(ByRef state As Integer, ByRef userId As Long, ByRef userName As String, ByRef locked As Boolean, ByVal rcId As String) As Boolean
             ClearErr()
             Dim r As DataRow = FindOne("cases", "id", rcId)
             If r Is Nothing Then Return Fail(-20, "No case " & rcId)
             userId = Num(r, "openBy")
-            opened = userId <> 0
-            state = CInt(IIf(opened, 1, 0))
+            locked = Num(r, "lockstate") <> 0
+            state = CInt(IIf(userId <> 0, 1, 0))
             userName = Txt(FindOne("users", "id", userId), "name")
             Return True
         End Function

@@ -1,4 +1,5 @@
 Imports System.xml
+Imports Xml = System.Xml
 Imports System.Web.UI.WebControls
 Imports System.Resources
 
@@ -257,7 +258,7 @@ Partial Public Class rptQuery
 					myRow("para2") = "repref=" & _
 						Session("repref") & "&rcId=" & oneNode.Attributes("id").Value & "&flag=" & Session("flag") & "&aepUrl=rcFrame.aspx&isReadOnly=0"
 					sTmp = oneNode.GetAttribute("lockState")
-					myRow("lock") = Switch(sTmp = "" Or sTmp = mRm.GetString("00296"), mRm.GetString("00297"), _
+					myRow("lock") = Microsoft.VisualBasic.Switch(sTmp = "" Or sTmp = mRm.GetString("00296"), mRm.GetString("00297"), _
 							sTmp = mRm.GetString("00295"), mRm.GetString("00298"))
 				Next
 				myTable.Rows.Add(myRow)
@@ -489,7 +490,7 @@ Partial Public Class rptQuery
     End Sub
 
     Private Sub dbGrid_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dbGrid.ItemCommand
-        If e.Item.ItemIndex = -1 Then Exit Sub
+        If e.Item.ItemIndex = -1 OrElse e.CommandName <> "lock" Then Exit Sub
 
         Dim strCaseId As String
 
