@@ -41,5 +41,17 @@ Namespace ESSvr
         Public Name As String = ""
         Public directory As String = ""
         Public fullDirectory As String = ""
+
+        ''' <summary>Loads the template found by key: 1 id, 5 name.</summary>
+        Public Function GetOne(ByVal key As Integer, ByVal value As Object) As Boolean
+            ClearErr()
+            Dim r As DataRow = FindOne("templates", CStr(IIf(key = 5, "name", "id")), value)
+            If r Is Nothing Then Return Fail(-50, "Template not found: " & CStr(value))
+            Id = Num(r, "id")
+            Name = Txt(r, "name")
+            directory = Txt(r, "directory")
+            fullDirectory = Txt(r, "fullDirectory")
+            Return True
+        End Function
     End Class
 End Namespace

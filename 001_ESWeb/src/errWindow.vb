@@ -62,7 +62,7 @@ Public Class errWindow
                 If InStr(sdir.ToLower, "/appfunc") > 0 Or InStr(sdir.ToLower, "/main") > 0 _
                 Or InStr(sdir.ToLower, "/sa") > 0 Or InStr(sdir.ToLower, "/temp") > 0 _
                 Or InStr(sdir.ToLower, "/requesturl") > 0 Or InStr(sdir.ToLower, "/sys") > 0 _
-                Or InStr(sdir.ToLower, "/externallink") > 0 Then
+                Or InStr(sdir.ToLower, "/externallink") > 0 Or InStr(sdir.ToLower, "/agent") > 0 Then
                     .Append("../main/showError.aspx?errMessage=")
                 Else
                     .Append("main/showError.aspx?errMessage=")

@@ -91,8 +91,7 @@ Public Class selUser1
             End If
 
             If Request.QueryString("m") Is Nothing Then
-                ' a_jobId is a String, so this stores "0", not "".
-                Me.a_jobId = 0
+                Me.a_jobId = ""
             Else
                 Me.a_jobId = Request.QueryString("m")
             End If
@@ -426,6 +425,7 @@ Public Class selUser1
             .Items.FindByText(mRm.GetString("00606")).Value = ""
         End With
 
+        Me.tvTreeView.Nodes.Clear()
         ' Index 0 and 1 match the Dept and Role items added in initCboDR.
         If Me.cboDR.SelectedIndex = 0 Then
             Me.cboDept.Enabled = False

@@ -4,6 +4,7 @@ Imports System.Web.UI.WebControls
 
 Imports System.Xml
 Imports System.Xml.XPath
+Imports Xml = System.Xml
 Imports System.Drawing
 Imports System.Threading
 Imports Microsoft.Web.UI.WebControls
