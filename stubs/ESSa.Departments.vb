@@ -81,25 +81,11 @@ Namespace ESSa
         End Property
     End Class
 
-    ''' <summary>A list of users, indexed from 1.</summary>
     Partial Public Class Users
-        Inherits ServerObject
-        Private mItems As New List(Of User)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mItems.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal i As Integer) As User
-            Get
-                Return mItems(i - 1)
-            End Get
-        End Property
 
         Friend Function Fill(ByVal rows As IEnumerable(Of DataRow)) As Boolean
-            mItems = rows.OrderBy(Function(r) Num(r, "id")).Select(Function(r) NewUser(r)).ToList()
+            mItems.Clear()
+            mItems.AddRange(rows.OrderBy(Function(r) Num(r, "id")).Select(Function(r) NewUser(r)))
             Return True
         End Function
 
@@ -128,8 +114,6 @@ Namespace ESSa
 
     Partial Public Class Department
         Inherits ServerObject
-        Public Property Id As Long
-        Public Property Name As String = ""
         Public Property superInnerId As Long
         Public Property isOuter As Boolean
 
@@ -169,24 +153,10 @@ Namespace ESSa
         End Function
     End Class
 
-    ''' <summary>A list of departments, indexed from 1, superiors first.</summary>
+    ''' <summary>Lists of departments come superiors first.</summary>
     Partial Public Class Departments
-        Inherits ServerObject
-        Private mItems As New List(Of Department)
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mItems.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal i As Integer) As Department
-            Get
-                Return mItems(i - 1)
-            End Get
-        End Property
-
-        Private Function Fill(ByVal rows As IEnumerable(Of DataRow)) As Boolean
+        Friend Function Fill(ByVal rows As IEnumerable(Of DataRow)) As Boolean
             mItems.Clear()
             For Each r As DataRow In rows
                 Dim d As New Department
@@ -194,11 +164,6 @@ Namespace ESSa
                 mItems.Add(d)
             Next
             Return True
-        End Function
-
-        Public Function GetAll(Optional ByVal a As Integer = -1, Optional ByVal b As String = "") As Boolean
-            ClearErr()
-            Return Fill(AllDepts())
         End Function
 
         ''' <summary>Level 0: every department; 1: the outer ones (for an outer user).</summary>
