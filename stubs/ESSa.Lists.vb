@@ -7,8 +7,8 @@ Namespace ESSa
 
     ''' <summary>One department of the store.</summary>
     Partial Public Class Department
-        Public Id As Long
-        Public Name As String = ""
+        Public Property Id As Long
+        Public Property Name As String = ""
     End Class
 
     ''' <summary>Departments: GetAll fills the list, Item counts from 1.</summary>
@@ -28,14 +28,10 @@ Namespace ESSa
             End Get
         End Property
 
-        ''' <summary>Every department of the store, by name; the arguments narrow nothing here.</summary>
-        Public Function GetAll(ByVal a As Integer, ByVal b As String) As Boolean
+        ''' <summary>Every department of the store, superiors first; the arguments narrow nothing here.</summary>
+        Public Function GetAll(Optional ByVal a As Integer = -1, Optional ByVal b As String = "") As Boolean
             ClearErr()
-            mItems.Clear()
-            For Each r As DataRow In Store.Table("departments", "id", "name").Select("", "name")
-                mItems.Add(New Department With {.Id = Num(r, "id"), .Name = Txt(r, "name")})
-            Next
-            Return True
+            Return Fill(AllDepts())
         End Function
     End Class
 
