@@ -11,7 +11,7 @@ if [ "${BUILD:-1}" != 0 ]; then
   dotnet build "$web/ESWeb.vbproj" -nologo -v q
 fi
 rm -rf "$RUN" && mkdir -p "$RUN"
-mkdir -p "$web/chart"   # the pictures the site draws (charts, the verification code)
+mkdir -p "$web/chart" "$web/tmpStyles"   # the pictures the site draws (charts, the verification code); the form page's CSS files
 sed -e "s|@PORT@|$PORT|g" -e "s|@FCGI_PORT@|$FCGI_PORT|g" -e "s|@RUN@|$RUN|g" "$top/run/nginx.conf" > "$RUN/nginx.conf"
 export MONO_IOMAP=all
 fastcgi-mono-server4 /applications=/:"$web" /socket=tcp:127.0.0.1:$FCGI_PORT /printlog=False > "$RUN/fastcgi.log" 2>&1 &

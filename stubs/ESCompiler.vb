@@ -6,6 +6,10 @@ Namespace ESCompiler
 
     Partial Public Class Rule
         Inherits ServerObject
+        Public Id As String = ""
+        Public Name As String = ""
+        ''' <summary>The rule's input variables, a comma list of name[bt.</summary>
+        Public InputVars As String = ""
 
         ''' <summary>
         ''' Inserts insertRowNum rows (insertAt "r") or columns ("c") after row/column baseRc of
@@ -29,6 +33,35 @@ Namespace ESCompiler
             Next
             sTp = doc.OuterXml
             Return True
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The rules of a template (store table rules: id, rtId, name, kinds (comma list of the kinds
+    ''' of GetAll the rule is listed for), inputVars), counted from 1.
+    ''' </summary>
+    Public Class Rules
+        Inherits ServerObject
+        Private ReadOnly mItems As New List(Of Rule)
+
+        ''' <summary>The rules of template rtId of that kind; kind "" gives all of them.</summary>
+        Public Function GetAll(ByVal rtId As String, ByVal kind As String, ByVal wiId As String) As Boolean
+            ClearErr()
+            mItems.Clear()
+            For Each r As System.Data.DataRow In Find("rules", "rtId", rtId)
+                If kind = "" OrElse Split(Txt(r, "kinds"), ",").Contains(kind) Then
+                    mItems.Add(New Rule With {.Id = Txt(r, "id"), .Name = Txt(r, "name"), .InputVars = Txt(r, "inputVars")})
+                End If
+            Next
+            Return True
+        End Function
+
+        Public Function Count() As Integer
+            Return mItems.Count
+        End Function
+
+        Public Function Item(ByVal index As Integer) As Rule
+            Return mItems(index - 1)
         End Function
     End Class
 End Namespace

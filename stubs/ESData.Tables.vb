@@ -107,6 +107,16 @@ Namespace ESData
             Return New ADODB.Recordset(ESSvr.workItems.Paged(t, pageSize, page, recordNum))
         End Function
 
+        ''' <summary>The fields of template rtId whose values link to other cases (field column link = 1), a comma list.</summary>
+        Public Function getLinkFld(ByVal rtId As String) As String
+            ClearErr()
+            Dim ids As New List(Of String)
+            For Each t As DataRow In Find("tables", "rtId", rtId)
+                ids.AddRange(Find("fields", "tableId", Txt(t, "id")).Where(Function(f) Flag(f, "link")).Select(Function(f) Txt(f, "id")))
+            Next
+            Return String.Join(",", ids)
+        End Function
+
         ''' <summary>The table's rows of case rcId.</summary>
         Public Function getDataRC(ByVal rcId As String, ByVal a As Integer, ByVal tid As Integer, ByVal fld As String, ByVal dir As String, ByVal userId As Long) As ADODB.Recordset
             ClearErr()

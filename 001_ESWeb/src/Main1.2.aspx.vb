@@ -98,7 +98,7 @@ Partial Public Class Main1
                         For Each vItem As String In vItemValue
                             Dim sf As New inc.Field(moTpRoot, vItem)
                             If tmpAry.Length > 0 Then tmpAry &= ","
-                            tmpAry &= sf.item(f.tabId)
+                            tmpAry &= sf.coordinatesEx(f.tabId)
                         Next
                     End If
                     ' The entry always has two parts: the field id, then the joined list.
@@ -258,7 +258,7 @@ Partial Public Class Main1
         Dim hash As New Hashtable
 
         ' Every sheet node must have an n attribute, or this line throws.
-        hash.Add("sheetName", SNode.Attributes.Item("n").Value.Trim)
+        hash.Add("sheetName", SNode.Attributes("n").Value.Trim)
         hash.Add("sheetNo", no)
 
         sb.Append("<SCRIPT LANGUAGE=javascript>")

@@ -110,7 +110,7 @@ Partial Public Class Main1
             ' sDoRule collects the rule ids, separated by commas. It is left as built so far
             ' if a later call fails.
             For i = 1 To oRules.Count()
-                inc.publicCls.f_appItemToList(oRules.Item(i).Id, sDoRule, ",")
+                publicCls.f_appItemToList(oRules.Item(i).Id, sDoRule, ",")
             Next
         Else
             ''已经不是新案了，只有这个节点的处长审核的才显示出来
@@ -139,7 +139,7 @@ Partial Public Class Main1
                         Exit Sub
                     End If
                     For i = 1 To oRules.Count()
-                        inc.publicCls.f_appItemToList(oRules.Item(i).Id, sDoRule, ",")
+                        publicCls.f_appItemToList(oRules.Item(i).Id, sDoRule, ",")
                     Next
                 End If
             ElseIf Not thisBook.RcId = "" And thisBook.IsReadOnly Then
@@ -155,7 +155,7 @@ Partial Public Class Main1
                     Exit Sub
                 End If
                 For i = 1 To oRules.Count()
-                    inc.publicCls.f_appItemToList(oRules.Item(i).Id, sDoRule, ",")
+                    publicCls.f_appItemToList(oRules.Item(i).Id, sDoRule, ",")
                 Next
             End If
         End If

@@ -28,6 +28,55 @@ Partial Public Class Main1
     Protected WithEvents hidSelRules As HtmlInputHidden
     Protected WithEvents hidCssFile As HtmlInputHidden
 
+    ''' <summary>
+    ''' The page's entry: opens the book on the first request (restores it from the session on a
+    ''' postback), draws it, fills, locks and calculates it, applies the rules at load, and hands it
+    ''' to the client and to the session.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        mRm = CType(Application("RM"), Resources.ResourceManager)
+        thisConn = CType(IIf(Session("conn") Is Nothing, New inc.connInfo, Session("conn")), inc.connInfo)
+        moTpXml = New XmlDocument
+        moRcXml = New XmlDocument
+        moLockAreaXml = New XmlDocument
+        msPrintProp = ""
+        mArrV = New ArrayList
+        mArrHeader = New ArrayList
+        oClientCacheHash = New Hashtable
+        mhAutoPostbackCells = New Hashtable
+        mhFormulaCells = New Hashtable
+        maMenus = New Hashtable
+        If IsPostBack Then
+            ESBook_load()
+        Else
+            ESBook_init()
+            If Not ESBook_new() Then Exit Sub
+            ViewState("thisBook") = thisBook
+        End If
+        createWindow(Not IsPostBack)
+        createCssFile()
+        Dim sRules As String = ""
+        eValGrid(sRules)
+        case_setLockTD()
+        calFomulasOnPageLoad(thisBook.IsNewCase)
+        calFormatConditions_All()
+        getErrorFormula()
+        case_getAutoPostbackCells()
+        Dim sDoRule As String = ""
+        bindAppRulesGrid(sDoRule)
+        For Each sRule As String In sRules.Split(","c)
+            If sRule <> "" Then publicCls.f_appItemToList(sRule, sDoRule, ",")
+        Next
+        If Not IsPostBack And sDoRule <> "" Then AppRules(sDoRule)
+        dealMenu()
+        If thisBook.ForbidCopy Then forbidCopy()
+        forClient_createClientCache()
+        forClient_setClnActiveBookAtt()
+        forClient_makeCellMap()
+        RegisterStartupScript("menus", "<script language=javascript>addServerProperties(""menus"",""" & publicCls.toJson(maMenus, True) & """);</script>")
+        saveSession()
+    End Sub
+
     Public Sub appExpand()
         Dim lCount, lLastRNum, lIdx, lTmpIdx As Long
         Dim lTmp As Integer

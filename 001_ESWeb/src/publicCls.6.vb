@@ -290,6 +290,30 @@ Partial Public Class publicCls
         Return sb.ToString
     End Function
 
+    ''' <summary>
+    ''' An element as JSON text for a single-quoted script string: an object of its attributes,
+    ''' its text under "#text", and its child elements in an array under their name each.
+    ''' </summary>
+    Public Shared Function Xml2Json(ByVal node As XmlElement) As String
+        Return toJson(Xml2Json_hash(node), False).Replace("\", "\\").Replace("'", "\'")
+    End Function
+
+    Private Shared Function Xml2Json_hash(ByVal node As XmlElement) As Hashtable
+        Dim h As New Hashtable
+        For Each a As XmlAttribute In node.Attributes
+            h(a.Name) = a.Value
+        Next
+        For Each c As XmlNode In node.ChildNodes
+            If TypeOf c Is XmlElement Then
+                If Not h.ContainsKey(c.Name) Then h(c.Name) = New ArrayList
+                CType(h(c.Name), ArrayList).Add(Xml2Json_hash(CType(c, XmlElement)))
+            ElseIf c.NodeType = XmlNodeType.Text OrElse c.NodeType = XmlNodeType.CDATA Then
+                h("#text") = c.Value
+            End If
+        Next
+        Return h
+    End Function
+
     Private Shared Function toJSON_toString(ByVal s As String, ByVal needESC As Boolean) As String
         s = toJSON_execTranslate(s)
         If needESC Then

@@ -1,0 +1,196 @@
+// The form page's client (main.aspx, ESWeb.Main1): the functions and objects its server scripts
+// call. The server hands its data to addServerProperties (sheetInfo, cellMap<n>, treeSpec, formatSpec,
+// menus), to arrV (the values: arrV[sheet][row][col]), ops (the drop-down lists by sn),
+// ES.ActiveBook and dirtyBuffer. A cell (td x=row y=col in table Grid<sheet>) with s >= 0 can be
+// edited unless the book is read-only; sn names its drop-down list in ops.
+
+var arrV = [], ops = {};
+var ES = { props: {}, ActiveBook: { readonly: true } };
+
+function addServerProperties(name, value, isList) {
+    var v = value;
+    if (typeof value === "string") {
+        try { v = JSON.parse(value); } catch (e) { v = eval("(" + value + ")"); }
+    }
+    if (isList) {
+        (ES.props[name] = ES.props[name] || []).push(v);
+    } else {
+        ES.props[name] = v;
+    }
+}
+
+// The cells typed in since the last save, as the server's pages read them: {t, r, c, v}.
+var dirtyBuffer = {
+    bufferSize: 50,
+    items: [],
+    add: function (t, r, c, v) {
+        arrV[t][r][c] = v;
+        for (var i = 0; i < this.items.length; i++) {
+            var it = this.items[i];
+            if (it.t == t && it.r == r && it.c == c) { it.v = v; return; }
+        }
+        this.items.push({ t: t, r: r, c: c, v: v });
+    },
+    toJson: function () { return JSON.stringify(this.items); },
+    clear: function () { this.items = []; }
+};
+
+// The IE toolbar the server's scripts name: its items are the buttons of div toolbar1.
+var toolbar1 = { items: { get: function (id) { return document.getElementById(id); } } };
+
+function sheetPanels() {
+    return document.querySelectorAll("#PanelTotal > div[id^=Panel]");
+}
+
+// Shows sheet gridNo (its Panel and Grid number) and marks its tab.
+function clkSheet(gridNo, maxNo) {
+    commitEdit();
+    var panels = sheetPanels(), btn = 0;
+    for (var i = 0; i < panels.length; i++) {
+        var on = panels[i].id == "Panel" + gridNo;
+        panels[i].style.display = on ? "block" : "none";
+        if (on) btn = parseInt(panels[i].getAttribute("btn"), 10);
+    }
+    document.getElementById("txtCurSheet").value = gridNo;
+    document.getElementById("txtCurBtn").value = btn;
+    var tabs = document.querySelectorAll("#trSheets td[onclick]");
+    for (var j = 0; j < tabs.length; j++) {
+        var cur = tabs[j].getAttribute("onclick").indexOf("clkSheet(" + gridNo + ",") >= 0;
+        tabs[j].style.backgroundColor = cur ? "white" : "#D4D0C8";
+        tabs[j].style.fontWeight = cur ? "bold" : "normal";
+    }
+}
+
+// The buttons left of the tabs: the first, previous, next or last visible sheet.
+function clkSheetPos(where, maxNo) {
+    var tabs = document.querySelectorAll("#trSheets td[onclick]"), nos = [];
+    for (var i = 0; i < tabs.length; i++) nos.push(parseInt(/clkSheet\((\d+)/.exec(tabs[i].getAttribute("onclick"))[1], 10));
+    if (nos.length == 0) return;
+    var k = nos.indexOf(parseInt(document.getElementById("txtCurSheet").value, 10));
+    if (where == "begin") k = 0;
+    else if (where == "end") k = nos.length - 1;
+    else if (where == "left") k = Math.max(k - 1, 0);
+    else k = Math.min(k + 1, nos.length - 1);
+    clkSheet(nos[k], maxNo);
+}
+
+// The rules grid's header link: ticks every rule and keeps their ids in hidSelRules.
+function selectAll(gridId) {
+    var ids = [], boxes = document.querySelectorAll("#" + gridId + " input[type=checkbox]");
+    for (var i = 0; i < boxes.length; i++) {
+        boxes[i].checked = true;
+        var id = boxes[i].parentNode.querySelector("input[type=hidden]");
+        if (id) ids.push(id.value);
+    }
+    document.getElementById("hidSelRules").value = ids.join(",");
+}
+
+// A picture or link of a cell: opens it.
+function clickImage() {
+    var el = window.event && (window.event.target || window.event.srcElement);
+    if (el && el.tagName == "IMG") window.open(el.src, "_blank");
+}
+
+// The context menu of a picture (1) or link (0) in an editable cell: remembers what it is for.
+function createMenu(kind) {
+    var el = window.event && (window.event.target || window.event.srcElement);
+    ES.menu = { kind: kind, target: el };
+}
+
+var editing = null;
+
+function canEdit(td) {
+    var s = td.getAttribute("s");
+    return !ES.ActiveBook.readonly && s !== null && parseInt(s, 10) >= 0 && td.style.display != "none";
+}
+
+function beginEdit(td) {
+    if (editing && editing.td == td) return;
+    commitEdit();
+    if (!canEdit(td)) return;
+    var t = parseInt(td.closest("table").id.substring(4), 10);
+    var r = parseInt(td.getAttribute("x"), 10), c = parseInt(td.getAttribute("y"), 10);
+    var list = td.getAttribute("sn") && ops[td.getAttribute("sn")];
+    var box = document.createElement(list ? "select" : "input");
+    if (list) {
+        box.appendChild(document.createElement("option"));
+        for (var i = 0; i < list.length; i++) {
+            var o = document.createElement("option");
+            o.text = o.value = list[i];
+            box.appendChild(o);
+        }
+    }
+    box.value = arrV[t][r][c];
+    editing = { td: td, box: box, t: t, r: r, c: c, html: td.innerHTML };
+    td.innerHTML = "";
+    td.appendChild(box);
+    td.className += " editing";
+    box.focus();
+    box.addEventListener("keydown", function (e) {
+        if (e.key == "Enter") { commitEdit(); e.preventDefault(); }
+        else if (e.key == "Escape") { cancelEdit(); }
+        else if (e.key == "Tab") { e.preventDefault(); moveEdit(e.shiftKey ? "p" : "n"); }
+    });
+    if (list) box.addEventListener("change", commitEdit);
+}
+
+function endEdit(text) {
+    var ed = editing;
+    editing = null;
+    ed.td.textContent = text;
+    ed.td.className = ed.td.className.replace(/ ?editing/g, "");
+    return ed;
+}
+
+function commitEdit() {
+    if (!editing) return;
+    var v = editing.box.value;
+    if (v == arrV[editing.t][editing.r][editing.c]) {
+        var html = editing.html, ed = endEdit("");
+        ed.td.innerHTML = html;
+        return;
+    }
+    var e = endEdit(v == "" ? "\u00a0" : v);
+    dirtyBuffer.add(e.t, e.r, e.c, v);
+}
+
+function cancelEdit() {
+    if (!editing) return;
+    var html = editing.html, ed = endEdit("");
+    ed.td.innerHTML = html;
+}
+
+// Tab and Shift+Tab: the next or previous editable cell of the sheet, by the server's cellMap.
+function moveEdit(dir) {
+    var ed = editing, map = ES.props["cellMap" + ed.t];
+    commitEdit();
+    var cell = map && map[ed.r + ":" + ed.c];
+    if (!cell) return;
+    var xy = cell[dir].split(":");
+    var td = document.querySelector("#Grid" + ed.t + " td[x='" + xy[0] + "'][y='" + xy[1] + "']");
+    if (td) beginEdit(td);
+}
+
+document.addEventListener("DOMContentLoaded", function () {
+    var css = document.getElementById("hidCssFile1");
+    if (css && css.value) {
+        var link = document.createElement("link");
+        link.rel = "stylesheet";
+        link.href = "../tmpStyles/" + css.value;
+        document.head.appendChild(link);
+    }
+    var menus = ES.props.menus || {};
+    for (var id in menus) {
+        var b = document.getElementById(id);
+        if (!b) continue;
+        if (menus[id] == "hidden") b.style.display = "none";
+        else if (menus[id] == "disable") b.disabled = true;
+    }
+    var cur = document.getElementById("txtCurSheet");
+    if (cur && cur.value !== "") clkSheet(parseInt(cur.value, 10));
+    var total = document.getElementById("PanelTotal");
+    if (total) total.addEventListener("click", function (e) {
+        var td = e.target.closest("td");
+        if (td && td.closest("table").id.indexOf("Grid") == 0) beginEdit(td);
+    });
+});

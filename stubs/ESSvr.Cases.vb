@@ -1,0 +1,98 @@
+' Stand-in for the application server's ESSvr library, the part the form page asks before it opens
+' a book: whether a work item or case is open and by whom, a case's and a template's settings, a
+' user's right on a template, and the template's print settings; written from the project's own
+' calls and working over the store (Store.vb: workitems, cases (filler, piId, openBy), templates
+' (users, multiUpd, fillMode), sheetprops (rtId, xml)).
+Imports System.Data
+
+Namespace ESSvr
+
+    Partial Public Class workItem
+
+        ''' <summary>State 2 when the item is handled (holder: its user), 1 when it is open (holder: who has it), else 0.</summary>
+        Public Function getOpenState(ByRef state As Integer, ByRef holder As String, ByVal wiId As String) As Boolean
+            ClearErr()
+            Dim r As DataRow = FindOne("workitems", "id", wiId)
+            If r Is Nothing Then Return Fail(vbObjectError + 41, "No work item " & wiId)
+            state = 0
+            holder = ""
+            If Txt(r, "state") = "2" Then
+                state = 2
+                holder = Txt(FindOne("users", "id", Txt(r, "userId")), "name")
+            ElseIf Txt(r, "openBy") <> "" Then
+                state = 1
+                holder = Txt(FindOne("users", "id", Txt(r, "openBy")), "name")
+            End If
+            Return True
+        End Function
+    End Class
+
+    Partial Public Class RepCase
+        ''' <summary>The name of the user who filled the case last.</summary>
+        Public lstFiller As String = ""
+        Public rtId As String = ""
+        ''' <summary>The process instance the case came from, "" for none.</summary>
+        Public piId As String = ""
+
+        Public Function GetOne(ByVal key As Integer, ByVal rcId As String) As Boolean
+            ClearErr()
+            Dim r As DataRow = FindOne("cases", "id", rcId)
+            If r Is Nothing Then Return Fail(vbObjectError + 20, "No case " & rcId)
+            rtId = Txt(r, "rtId")
+            lstFiller = Txt(FindOne("users", "id", Txt(r, "filler")), "name")
+            piId = Txt(r, "piId")
+            Return True
+        End Function
+    End Class
+
+    Partial Public Class Template
+        ''' <summary>1: any user with the right may change a saved case; 0: only its last filler.</summary>
+        Public multiUpd As Integer
+        ''' <summary>1: a case open for another user may not be opened for editing.</summary>
+        Public fillMode As Integer
+
+        Public Function GetOne(ByVal key As Integer, ByVal rtId As String) As Boolean
+            ClearErr()
+            Dim r As DataRow = FindOne("templates", "id", rtId)
+            If r Is Nothing Then Return Fail(vbObjectError + 46, "No template " & rtId)
+            Id = Num(r, "id")
+            Name = Txt(r, "name")
+            multiUpd = CInt(Num(r, "multiUpd"))
+            fillMode = CInt(Num(r, "fillMode"))
+            Return True
+        End Function
+    End Class
+
+    Partial Public Class ACMgr
+
+        ''' <summary>u: 1 when the user may use the template (its users empty or naming him), else 0.</summary>
+        Public Function GetUserAclAdv(ByVal rtId As String, ByVal userId As Long, ByRef utState As Integer, ByRef u As Integer, ByRef aclFlag As Integer) As Boolean
+            ClearErr()
+            Dim r As DataRow = FindOne("templates", "id", rtId)
+            If r Is Nothing Then Return Fail(vbObjectError + 46, "No template " & rtId)
+            u = CInt(IIf(Txt(r, "users") = "" OrElse Split(Txt(r, "users"), ",").Contains(CStr(userId)), 1, 0))
+            Return True
+        End Function
+    End Class
+
+    ''' <summary>The print settings of a template's sheets.</summary>
+    Public Class RTSheetProps
+        Inherits ServerObject
+        Private mRtId As String
+        ''' <summary>Nothing when the template has none.</summary>
+        Public Prop As RTSheetProp
+
+        Public Sub Init(ByVal rtId As String, ByVal x As String)
+            mRtId = rtId
+        End Sub
+
+        Public Sub Load()
+            Dim r As DataRow = FindOne("sheetprops", "rtId", mRtId)
+            Prop = CType(IIf(r Is Nothing, Nothing, New RTSheetProp With {.xml = Txt(r, "xml")}), RTSheetProp)
+        End Sub
+    End Class
+
+    Public Class RTSheetProp
+        Public xml As String
+    End Class
+End Namespace
