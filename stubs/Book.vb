@@ -9,7 +9,7 @@
 '   content of the template's row in the table workbooks (rtId, ver, content, locked: the lock area;
 '   any other column is an attribute of rt); process/tasks and the routes from one task to the next.
 ' - the record <rc i tki wis1 newwi>: d/t/r/f of the case's saved rows (table tabledata, a column
-'   F<field id> a field; empty values left out), and ops (the drop-down lists: table lists, sn and v).
+'   F<field id> a field; empty values left out), and ops (the drop-down lists: table droplists, sn and v).
 Imports System.Data
 Imports System.Xml
 
@@ -218,7 +218,7 @@ Namespace Book
             For Each sn As String In lists
                 Dim ops As XmlElement = root.AppendChild(doc.CreateElement("ops"))
                 ops.SetAttribute("sn", sn)
-                For Each o As DataRow In Find("lists", "sn", sn)
+                For Each o As DataRow In Find("droplists", "sn", sn)
                     ops.AppendChild(doc.CreateElement("op")).InnerText = Txt(o, "v")
                 Next
             Next

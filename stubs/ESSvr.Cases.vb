@@ -1,8 +1,7 @@
 ' Stand-in for the application server's ESSvr library, the part the form page asks before it opens
-' a book: whether a work item or case is open and by whom, a case's and a template's settings, a
-' user's right on a template, and the template's print settings; written from the project's own
-' calls and working over the store (Store.vb: workitems, cases (filler, piId, openBy), templates
-' (users, multiUpd, fillMode), sheetprops (rtId, xml)).
+' a book: whether a work item or case is open and by whom, a case's settings, and the template's
+' print settings; written from the project's own calls and working over the store (Store.vb:
+' workitems, cases (filler, piId, openBy), sheetprops (rtId, xml)).
 Imports System.Data
 
 Namespace ESSvr
@@ -41,36 +40,6 @@ Namespace ESSvr
             rtId = Txt(r, "rtId")
             lstFiller = Txt(FindOne("users", "id", Txt(r, "filler")), "name")
             piId = Txt(r, "piId")
-            Return True
-        End Function
-    End Class
-
-    Partial Public Class Template
-        ''' <summary>1: any user with the right may change a saved case; 0: only its last filler.</summary>
-        Public multiUpd As Integer
-        ''' <summary>1: a case open for another user may not be opened for editing.</summary>
-        Public fillMode As Integer
-
-        Public Function GetOne(ByVal key As Integer, ByVal rtId As String) As Boolean
-            ClearErr()
-            Dim r As DataRow = FindOne("templates", "id", rtId)
-            If r Is Nothing Then Return Fail(vbObjectError + 46, "No template " & rtId)
-            Id = Num(r, "id")
-            Name = Txt(r, "name")
-            multiUpd = CInt(Num(r, "multiUpd"))
-            fillMode = CInt(Num(r, "fillMode"))
-            Return True
-        End Function
-    End Class
-
-    Partial Public Class ACMgr
-
-        ''' <summary>u: 1 when the user may use the template (its users empty or naming him), else 0.</summary>
-        Public Function GetUserAclAdv(ByVal rtId As String, ByVal userId As Long, ByRef utState As Integer, ByRef u As Integer, ByRef aclFlag As Integer) As Boolean
-            ClearErr()
-            Dim r As DataRow = FindOne("templates", "id", rtId)
-            If r Is Nothing Then Return Fail(vbObjectError + 46, "No template " & rtId)
-            u = CInt(IIf(Txt(r, "users") = "" OrElse Split(Txt(r, "users"), ",").Contains(CStr(userId)), 1, 0))
             Return True
         End Function
     End Class

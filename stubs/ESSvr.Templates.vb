@@ -66,6 +66,8 @@ Namespace ESSvr
         Public fullDirectory As String = ""
         ''' <summary>1: any user with the right may change a case; 0: only its last filler.</summary>
         Public multiUpd As Integer
+        ''' <summary>1: a case open for another user may not be opened for editing.</summary>
+        Public fillMode As Integer
 
         ''' <summary>Loads the template whose id (key 1) is value.</summary>
         Public Function GetOne(ByVal key As Integer, ByVal value As Object) As Boolean
@@ -77,6 +79,7 @@ Namespace ESSvr
             directory = Txt(r, "directory")
             fullDirectory = Txt(r, "fullDirectory")
             multiUpd = CInt(Num(r, "multiUpd"))
+            fillMode = CInt(Num(r, "fillMode"))
             Return True
         End Function
     End Class
