@@ -3,13 +3,15 @@
 ' template (tpSpec) and the record (rcSpec) as XML, both built here from the store (Store.vb):
 ' - the template <rt i fn="<rtId>.<ver>" ...>: ts/t/f from the template's tables and fields (every
 '   column of a table row but id, rtId, seq, name and alias is an attribute of its t, every column
-'   of a field row but id, tableId and name one of its f; f takes sh from its table, r2 and c2 by
-'   the table's layout s (0 one cell, 1 rows r1..r2, 2 columns c1..c2), and bt, s, hm, nn 0 when not given); WebContent (sheets bk,
-'   cells cs, formulas fs, formats sts, css, conditional formats fcsall), the text of the column
-'   content of the template's row in the table workbooks (rtId, ver, content, locked: the lock area;
-'   any other column is an attribute of rt); process/tasks and the routes from one task to the next.
+'   of a field row but id, tableId, name and baseType (its bt) one of its f; f takes sh from its
+'   table, r2 and c2 by the table's layout s (0 one cell, 1 rows r1..r2, 2 columns c1..c2), and s,
+'   hm, nn 0 when not given); WebContent (sheets bk, cells cs, formulas fs, formats sts, css,
+'   conditional formats fcsall), the text of the column content of the template's row in the table
+'   workbooks (rtId, ver, content, locked: the lock area, caption: the save button's; any other
+'   column is an attribute of rt); process/tasks and the routes from one task to the next.
 ' - the record <rc i tki wis1 newwi>: d/t/r/f of the case's saved rows (table tabledata, a column
-'   F<field id> a field; empty values left out), and ops (the drop-down lists: table droplists, sn and v).
+'   F<field id> a field; empty values left out), and ops (the drop-down lists: table droplists, sn
+'   and v).
 Imports System.Data
 Imports System.Xml
 
@@ -125,6 +127,11 @@ Namespace Book
             Return dflt
         End Function
 
+        ''' <summary>A field's base type (bt): its column baseType, 1 number, 3 date, 0 (the default) text.</summary>
+        Private Function BaseType(ByVal field As DataRow) As String
+            Return CStr(IIf(Txt(field, "baseType") = "", "0", Txt(field, "baseType")))
+        End Function
+
         Friend Function Template(ByVal rtId As String) As String
             Dim doc As New XmlDocument
             Dim book As DataRow = FindOne("workbooks", "rtId", rtId)
@@ -145,12 +152,12 @@ Namespace Book
                     Dim f As XmlElement = t.AppendChild(doc.CreateElement("f"))
                     f.SetAttribute("i", Txt(fr, "id"))
                     f.SetAttribute("sh", t.GetAttribute("sh"))
-                    SetAttributes(f, fr, "id", "tableId", "name")
+                    SetAttributes(f, fr, "id", "tableId", "name", "baseType")
                     If s = "1" Then Attr(f, "r1", t.GetAttribute("r1"))
                     If s = "2" Then Attr(f, "c1", t.GetAttribute("c1"))
                     Attr(f, "r2", CStr(IIf(s = "1", t.GetAttribute("r2"), f.GetAttribute("r1"))))
                     Attr(f, "c2", CStr(IIf(s = "2", t.GetAttribute("c2"), f.GetAttribute("c1"))))
-                    Attr(f, "bt", "0")
+                    f.SetAttribute("bt", BaseType(fr))
                     Attr(f, "s", "0")
                     Attr(f, "hm", "0")
                     Attr(f, "nn", "0")
@@ -211,7 +218,7 @@ Namespace Book
                         Dim f As XmlElement = r.AppendChild(doc.CreateElement("f"))
                         f.SetAttribute("i", Txt(fr, "id"))
                         f.SetAttribute("v", v)
-                        f.SetAttribute("bt", CStr(IIf(Txt(fr, "bt") = "", "0", Txt(fr, "bt"))))
+                        f.SetAttribute("bt", BaseType(fr))
                     Next
                 Next
             Next
