@@ -69,10 +69,10 @@ Namespace ESSvr
         ''' <summary>1: a case open for another user may not be opened for editing.</summary>
         Public fillMode As Integer
 
-        ''' <summary>Loads the template whose id (key 1) is value.</summary>
+        ''' <summary>Loads the template found by key: 1 id, 5 name.</summary>
         Public Function GetOne(ByVal key As Integer, ByVal value As Object) As Boolean
             ClearErr()
-            Dim r As DataRow = FindOne("templates", "id", value)
+            Dim r As DataRow = FindOne("templates", CStr(IIf(key = 5, "name", "id")), value)
             If r Is Nothing Then Return Fail(-46, "No template " & CStr(value))
             Id = Num(r, "id")
             Name = Txt(r, "name")
