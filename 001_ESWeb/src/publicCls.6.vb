@@ -290,6 +290,30 @@ Partial Public Class publicCls
         Return sb.ToString
     End Function
 
+    ''' <summary>
+    ''' An element as JSON text for a single-quoted script string: an object of its attributes,
+    ''' its text under "#text", and its child elements in an array under their name each.
+    ''' </summary>
+    Public Shared Function Xml2Json(ByVal node As XmlElement) As String
+        Return toJson(Xml2Json_hash(node), False).Replace("\", "\\").Replace("'", "\'")
+    End Function
+
+    Private Shared Function Xml2Json_hash(ByVal node As XmlElement) As Hashtable
+        Dim h As New Hashtable
+        For Each a As XmlAttribute In node.Attributes
+            h(a.Name) = a.Value
+        Next
+        For Each c As XmlNode In node.ChildNodes
+            If TypeOf c Is XmlElement Then
+                If Not h.ContainsKey(c.Name) Then h(c.Name) = New ArrayList
+                CType(h(c.Name), ArrayList).Add(Xml2Json_hash(CType(c, XmlElement)))
+            ElseIf c.NodeType = XmlNodeType.Text OrElse c.NodeType = XmlNodeType.CDATA Then
+                h("#text") = c.Value
+            End If
+        Next
+        Return h
+    End Function
+
     Private Shared Function toJSON_toString(ByVal s As String, ByVal needESC As Boolean) As String
         s = toJSON_execTranslate(s)
         If needESC Then
@@ -310,31 +334,6 @@ Partial Public Class publicCls
         s = s.Replace(vbTab, "\t")
         s = s.Replace("""", "\""")
         Return s
-    End Function
-
-    ''' <summary>
-    ''' An element as JSON text: its attributes as string members, its child elements as arrays
-    ''' under their tag names and its own text as "#text". A single quote is written \u0027, so the
-    ''' text also fits in a quoted script string.
-    ''' </summary>
-    Public Shared Function Xml2Json(ByVal elem As XmlElement) As String
-        Dim parts As New ArrayList
-        For Each a As XmlAttribute In elem.Attributes
-            parts.Add(toJSON_toString(a.Name, False) & ":" & toJSON_toString(a.Value, False))
-        Next
-        Dim names As New ArrayList
-        For Each c As XmlNode In elem.ChildNodes
-            If c.NodeType = XmlNodeType.Element AndAlso Not names.Contains(c.Name) Then names.Add(c.Name)
-        Next
-        For Each n As String In names
-            Dim items As New ArrayList
-            For Each c As XmlElement In elem.SelectNodes(n)
-                items.Add(Xml2Json(c))
-            Next
-            parts.Add(toJSON_toString(n, False) & ":[" & String.Join(",", CType(items.ToArray(GetType(String)), String())) & "]")
-        Next
-        If names.Count = 0 AndAlso elem.InnerText.Trim <> "" Then parts.Add("""#text"":" & toJSON_toString(elem.InnerText, False))
-        Return ("{" & String.Join(",", CType(parts.ToArray(GetType(String)), String())) & "}").Replace("'", "\u0027")
     End Function
 
     Public Shared Function JSONto(ByVal source As String) As Object

@@ -11,7 +11,8 @@ function loadTree() {
   x.open("GET", "ProcStateTree1.aspx?wiId=" + encodeURIComponent(wi));
   x.onload = function () {
     if (x.responseText.trim() == "") return;
-    var p = JSON.parse(x.responseText), tasks = [], all = [];
+    // publicCls.Xml2Json writes its JSON for a single-quoted script string.
+    var p = JSON.parse(new Function("return '" + x.responseText.trim() + "';")()), tasks = [], all = [];
     (p.wi || []).forEach(function (w) {
       var t = tasks.filter(function (k) { return k.no == w.no; })[0];
       if (!t) { t = { no: w.no, name: w.name, ids: [] }; tasks.push(t); }
