@@ -70,4 +70,18 @@ Public Class FormPageTests
     Public Sub UnknownTemplateShowsTheErrorPage()
         Assert.Contains("showError.aspx?errMessage=No+template+99&errNumber=46", LogIn("alice").Get("Appfunc/main.aspx?repref=99"))
     End Sub
+
+    <Fact>
+    Public Sub ClientScriptHoldsWhatThePageCalls()
+        Dim b As Browser = LogIn("alice")
+        Dim page As String = b.Get("Appfunc/main.aspx?repref=5&isReadOnly=0")
+        Dim script As String = b.Get("Appfunc/main.js")
+        Dim called As New HashSet(Of String)(Regex.Matches(page, "(?:jscript:|<script[^>]*>\s*)(\w+)\(", RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+        Assert.Superset(New HashSet(Of String) From {"clkSheet", "clkSheetPos", "addServerProperties"}, called)
+        For Each f As String In called
+            Assert.Contains("function " & f & "(", script)
+        Next
+        Assert.Matches("var ES = \{[^;]*ActiveBook", script)
+        Assert.Contains("var dirtyBuffer = {", script)
+    End Sub
 End Class
