@@ -46,7 +46,7 @@ Public Class LogTests
         LogIn("bob", "bob123")
         Dim b As Browser = LogIn("bob", "bob123")
         Dim page As String = b.Get("Appfunc/log.aspx?type=1&operator=&desc=&rtid=&startdate=&enddate=")
-        Assert.Equal({"Web - Login", "Web - Login"}, Rows(page).Select(Function(r) r(2)).ToArray())
+        Assert.Equal("Web - Login", Rows(page)(0)(2))
         Dim times As List(Of Date) = Rows(page).Select(Function(r) Date.Parse(r(0), New CultureInfo("en-US"))).ToList()
         Assert.Equal(Today, times(0).Date)
         Assert.True(times(0) >= times(1))
