@@ -79,6 +79,12 @@ Namespace ESSa
                 Return If(p.Count = 0, 0, Num(p(0), "id"))
             End Get
         End Property
+
+        Public ReadOnly Property orgName As String
+            Get
+                Return Txt(DeptRow(orgId), "name")
+            End Get
+        End Property
     End Class
 
     Partial Public Class Users

@@ -1260,7 +1260,7 @@ Public Class ReportToFill
         End If
 
         'calculate formulas for affected cells
-        hCells = moReportFormula(fldLst)
+        hCells = moReportFormula.FormulasAfterAppRules(fldLst)
         If hCells.Count > 0 Then
             Call CalculateFormulas(hCells, tpRoot, rcRoot.GetAttribute("i"), moFsRoot, arrV, arrResult)
             MakeRcXml(moReportDataArray.ArrV, moRcRoot, moTpRoot)
