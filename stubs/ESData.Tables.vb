@@ -37,12 +37,15 @@ Namespace ESData
             Return Find("tabledata", "tableId", Id).Where(Function(r) rcId = "" OrElse Txt(r, "rcId") = rcId).ToArray()
         End Function
 
-        ''' <summary>A table with a column per field (named as the field) of the given rows; extra columns follow.</summary>
-        Private Function FieldTable(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray extra() As String) As DataTable
+        ''' <summary>
+        ''' A table with a column per field (named as the field, a number for base type 1) of the
+        ''' given rows; extra columns follow.
+        ''' </summary>
+        Friend Function FieldTable(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray extra() As String) As DataTable
             Dim t As New DataTable
             Dim flds() As DataRow = Find("fields", "tableId", Id)
             For Each f As DataRow In flds
-                t.Columns.Add(Txt(f, "name"))
+                t.Columns.Add(Txt(f, "name"), CType(IIf(Num(f, "baseType") = ESDataType.esTypeInteger, GetType(Double), GetType(String)), Type))
             Next
             For Each c As String In extra
                 t.Columns.Add(c)
@@ -50,7 +53,8 @@ Namespace ESData
             For Each r As DataRow In rows
                 Dim row As DataRow = t.NewRow()
                 For i As Integer = 0 To flds.Length - 1
-                    row(i) = Txt(r, "F" & Txt(flds(i), "id"))
+                    Dim v As String = Txt(r, "F" & Txt(flds(i), "id"))
+                    row(i) = IIf(v = "" OrElse Not IsNumeric(v) And t.Columns(i).DataType Is GetType(Double), DBNull.Value, v)
                 Next
                 t.Rows.Add(row)
             Next
@@ -58,32 +62,39 @@ Namespace ESData
         End Function
 
         ''' <summary>
-        ''' One page of the table's rows that pass filter (conditions on the columns F&lt;field id&gt;):
-        ''' with kind 1 or 2, only of cases with a work item of task tid of the user to do (1) or
-        ''' handled (2), and then the work item's columns follow, which hiddenCols names
-        ''' ("n|1|2|…": n is the count of the columns before them) for the page to hide. A failure
-        ''' gives a closed recordset.
+        ''' One page of the table's rows that pass filter (a &lt;conds&gt; XML, see Filtered). With
+        ''' kind 0, the columns of the case follow (its id, filler's id, lock, and when any of the
+        ''' cases has work items, its last work item and who handled it, 0 while it is not); with kind 1 or 2, only of cases with a work
+        ''' item of task tid of the user to do (1) or handled (2), and then the work item's columns
+        ''' follow. hiddenCols names those columns ("n|1|2|…": n is the count of the columns before
+        ''' them) for the page to hide. A failure gives a closed recordset.
         ''' </summary>
         Public Function getData_1(ByVal tableId As Integer, ByVal filter As String, ByVal a As String, ByVal userId As Long, ByVal b As Integer,
                                   ByVal fld As String, ByVal dir As Integer, ByVal pageSize As Integer, ByVal page As Integer, ByRef recordNum As Long,
                                   ByVal kind As Integer, ByVal tid As Integer, ByVal c As Object, ByVal d As Object, ByRef hiddenCols As String,
                                   ByVal fromDate As Date, ByVal toDate As Date, ByVal e As String, ByVal f As Boolean, ByVal g As Integer) As ADODB.Recordset
             ClearErr()
-            Dim rows() As DataRow = Data("")
-            If filter IsNot Nothing AndAlso filter.Trim() <> "" Then
-                Try
-                    Dim v As New DataView(Store.Table("tabledata"), filter, "", DataViewRowState.CurrentRows)
-                    Dim passed As New HashSet(Of DataRow)(v.Cast(Of DataRowView)().Select(Function(x) x.Row))
-                    rows = rows.Where(Function(r) passed.Contains(r)).ToArray()
-                Catch ex As Exception
-                    Fail(-47, "The condition is wrong: " & ex.Message)
-                    Return New ADODB.Recordset
-                End Try
-            End If
+            Dim rows() As DataRow = Filtered(filter)
+            If rows Is Nothing Then Return New ADODB.Recordset
             Dim t As DataTable
             If kind = 0 Then
-                t = FieldTable(rows)
-                hiddenCols = ""
+                t = FieldTable(rows, "_rcId", "_lstFiller", "_lockstate", "_wiId", "_comby")
+                hiddenCols = (t.Columns.Count - 5) & "|1|2|3|4|5"
+                For i As Integer = 0 To rows.Length - 1
+                    Dim rcId As String = Txt(rows(i), "rcId")
+                    Dim cs As DataRow = FindOne("cases", "id", rcId)
+                    Dim wi As DataRow = Find("workitems", "rcId", rcId).OrderBy(Function(w) Num(w, "id")).LastOrDefault()
+                    t.Rows(i)("_rcId") = rcId
+                    t.Rows(i)("_lstFiller") = Txt(cs, "filler")
+                    t.Rows(i)("_lockstate") = Num(cs, "lockstate")
+                    t.Rows(i)("_wiId") = Txt(wi, "id")
+                    t.Rows(i)("_comby") = IIf(Txt(wi, "state") = "2", Num(wi, "userId"), 0)
+                Next
+                If Not rows.Any(Function(r) Find("workitems", "rcId", Txt(r, "rcId")).Length > 0) Then
+                    t.Columns.Remove("_wiId")
+                    t.Columns.Remove("_comby")
+                    hiddenCols = (t.Columns.Count - 3) & "|1|2|3"
+                End If
             Else
                 t = FieldTable(New DataRow() {}, "_wiId", "_rcId", "rtUid", "_state1", "_wino")
                 hiddenCols = (t.Columns.Count - 5) & "|1|2|3|4|5"

@@ -30,11 +30,15 @@ Namespace ESData
     Partial Public Class ESTable
         Inherits ServerObject
 
-        ''' <summary>Adds the condition "field fldId = value" to a filter (SQL text).</summary>
+        ''' <summary>Adds the condition "field fldId = value" to a filter (a &lt;conds&gt; XML, or "").</summary>
         Public Function getGrpFilter(ByVal fldId As Integer, ByVal value As String, ByVal filter As String) As String
-            Dim cond As String = "F" & fldId & "='" & Replace(value, "'", "''") & "'"
-            If filter Is Nothing OrElse filter.Trim() = "" Then Return cond
-            Return "(" & filter & ") and " & cond
+            Dim x As New Xml.XmlDocument
+            x.LoadXml(CStr(IIf(filter Is Nothing OrElse filter.Trim() = "", "<conds/>", filter)))
+            Dim c As Xml.XmlElement = CType(x.DocumentElement.AppendChild(x.CreateElement("cond")), Xml.XmlElement)
+            c.SetAttribute("id", CStr(fldId))
+            c.SetAttribute("op", "=")
+            c.SetAttribute("v1", value)
+            Return x.OuterXml
         End Function
     End Class
 

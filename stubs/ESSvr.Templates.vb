@@ -44,6 +44,13 @@ Namespace ESSvr
             End If
             Return True
         End Function
+
+        ''' <summary>Whether userId may export the cases of template rtId: the administrator, or by the acl row's export.</summary>
+        Public Function canExportRep(ByVal userId As Long, ByVal rtId As String) As Boolean
+            ClearErr()
+            If Flag(FindOne("users", "id", userId), "isAdministrator") Then Return True
+            Return Flag(Find("acl", "rtId", rtId).FirstOrDefault(Function(r) Num(r, "userId") = userId), "export")
+        End Function
     End Class
 
     Public Class ACMgrClass

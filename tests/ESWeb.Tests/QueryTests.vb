@@ -4,7 +4,8 @@ Imports Xunit
 ''' <summary>
 ''' The template frame, the data query, the report list and the views, over the saved cases of
 ''' Purchase request (template 5) in stubs/data/workflow.xml and stubs/data/query.xml. Each test
-''' that changes a case uses its own: bob deletes Paper clips, admin locks Whiteboard.
+''' that changes a case uses its own: bob deletes Paper clips and alice Monitors, admin locks
+''' Whiteboard and Office chairs, carl takes back his step of Toner.
 ''' </summary>
 <Collection("site")>
 Public Class QueryTests
@@ -36,6 +37,20 @@ Public Class QueryTests
         Return Regex.Match(Row(page, rowText), "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)""[^>]*>" & linkText & "<").Groups(1).Value
     End Function
 
+    ''' <summary>The data query of the user's template after the conditions page got these fields.</summary>
+    Private Shared Function Query(ByVal b As Browser, ByVal ParamArray fields() As String) As String
+        Dim page As String = b.Get("Appfunc/dataQuery.aspx")
+        page = b.PostBack(page, "Appfunc/dataQuery.aspx", "__EVENTTARGET", "btnGotoCond")
+        Assert.EndsWith("/Appfunc/dataCond.aspx?aepUrl=../Appfunc/dataQuery.aspx", b.LastUrl)
+        page = b.PostBack(page, b.LastUrl, fields.Concat(New String() {"btnQry", "Query"}).ToArray())
+        Assert.EndsWith("/Appfunc/dataQuery.aspx?ifHasCond=1", b.LastUrl)
+        Return page
+    End Function
+
+    Private Shared Function Count(ByVal page As String) As String
+        Return Regex.Match(page, "<span id=""lblRecordNum"">([^<]*)<").Groups(1).Value
+    End Function
+
     <Fact>
     Public Sub TemplateFrameShowsTheNameTheRightsAndTheFirstTab()
         Dim b As Browser = LogIn("admin", "admin123")
@@ -54,7 +69,7 @@ Public Class QueryTests
     Public Sub ReportListShowsTheCasesOfOneFillerInATimeRangeWithLinksToTheFormPage()
         Dim b As Browser = InFrame("alice", "alice123")
         Dim page As String = b.Get("Appfunc/rptQuery.aspx")
-        Assert.Contains("<a href=""main.aspx?repref=5&amp;rcId=9&amp;flag=B&amp;aepUrl=rcFrame.aspx&amp;isReadOnly=0"" target=""_parent"">Edit</a>", page)
+        Assert.Contains("<a href=""main.aspx?repref=5&amp;rcId=10&amp;flag=B&amp;aepUrl=rcFrame.aspx&amp;isReadOnly=0"" target=""_parent"">Edit</a>", page)
         Assert.DoesNotContain(">Edit<", Row(page, "Laptop for Bob"))
         page = b.Get("Appfunc/rptCond.aspx")
         page = b.PostBack(page, "Appfunc/rptCond.aspx", "cbofiller", "3", "cbofillDept", "All", "txtrepName", "", "txtkeywords", "",
@@ -83,5 +98,66 @@ Public Class QueryTests
         page = InFrame("bob", "bob123").Get("Appfunc/rptQuery.aspx")
         Assert.Contains("<td>Locked</td>", Row(page, "Whiteboard"))
         Assert.DoesNotContain(">Delete<", Row(page, "Whiteboard"))
+    End Sub
+
+    <Fact>
+    Public Sub DataQueryKeepsTheRowsWhoseNumberIsAboveTenSortedByIt()
+        Dim b As Browser = InFrame("alice", "alice123")
+        Dim page As String = Query(b, "chkAlias_2", "on", "cboop_2", ">", "txtv1_2", "10")
+        Assert.Equal("7", Count(page))
+        page = b.PostBack(page, "Appfunc/dataQuery.aspx", "__EVENTTARGET", "dbGrid1$ctl00$ctl01")
+        Assert.Matches("(?s)<td>Coffee beans</td><td>25</td>.*<td>Toner</td><td>40</td>", page)
+        Assert.Contains("checked=""checked""", b.Get("Appfunc/dataCond.aspx?aepUrl=../Appfunc/dataQuery.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub DataQueryTakesADateRangeATextPatternAndMayMatchNothing()
+        Dim b As Browser = InFrame("alice", "alice123")
+        Dim page As String = Query(b, "chkAlias_3", "on", "cboop_3", "between", "txtv1_3", "2024-06-25", "txtv2_3", "2024-07-31", "txtv1_3_a", "1", "txtv2_3_a", "1")
+        Assert.Equal("2", Count(page))
+        Assert.Matches("(?s)<td>Whiteboard</td>.*<td>Coffee beans</td>", page)
+        page = Query(b, "chkAlias_1", "on", "cboop_1", "like", "txtv1_1", "%CHAIR%")
+        Assert.Equal("1", Count(page))
+        Assert.Contains("<td>Office chairs</td>", page)
+        page = Query(b, "chkAlias_2", "on", "cboop_2", ">", "txtv1_2", "100000")
+        Assert.Equal("0", Count(page))
+        Assert.DoesNotContain("alert(", page)
+    End Sub
+
+    <Fact>
+    Public Sub DataQueryOpensChangesAndDeletesTheUsersCases()
+        Dim b As Browser = InFrame("alice", "alice123")
+        Dim page As String = Query(b, "chkAlias_1", "on", "cboop_1", "=", "txtv1_1", "Monitors")
+        Assert.Contains("<a href=""main.aspx?repref=5&amp;rcId=9&amp;flag=B&amp;aepUrl=rcFrame.aspx&amp;isReadOnly=1"" target=""_parent""", page)
+        Assert.Contains("<a href=""main.aspx?repref=5&amp;rcId=9&amp;flag=B&amp;aepUrl=rcFrame.aspx&amp;isReadOnly=0"" target=""_parent""", page)
+        Assert.Contains("Monitor 27 inch", page)
+        page = b.PostBack(page, "Appfunc/dataQuery.aspx", "__EVENTTARGET", RowLink(page, "Monitors", "Delete"))
+        Assert.Equal("0", Count(page))
+    End Sub
+
+    <Fact>
+    Public Sub DataQueryLocksACaseAndRedoesTheUsersLastStep()
+        Dim a As Browser = InFrame("admin", "admin123")
+        Dim page As String = Query(a, "chkAlias_1", "on", "cboop_1", "=", "txtv1_1", "Office chairs")
+        page = a.PostBack(page, "Appfunc/dataQuery.aspx", "__EVENTTARGET", RowLink(page, "Office chairs", "Lock"))
+        Assert.Contains(">Unlock<", Row(page, "Office chairs"))
+        Dim c As Browser = InFrame("carl", "carl123")
+        page = Query(c, "chkAlias_1", "on", "cboop_1", "=", "txtv1_1", "Toner")
+        page = c.PostBack(page, "Appfunc/dataQuery.aspx", "__EVENTTARGET", RowLink(page, "Toner", "Redo"))
+        Assert.Contains("window.parent.location.href=""main.aspx?repref=5&rcId=13&wiId=20&aepUrl=../Appfunc/rcFrame.aspx&tid=0&flag=B""", page)
+        Assert.Contains("Toner", c.Get("main/todolist.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub ViewShowsItsRowsThroughACondition()
+        Dim b As Browser = LogIn("bob", "bob123")
+        Dim page As String = b.Get("Appfunc/view.aspx?repref=1&name=Purchase%20requests")
+        Assert.Contains("<h3 id=""viewName"">Purchase requests</h3>", page)
+        page = b.PostBack(page, "Appfunc/view.aspx", "__EVENTTARGET", "btnGotoCond")
+        Assert.EndsWith("/Appfunc/viewCond.aspx?repref=1&name=Purchase%20requests", b.LastUrl)
+        page = b.PostBack(page, b.LastUrl, "chkfldName_2", "on", "cboop_2", ">=", "txtv1_2", "300", "btnQry", "Query")
+        Assert.EndsWith("/Appfunc/view.aspx?ifHasCond=1&repref=1&name=Purchase%20requests", b.LastUrl)
+        Assert.Equal("4", Count(page))
+        Assert.Matches("(?s)<td>Laptop for Bob</td><td>1200</td>.*<td>Office chairs</td><td>900</td>", page)
     End Sub
 End Class

@@ -1301,5 +1301,20 @@ showTable:
         End With
 
     End Sub
+    ' The open and update buttons of a row open its case in the form page, read only or not.
+    Private Sub dbGrid1_ItemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs) Handles dbGrid1.ItemDataBound
+        If e.Item.ItemType <> ListItemType.Item And e.Item.ItemType <> ListItemType.AlternatingItem And e.Item.ItemType <> ListItemType.SelectedItem Then Exit Sub
+        Dim sHref As String = "main.aspx?repref=" & Session("repref") & "&rcId=" & e.Item.Cells(ViewState("RcIdColIndex") + miFixCol).Text & "&flag=" & Session("flag") & "&aepUrl=rcFrame.aspx&isReadOnly="
+        For Each ci As Integer In New Integer() {colHeader.open, colHeader.update}
+            With CType(e.Item.Cells(ci).Controls(0), WebControl).Attributes
+                .Add("href", sHref & IIf(ci = colHeader.open, 1, 0))
+                .Add("target", "_parent")
+            End With
+        Next
+    End Sub
+
+    Private Sub grid_itemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
+        publicCls.gridItemDataBound(e, thisstyle.turnflag = "1", thisstyle.thselBgColor, thisstyle.thoverColor, thisstyle.thoutColor, sender.SelectedIndex, varrayList)
+    End Sub
 End Class
 End Namespace

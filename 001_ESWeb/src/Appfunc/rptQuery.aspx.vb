@@ -489,6 +489,16 @@ Partial Public Class rptQuery
 
     End Sub
 
+    ' With noCopy set to 1, a case opens from the list in a window of its own, as from haveDone.
+    Private Sub dbGrid_ItemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs) Handles dbGrid.ItemDataBound
+        If miNoCopy <> 1 OrElse e.Item.ItemIndex < 0 Then Exit Sub
+        For Each ci As Integer In New Integer() {0, 1}
+            With CType(e.Item.Cells(ci).Controls(0), HyperLink)
+                .Attributes.Add("onclick", "javascript:window.open('" & .NavigateUrl & "', 'answer', 'scrollbars=1,directories=no,location=no,menubar=no,resizable=1,status=no,toolbar=no');return false;")
+            End With
+        Next
+    End Sub
+
     Private Sub dbGrid_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dbGrid.ItemCommand
         If e.Item.ItemIndex = -1 OrElse e.CommandName <> "lock" Then Exit Sub
 

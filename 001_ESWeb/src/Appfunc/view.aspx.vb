@@ -3,6 +3,7 @@ Imports WF.Common
 Imports WF.RPT
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
+Imports Xml = System.Xml
 Imports ESCal
 
 Namespace Appfunc
@@ -434,6 +435,9 @@ Namespace Appfunc
 
 			End With
 
+		End Sub
+		Private Sub grid_itemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
+			publicCls.gridItemDataBound(e, thisstyle.turnflag = "1", thisstyle.thselBgColor, thisstyle.thoverColor, thisstyle.thoutColor, sender.SelectedIndex, varrayList)
 		End Sub
 #End Region
 

@@ -1,5 +1,6 @@
 Imports System.Xml
 Imports System.Web.UI.WebControls
+Imports ESDataType = ESData.ESDataType
 Namespace Appfunc
 ''' <summary>
 ''' Condition editor for one stored view. It builds a table with one row per view field, restores
