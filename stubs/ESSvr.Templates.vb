@@ -73,17 +73,20 @@ Namespace ESSvr
         Public fullDirectory As String = ""
         ''' <summary>1: any user with the right may change a case; 0: only its last filler.</summary>
         Public multiUpd As Integer
+        ''' <summary>1: a case open for another user may not be opened for editing.</summary>
+        Public fillMode As Integer
 
-        ''' <summary>Loads the template whose id (key 1) is value.</summary>
+        ''' <summary>Loads the template found by key: 1 id, 5 name.</summary>
         Public Function GetOne(ByVal key As Integer, ByVal value As Object) As Boolean
             ClearErr()
-            Dim r As DataRow = FindOne("templates", "id", value)
+            Dim r As DataRow = FindOne("templates", CStr(IIf(key = 5, "name", "id")), value)
             If r Is Nothing Then Return Fail(-46, "No template " & CStr(value))
             Id = Num(r, "id")
             Name = Txt(r, "name")
             directory = Txt(r, "directory")
             fullDirectory = Txt(r, "fullDirectory")
             multiUpd = CInt(Num(r, "multiUpd"))
+            fillMode = CInt(Num(r, "fillMode"))
             Return True
         End Function
     End Class
