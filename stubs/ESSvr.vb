@@ -26,7 +26,7 @@ Namespace ESSvr
             Catch ex As Exception
                 Return Fail(-10, "The log entry is not an op element.")
             End Try
-            Store.Add("logs", "time", Now.ToString("s"), "type", logType, "userId", user, "title", title, "desc", desc, "op", op)
+            Store.Add("logs", "time", Now.ToString("yyyy-MM-ddTHH:mm:ss.fffffff"), "type", logType, "userId", user, "title", title, "desc", desc, "op", op)
             Return True
         End Function
 
