@@ -47,7 +47,20 @@ Namespace ESSa
         End Function
     End Module
 
+    ''' <summary>The interface of a user, as some pages cast it.</summary>
+    Public Interface _User
+        ReadOnly Property isAdministrator As Boolean
+    End Interface
+
     Partial Public Class User
+        Implements _User
+
+        Private ReadOnly Property isAdministratorOf_User As Boolean Implements _User.isAdministrator
+            Get
+                Return isAdministrator
+            End Get
+        End Property
+
         Public ReadOnly Property deptId As Long
             Get
                 Return Num(FindOne("users", "id", Id), "deptId")

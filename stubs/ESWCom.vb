@@ -1,5 +1,6 @@
 ' Stand-in for the application server's ESWCom library: the grid style kept in the store
-' (table gridstyle, one row), read by connect and written by Save.
+' (table gridstyle: the style in use, and the default one with id 2), read by connect and written
+' by Save.
 Imports System.Data
 Imports System.Reflection
 
@@ -9,6 +10,8 @@ Namespace ESWCom
         Inherits ServerObject
         ''' <summary>True when connect found a stored style.</summary>
         Public ReturnValue As Boolean
+        ''' <summary>What Save does: 2 restores the default style; any other value stores this one.</summary>
+        Public Id As Integer
         Public Tbcolor, Tfcolor, Tfname, Tfsize, TFheight As String
         Public TFbold, TFitalic, TFoverline, TFunderline, TFstrikeout, TFclrj As Integer
         Public Cbcolor, Cfcolor, Cfname, Cfsize, CFheight As String
@@ -16,16 +19,18 @@ Namespace ESWCom
         Public CFselect, CFover, CFturnOne, CFturnTwo, CFrownum As String
 
         Private Shared Function Fields() As FieldInfo()
-            Return GetType(DataGridStyle).GetFields(BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).Where(Function(f) f.Name <> "ReturnValue").ToArray()
+            Return GetType(DataGridStyle).GetFields(BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).Where(Function(f) f.Name <> "ReturnValue" AndAlso f.Name <> "Id").ToArray()
         End Function
 
         Public Overrides Function connect(ByVal server As String, ByVal db As String, Optional ByVal extra As String = "") As Boolean
             If Not MyBase.connect(server, db) Then Return False
-            Dim t As DataTable = Store.Table("gridstyle")
-            ReturnValue = t.Rows.Count > 0
-            If ReturnValue Then
+            Dim r As DataRow = Current()
+            ReturnValue = r IsNot Nothing
+            ' A style the caller has already given (to save it) is kept.
+            Dim blank As New DataGridStyle
+            If ReturnValue AndAlso Fields().All(Function(f) Equals(f.GetValue(Me), f.GetValue(blank))) Then
                 For Each f As FieldInfo In Fields()
-                    Dim v As String = Txt(t.Rows(0), f.Name)
+                    Dim v As String = Txt(r, f.Name)
                     If f.FieldType Is GetType(Integer) Then
                         f.SetValue(Me, CInt(Val(v)))
                     ElseIf v <> "" Then
@@ -36,19 +41,32 @@ Namespace ESWCom
             Return True
         End Function
 
-        ''' <summary>Stores every property as the grid style.</summary>
+        ''' <summary>The style in use: the row that is not the default.</summary>
+        Private Shared Function Current() As DataRow
+            Return Store.Table("gridstyle", "id").Select().FirstOrDefault(Function(r) Txt(r, "id") <> "2")
+        End Function
+
+        ''' <summary>Stores every property as the grid style, or with Id 2 puts the default style back.</summary>
         Public Function Save() As Boolean
             ClearErr()
             SyncLock Store.Lock
                 Dim t As DataTable = Store.Table("gridstyle", Fields().Select(Function(f) f.Name).ToArray())
-                Dim r As DataRow = CType(IIf(t.Rows.Count > 0, t.Rows(0), Nothing), DataRow)
+                Dim r As DataRow = Current()
                 If r Is Nothing Then
                     r = t.NewRow()
                     t.Rows.Add(r)
                 End If
-                For Each f As FieldInfo In Fields()
-                    r(f.Name) = Convert.ToString(f.GetValue(Me))
-                Next
+                If Id = 2 Then
+                    Dim d As DataRow = FindOne("gridstyle", "id", "2")
+                    If d Is Nothing Then Return Fail(-70, "There is no default style.")
+                    For Each f As FieldInfo In Fields()
+                        r(f.Name) = d(f.Name)
+                    Next
+                Else
+                    For Each f As FieldInfo In Fields()
+                        r(f.Name) = Convert.ToString(f.GetValue(Me))
+                    Next
+                End If
             End SyncLock
             Return True
         End Function

@@ -4,7 +4,9 @@
 ''' so the postback after a page set a grid's width or border failed with InvalidCastException. This
 ''' one leaves the ControlStyle's state out: the pages set the width again on every bind. And
 ''' Mono's HyperLinkColumn makes no link in the selected row, so the controls after it there got
-''' other ids and their postbacks were lost: this one makes that cell as in any other row.
+''' other ids and their postbacks were lost: this one makes that cell as in any other row. And
+''' Mono's DataGrid bound to a source that gives it no columns (none at all) kept its old items,
+''' out of the page's controls, where .NET's has none: this one starts each binding with no items.
 ''' </summary>
 Public Class MonoDataGrid
     Inherits System.Web.UI.WebControls.DataGrid
@@ -14,6 +16,12 @@ Public Class MonoDataGrid
         If pieces IsNot Nothing AndAlso pieces.Length > 10 Then pieces(9) = Nothing
         Return pieces
     End Function
+
+    Protected Overrides Sub OnDataBinding(ByVal e As EventArgs)
+        Dim items As ArrayList = TryCast(GetType(System.Web.UI.WebControls.DataGrid).GetField("items_list", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Me), ArrayList)
+        If items IsNot Nothing Then items.Clear()
+        MyBase.OnDataBinding(e)
+    End Sub
 
     Protected Overrides Sub InitializeItem(ByVal item As System.Web.UI.WebControls.DataGridItem, ByVal columns() As System.Web.UI.WebControls.DataGridColumn)
         For i As Integer = 0 To columns.Length - 1
