@@ -161,4 +161,25 @@ Public Class QueryTests
         Assert.Equal("4", Count(page))
         Assert.Matches("(?s)<td>Laptop for Bob</td><td>1200</td>.*<td>Office chairs</td><td>900</td>", page)
     End Sub
+
+    <Fact>
+    Public Sub TheFramesGroupFilterAndTheConditionsNarrowTheDataQueryTogether()
+        Dim b As Browser = LogIn("alice", "alice123")
+        b.Get("Appfunc/rcFrame.aspx?repref=5&flag=B&fldId=6_$&fldV=High_$")
+        Dim page As String = b.Get("Appfunc/dataQuery.aspx")
+        Assert.Equal("1", Count(page))
+        Assert.Contains("<td>Laptop for Bob</td>", page)
+        Assert.Equal("0", Count(Query(b, "chkAlias_2", "on", "cboop_2", "<", "txtv1_2", "1000")))
+    End Sub
+
+    <Fact>
+    Public Sub ToDoListQueriesThroughTheSameConditionPage()
+        Dim b As Browser = LogIn("alice", "alice123")
+        Dim page As String = b.Get("main/todolist.aspx?tid1=2&repref=5")
+        page = b.PostBack(page, "main/todolist.aspx", "__EVENTTARGET", "btnGotoCond")
+        page = b.PostBack(page, b.LastUrl, "chkAlias_2", "on", "cboop_2", "<", "txtv1_2", "1000", "btnQry", "Query")
+        Assert.EndsWith("/main/todolist.aspx?ifHasCond=1", b.LastUrl)
+        Assert.Equal("1", Count(page))
+        Assert.Contains("<td>Office chairs</td>", page)
+    End Sub
 End Class
