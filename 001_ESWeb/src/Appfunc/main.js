@@ -152,6 +152,39 @@ function commitEdit() {
     }
     var e = endEdit(v == "" ? "\u00a0" : v);
     dirtyBuffer.add(e.t, e.r, e.c, v);
+    var auto = e.td.getAttribute("auto");
+    if (auto) postBook("../RequestUrl/requestCal.aspx", { t: e.t, r: e.r, c: e.c, auto: auto });
+    else if (dirtyBuffer.items.length >= dirtyBuffer.bufferSize) postBook("common.aspx", { opType: "flush" });
+}
+
+// Posts fields and the cells typed in since the last call (data) to a page of the open book
+// (?k=hidCssFile), then writes its answer into the sheet: plain JSON, or JSON written as the body
+// of a string (requestCal).
+function postBook(url, fields) {
+    fields.data = dirtyBuffer.toJson();
+    var sent = dirtyBuffer.items.length;
+    return fetch(url + "?k=" + encodeURIComponent(document.getElementById("hidCssFile").value), {
+        method: "POST", body: new URLSearchParams(fields), credentials: "same-origin"
+    }).then(function (resp) { return resp.text(); }).then(function (text) {
+        if (text.charAt(1) == "\\") text = JSON.parse('"' + text + '"');
+        var a = JSON.parse(text);
+        if (String(a.isOk) != "true") { alert(a.errMsg); return a; }
+        dirtyBuffer.items.splice(0, sent);
+        if (a.expand) { document.getElementById("Form1").submit(); return a; }
+        for (var sn in a.ops || {}) ops[sn] = a.ops[sn];
+        (a.res || []).forEach(writeCell);
+        return a;
+    });
+}
+
+// One cell of a server's answer {t, r, c[, v, txt, xl, sn]}: its value, text, style and list.
+function writeCell(x) {
+    var td = document.querySelector("#Grid" + x.t + " td[x='" + x.r + "'][y='" + x.c + "']");
+    if (x.v !== undefined) arrV[x.t][x.r][x.c] = x.v;
+    if (!td) return;
+    if (x.txt !== undefined) td.textContent = x.txt.trim() == "" ? "\u00a0" : x.txt;
+    if (x.xl !== undefined) td.className = x.xl;
+    if (x.sn) td.setAttribute("sn", x.sn);
 }
 
 function cancelEdit() {
