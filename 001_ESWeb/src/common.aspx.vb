@@ -1,5 +1,5 @@
 Imports System.Web.UI
-Imports ESSa._User
+Imports _User = ESSa._User
 Imports ESSvr
 Imports ESWeb.inc
 
