@@ -59,7 +59,7 @@ Public Class getChart
                 miErrNum = -69  '-69 未指定图表类型或路径。
                 msErrMsg = "未指定图表类型或路径。"
             Else
-                sP = Server.MapPath("../chart/") & sP.Substring(sP.LastIndexOf("/") + 1)
+                sP = Server.MapPath("../chart") & "\" & sP.Substring(sP.LastIndexOf("/") + 1)
                 If Right(sP, 2) = "?1" Then sP = Left(sP, sP.Length - 2)
                 If Not updateChart(sP, Integer.Parse(sT), StyleName) Then   '修改图表
                     mbHasError = True
@@ -97,6 +97,10 @@ Public Class getChart
         xdeP = xdePall.SelectSingleNode("chart[@fileName='" & filePath & "']")
         If xdeP Is Nothing Then Exit Function
         xdeP.SelectSingleNode("chartType").InnerText = chartType
+        thisBookData = mhBookDatas.Item(thisBookKey)
+        thisBookData.TpXml = publicCls.Encrypt(XmlDoc.OuterXml, publicCls.esSec_op.Tpxml)
+        mhBookDatas.Item(thisBookKey) = thisBookData
+        Session("bookDatas") = mhBookDatas
 
         Try
             updateChart = inc.chartCLs.setChart(xdeP, mArrv)

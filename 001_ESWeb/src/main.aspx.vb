@@ -30,8 +30,8 @@ Partial Public Class Main1
 
     ''' <summary>
     ''' The page's entry: opens the book on the first request (restores it from the session on a
-    ''' postback), draws it, fills, locks and calculates it, applies the rules at load, and hands it
-    ''' to the client and to the session.
+    ''' postback), draws it, fills, locks and calculates it, places and draws its charts, applies the
+    ''' rules at load, and hands it to the client and to the session.
     ''' </summary>
     Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         mRm = CType(Application("RM"), Resources.ResourceManager)
@@ -62,6 +62,10 @@ Partial Public Class Main1
         calFormatConditions_All()
         getErrorFormula()
         case_getAutoPostbackCells()
+        If Not moChartsRoot Is Nothing Then
+            chartCLs.setChartsObj(Me, moChartsRoot, moBkRoot)
+            chartCLs.setCharts(moChartsRoot, mArrV)
+        End If
         Dim sDoRule As String = ""
         bindAppRulesGrid(sDoRule)
         For Each sRule As String In sRules.Split(","c)

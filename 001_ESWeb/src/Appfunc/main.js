@@ -97,6 +97,58 @@ function createMenu(kind) {
     ES.menu = { kind: kind, target: el };
 }
 
+// The charts the server placed (inc/chartCLs.vb): img chartImg<sheet>_<no> in a box that can be
+// dragged; its context menu changes the chart's type through getChart.aspx, which redraws the
+// picture from the values typed so far.
+ES.chart = {
+    types: [["Bars", 0], ["Lines", 6], ["Pie", 18]],
+    moveChart: function (box) {
+        var e = window.event;
+        if (e.button != 0) return;
+        var x0 = e.clientX - box.offsetLeft, y0 = e.clientY - box.offsetTop;
+        e.preventDefault();
+        function move(ev) { box.style.left = (ev.clientX - x0) + "px"; box.style.top = (ev.clientY - y0) + "px"; }
+        function up() { document.removeEventListener("mousemove", move); document.removeEventListener("mouseup", up); }
+        document.addEventListener("mousemove", move);
+        document.addEventListener("mouseup", up);
+    },
+    initChartMenu: function () {
+        var img = window.event.target;
+        img.oncontextmenu = function (e) {
+            e.preventDefault();
+            var menu = document.getElementById("chartMenu") || document.body.appendChild(document.createElement("div"));
+            menu.id = "chartMenu";
+            menu.innerHTML = "";
+            ES.chart.types.forEach(function (t) {
+                var item = menu.appendChild(document.createElement("div"));
+                item.textContent = t[0];
+                item.onclick = function () { menu.remove(); ES.chart.setType(img, t[1]); };
+            });
+            menu.style.left = e.clientX + "px";
+            menu.style.top = e.clientY + "px";
+            setTimeout(function () { document.addEventListener("click", function () { menu.remove(); }, { once: true }); }, 0);
+        };
+    },
+    setType: function (img, type) {
+        var x = new XMLHttpRequest();
+        x.open("POST", "getChart.aspx?k=" + encodeURIComponent(document.getElementById("hidCssFile").value));
+        x.setRequestHeader("Content-Type", "application/x-www-form-urlencoded");
+        x.onload = function () {
+            var r = eval("(" + x.responseText + ")");
+            if (r.isOk) ES.chart.refresh([img.id]);
+            else alert(r.errMsg);
+        };
+        x.send("p=" + encodeURIComponent(img.src.split("?")[0]) + "&t=" + type + "&data=" + encodeURIComponent(dirtyBuffer.toJson()));
+    },
+    // Reloads the pictures (img ids) the server has drawn anew.
+    refresh: function (ids) {
+        for (var i = 0; ids && i < ids.length; i++) {
+            var img = document.getElementById(ids[i]);
+            if (img) img.src = img.src.split("?")[0] + "?" + new Date().getTime();
+        }
+    }
+};
+
 var editing = null;
 
 function canEdit(td) {
