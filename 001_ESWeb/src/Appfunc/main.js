@@ -225,6 +225,7 @@ function postBook(url, fields) {
         if (a.expand) { document.getElementById("Form1").submit(); return a; }
         for (var sn in a.ops || {}) ops[sn] = a.ops[sn];
         (a.res || []).forEach(writeCell);
+        ES.chart.refresh(a.charts);
         return a;
     });
 }
