@@ -15,14 +15,16 @@ function checkedDepts() {
   return ids;
 }
 // The jobs of the ticked departments come from getDepartRjobs.aspx as "name:id:roleId"; the ones
-// of hidSendDRjobs (job ids) are ticked.
+// of hidSendDRjobs (job ids) are ticked. Only the answer to the latest ticking is shown.
+var asked = 0;
 function showJobs() {
-  var ids = checkedDepts(), div = document.getElementById("divJobs");
+  var ids = checkedDepts(), div = document.getElementById("divJobs"), n = ++asked;
   if (ids.length == 0) { div.innerHTML = ""; return; }
   var keep = "," + document.getElementById("hidSendDRjobs").value + ",";
   var x = new XMLHttpRequest();
   x.open("GET", "getDepartRjobs.aspx?sSelDepID=" + encodeURIComponent("," + ids.join(",")) + "&sSelDepType=" + encodeURIComponent(document.getElementById("hidSelDepType").value || "job"));
   x.onload = function () {
+    if (n != asked) return;
     var r = JSON.parse(x.responseText), h = "";
     if (!r.isOk) { div.innerHTML = r.errMsg; return; }
     for (var i = 0; i < r.sDJobs.length; i++) {
