@@ -13,8 +13,9 @@ Namespace ESCompiler
 
         ''' <summary>
         ''' Inserts insertRowNum rows (insertAt "r") or columns ("c") after row/column baseRc of
-        ''' table pUID in the template sTp: the table's and its fields' spans below that point
-        ''' move on by insertRowNum, and the table's end grows by it.
+        ''' table pUID in the template sTp (baseRc 0: after the table's last one): the table's and
+        ''' its fields' spans below that point move on by insertRowNum, and the table's end, and the
+        ''' end of each span that reaches that point, grow by it.
         ''' </summary>
         Public Function ExpandTableForWeb(ByRef sTp As String, ByVal pUID As Integer, ByRef sLkAr As String, ByRef printProp As String,
                                           ByVal insertRowNum As Integer, ByVal insertAt As String, ByVal baseRc As Long,
@@ -24,9 +25,10 @@ Namespace ESCompiler
             doc.LoadXml(sTp)
             Dim t As XmlElement = doc.SelectSingleNode("//ts/t[@i=" & pUID & "]")
             If t Is Nothing Then Return Fail(-30, "No table " & pUID)
+            If baseRc = 0 Then baseRc = CLng(t.GetAttribute(insertAt & "2"))
             For Each e As XmlElement In t.SelectNodes("descendant-or-self::*[@" & insertAt & "1]")
                 For Each a As String In New String() {insertAt & "1", insertAt & "2"}
-                    If e.HasAttribute(a) AndAlso IsNumeric(e.GetAttribute(a)) AndAlso (CLng(e.GetAttribute(a)) > baseRc OrElse (e Is t And a.EndsWith("2"))) Then
+                    If e.HasAttribute(a) AndAlso IsNumeric(e.GetAttribute(a)) AndAlso (CLng(e.GetAttribute(a)) > baseRc OrElse (a.EndsWith("2") AndAlso (e Is t OrElse CLng(e.GetAttribute(a)) = baseRc))) Then
                         e.SetAttribute(a, CStr(CLng(e.GetAttribute(a)) + insertRowNum))
                     End If
                 Next

@@ -4,7 +4,8 @@ Imports Xunit
 ''' <summary>
 ''' The form page (Appfunc/main.aspx) over the stand-in's workbook of "Purchase request" (template 5,
 ''' stubs/data/workbooks.xml and workflow.xml): cell C3 Amount, C4 the locked tax rate (20), C5 the
-''' total (C3*(100+C4)/100, red over 1000), sheet 2 the request's lines.
+''' total (C3*(100+C4)/100, red over 1000), sheet 2 the request's lines (a table of 3 rows, grown
+''' for case 1's 4 lines).
 ''' </summary>
 <Collection("site")>
 Public Class FormPageTests
@@ -35,6 +36,7 @@ Public Class FormPageTests
         Assert.Matches("s=""-1""[^>]*class=""xlOver""[^>]*>1,440.00$", Cell(page, 0, 5, 3))
         Assert.EndsWith(">Laptop", Cell(page, 1, 2, 2))
         Assert.EndsWith(">Docking&nbsp;station", Cell(page, 1, 3, 2))
+        Assert.Matches("s=""0""[^>]*>Mouse$", Cell(page, 1, 5, 2))
         Assert.Contains("Approve", b.Get("Appfunc/Doing.aspx"))
         b.Get("index.aspx")
         Assert.DoesNotContain("Approve", LogIn("alice").Get("Appfunc/Doing.aspx"))
