@@ -15,7 +15,7 @@ Namespace ESSvr
     Partial Public Class ESMgr
         Inherits ServerObject
 
-        ''' <summary>Writes one entry of the server log; op is the caller's op element.</summary>
+        ''' <summary>Writes one entry of the server log (its time to the millisecond, so entries keep their order); op is the caller's op element.</summary>
         Public Function addLog(ByVal op As String, ByVal logType As Integer, ByVal title As String, ByVal desc As String) As Boolean
             ClearErr()
             Dim user As String = ""
@@ -26,7 +26,7 @@ Namespace ESSvr
             Catch ex As Exception
                 Return Fail(-10, "The log entry is not an op element.")
             End Try
-            Store.Add("logs", "time", Now.ToString("s"), "type", logType, "userId", user, "title", title, "desc", desc, "op", op)
+            Store.Add("logs", "time", Now.ToString("yyyy-MM-ddTHH:mm:ss.fff"), "type", logType, "userId", user, "title", title, "desc", desc, "op", op)
             Return True
         End Function
 
