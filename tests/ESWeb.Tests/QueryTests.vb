@@ -86,7 +86,7 @@ Public Class QueryTests
         Dim page As String = b.Get("Appfunc/rptQuery.aspx")
         page = b.PostBack(page, "Appfunc/rptQuery.aspx", "__EVENTTARGET", RowLink(page, "Paper clips", "Delete"))
         Assert.DoesNotContain("Paper clips", page)
-        Assert.DoesNotContain("alert(", page)
+        Assert.DoesNotContain("showError.aspx", page)
     End Sub
 
     <Fact>
@@ -122,7 +122,7 @@ Public Class QueryTests
         Assert.Contains("<td>Office chairs</td>", page)
         page = Query(b, "chkAlias_2", "on", "cboop_2", ">", "txtv1_2", "100000")
         Assert.Equal("0", Count(page))
-        Assert.DoesNotContain("alert(", page)
+        Assert.DoesNotContain("showError.aspx", page)
     End Sub
 
     <Fact>
