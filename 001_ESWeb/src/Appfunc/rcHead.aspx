@@ -11,7 +11,7 @@ function clkMenu(n) {
 // A new case of the template in the form page, which comes back to this frame.
 function addCase() {
   parent.location.href = "main.aspx?repref=" + encodeURIComponent(document.getElementById("hidRepRef").value) +
-    "&flag=" + encodeURIComponent(document.getElementById("hidFlag").value) + "&aepUrl=rcFrame.aspx";
+    "&flag=" + encodeURIComponent(document.getElementById("hidFlag").value) + "&aepUrl=rcFrame.aspx&isReadOnly=0";
 }
 </script>
 </head>
