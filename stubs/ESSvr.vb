@@ -31,8 +31,9 @@ Namespace ESSvr
         End Function
 
         ''' <summary>
-        ''' Applies the rules (a comma list of rule ids) to the template and record. Every id must
-        ''' name a rule of the store; the stand-in has no rule engine, so the XML is handed back as it came.
+        ''' Applies the rules (a comma list of rule ids of the store) to the record rc, with the
+        ''' input variables input (see ESCompiler.Apply.vb). fldLst gets the fields they set,
+        ''' expandedFieldDesc those whose drop-down options they gave; no rule inserts rows.
         ''' </summary>
         Public Function AppRules1(ByVal userId As Long, ByVal rules As String, ByRef tp As String, ByRef rc As String, ByRef lockArea As String,
                                   ByRef printProp As String, ByVal input As String, ByVal a As Integer, ByVal b As Integer, ByRef expanded As Boolean,
@@ -40,9 +41,19 @@ Namespace ESSvr
                                   Optional ByVal expandThenReturn As Boolean = False, Optional ByVal curSh As Long = 0,
                                   Optional ByVal curR As Long = 0, Optional ByVal curC As Long = 0) As Boolean
             ClearErr()
+            Dim tpDoc As New Xml.XmlDocument, rcDoc As New Xml.XmlDocument, inDoc As New Xml.XmlDocument
+            tpDoc.LoadXml(tp)
+            rcDoc.LoadXml(rc)
+            inDoc.LoadXml(CStr(IIf(String.IsNullOrEmpty(input), "<allInputVars/>", input)))
+            fldLst = ""
+            expandedFieldDesc = ""
             For Each id As String In Split(CStr(IIf(rules Is Nothing, "", rules)), ",")
-                If id.Trim() <> "" AndAlso FindOne("rules", "id", id.Trim()) Is Nothing Then Return Fail(-11, "No rule " & id)
+                If id.Trim() = "" Then Continue For
+                Dim r As DataRow = FindOne("rules", "id", id.Trim())
+                If r Is Nothing Then Return Fail(-11, "No rule " & id)
+                ESCompiler.RuleEngine.Apply(r, tpDoc, rcDoc, inDoc, fldLst, expandedFieldDesc)
             Next
+            rc = rcDoc.OuterXml
             expanded = False
             Return True
         End Function

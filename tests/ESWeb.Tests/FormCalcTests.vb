@@ -4,7 +4,9 @@ Imports Xunit
 ''' <summary>
 ''' The form page's server calls after an edit, on a new case of "Purchase request" (template 5):
 ''' Appfunc/common.aspx keeps the typed cells, RequestUrl/requestCal.aspx recalculates (C5 of sheet 0
-''' is (C3)*(100+C4)/100, red over 1000; C7 of sheet 1 the sum of the lines' quantities C2:C6).
+''' is (C3)*(100+C4)/100, red over 1000; C7 of sheet 1 the sum of the lines' quantities C2:C6) and
+''' runs the Amount's own rule (Priority C7: High over 1000); RequestUrl/applyRules.aspx applies the
+''' rules of stubs/data/rules.xml (1: the tax rate C4 from the input variable Rate; 2: Priority's options).
 ''' </summary>
 <Collection("site")>
 Public Class FormCalcTests
@@ -55,5 +57,29 @@ Public Class FormCalcTests
         Edit(b, key, 1, 2, 3, "4")
         Assert.Contains("""txt"":""6.5""", Edit(b, key, 1, 5, 3, "2.5"))
         Assert.Contains("""errNum"":""64""", Edit(b, "nobook", 0, 3, 3, "1"))
+    End Sub
+
+    <Fact>
+    Public Sub AnEditRunsTheCellsOwnRule()
+        Dim key As String = Nothing
+        Dim b As Browser = OpenNewCase(key)
+        Dim answer As String = Post(b, "RequestUrl/requestCal.aspx?k=" & key, "data", "[{""t"":0,""r"":3,""c"":3,""v"":""1200""}]",
+                                    "useBy", "cal", "t", "0", "r", "3", "c", "3", "auto", "3").Replace("\""", """")
+        Assert.Matches("\{(?=[^}]*""r"":""7"")(?=[^}]*""txt"":""High"")[^}]*\}", answer)
+    End Sub
+
+    <Fact>
+    Public Sub AppliedRulesSetAFieldFromAnInputVariableAndGiveOptions()
+        Dim key As String = Nothing
+        Dim b As Browser = OpenNewCase(key)
+        Assert.Contains("data-name='Rate'", b.Get("Appfunc/InputVar.aspx?k=" & key & "&sSelRules=1,2"))
+        Dim answer As String = Post(b, "RequestUrl/applyRules.aspx?k=" & key, "data", "[{""t"":0,""r"":3,""c"":3,""v"":""1000""}]",
+                                    "useBy", "rules", "t", "Grid0", "r", "0", "c", "0", "rules", "1", "input", "1,Rate,5")
+        Assert.Matches("\{(?=[^}]*""r"":""4"")(?=[^}]*""txt"":""5"")[^}]*\}", answer)
+        Assert.Matches("\{(?=[^}]*""r"":""5"")(?=[^}]*""txt"":""1,050.00"")[^}]*\}", answer)
+        answer = Post(b, "RequestUrl/applyRules.aspx?k=" & key, "data", "[]", "useBy", "rules", "t", "Grid0", "r", "0", "c", "0", "rules", "2", "input", "")
+        Assert.Contains("""ops"":{""priority"":[""Low"",""Normal"",""High"",""Urgent""]}", answer)
+        answer = Post(b, "RequestUrl/applyRules.aspx?k=" & key, "data", "[]", "useBy", "rules", "t", "Grid0", "r", "0", "c", "0", "rules", "9", "input", "")
+        Assert.Contains("""errMsg"":""No rule 9""", answer)
     End Sub
 End Class

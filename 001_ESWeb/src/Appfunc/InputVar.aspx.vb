@@ -55,7 +55,7 @@ Namespace Appfunc
                     ViewState("thisBookKey") = Request.QueryString("k")
                     thisBookData = CType(mhBookDatas(ViewState("thisBookKey")), inc.bookData)
                     ' A book key with no stored entry falls back to a new bookData.
-                    If thisBookData Is Nothing Then thisBookData = New inc.bookData
+                    If mhBookDatas(ViewState("thisBookKey")) Is Nothing Then thisBookData = New inc.bookData
                 End If
                 msInputVars = thisBookData.InputVars
                 If Request.QueryString("sSelRules") <> "" Then

@@ -153,7 +153,7 @@ function commitEdit() {
     var e = endEdit(v == "" ? "\u00a0" : v);
     dirtyBuffer.add(e.t, e.r, e.c, v);
     var auto = e.td.getAttribute("auto");
-    if (auto) postBook("../RequestUrl/requestCal.aspx", { t: e.t, r: e.r, c: e.c, auto: auto });
+    if (auto) postBook("../RequestUrl/requestCal.aspx", { useBy: "cal", t: e.t, r: e.r, c: e.c, auto: auto });
     else if (dirtyBuffer.items.length >= dirtyBuffer.bufferSize) postBook("common.aspx", { opType: "flush" });
 }
 
@@ -204,7 +204,33 @@ function moveEdit(dir) {
     if (td) beginEdit(td);
 }
 
+// The button Apply rules: the ticked rules of GridRules go into hidSelRules; when one of them has
+// input variables (hidInputVars), InputVar.aspx asks for their values and calls applyRules.
+function clickAppRules() {
+    commitEdit();
+    var ids = [], boxes = document.querySelectorAll("#GridRules input[type=checkbox]");
+    for (var i = 0; i < boxes.length; i++) {
+        if (boxes[i].checked) ids.push(boxes[i].parentNode.querySelector("input[type=hidden]").value);
+    }
+    document.getElementById("hidSelRules").value = ids.join(",");
+    if (ids.length == 0) return;
+    var vars = document.getElementById("hidInputVars").value;
+    if (ids.some(function (id) { return vars.indexOf('InputVars id="' + id + '"') >= 0; })) {
+        window.open("InputVar.aspx?k=" + encodeURIComponent(document.getElementById("hidCssFile").value) + "&sSelRules=" + ids.join(","), "InputVar", "width=480,height=320");
+    } else applyRules("");
+}
+
+// Applies the rules of hidSelRules with the input values ("rule id,name,value;...").
+function applyRules(input) {
+    return postBook("../RequestUrl/applyRules.aspx", {
+        useBy: "rules", t: "Grid" + (document.getElementById("txtCurSheet").value || 0), r: 0, c: 0,
+        rules: document.getElementById("hidSelRules").value, input: input
+    });
+}
+
 document.addEventListener("DOMContentLoaded", function () {
+    var rulesBtn = document.getElementById("btnAppRules");
+    if (rulesBtn) rulesBtn.addEventListener("click", clickAppRules);
     var css = document.getElementById("hidCssFile1");
     if (css && css.value) {
         var link = document.createElement("link");

@@ -2,6 +2,7 @@ Imports System.Xml
 Imports System.Resources
 Imports ESWeb.calculator
 Imports ESWeb.Rules
+Imports ESWeb.inc
 
 Namespace RequestUrl
     Public Class applyRules
