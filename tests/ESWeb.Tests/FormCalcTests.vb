@@ -55,7 +55,7 @@ Public Class FormCalcTests
         Assert.Contains("""txt"":""0.00""", answer)
         Assert.Contains("""xl"":""xlTotal""", answer)
         Edit(b, key, 1, 2, 3, "4")
-        Assert.Contains("""txt"":""6.5""", Edit(b, key, 1, 5, 3, "2.5"))
+        Assert.Contains("""txt"":""6.5""", Edit(b, key, 1, 4, 3, "2.5"))
         Assert.Contains("""errNum"":""64""", Edit(b, "nobook", 0, 3, 3, "1"))
     End Sub
 
