@@ -271,7 +271,6 @@ Namespace ESSa
 
     Partial Public Class Role
         Inherits ServerObject
-        Public Id As Long
         Public Name As String = ""
 
         ''' <summary>Loads the role found by key: 1 id, 2 name.</summary>
@@ -279,7 +278,6 @@ Namespace ESSa
             ClearErr()
             Dim r As DataRow = FindOne("roles", If(key = 1, "id", "name"), value)
             If r Is Nothing Then Return Fail(-31, "Role not found: " & CStr(value))
-            Id = Num(r, "id")
             Name = Txt(r, "name")
             Return True
         End Function

@@ -46,9 +46,8 @@ Namespace Microsoft.Web.UI.WebControls
         End Sub
 
         Public Sub RaisePostBackEvent(ByVal eventArgument As String) Implements IPostBackEventHandler.RaisePostBackEvent
-            Dim old As String = SelectedNodeIndex
             SelectedNodeIndex = eventArgument
-            RaiseEvent SelectedIndexChange(Me, New TreeViewSelectEventArgs(old, eventArgument))
+            RaiseEvent SelectedIndexChange(Me, New TreeViewSelectEventArgs)
         End Sub
 
         ''' <summary>One list of nodes; a node with children shows its expanded image.</summary>
@@ -89,15 +88,7 @@ Namespace Microsoft.Web.UI.WebControls
         Inherits System.Collections.ObjectModel.Collection(Of TreeNode)
     End Class
 
-    ''' <summary>The index paths of the node selected before and now.</summary>
     Public Class TreeViewSelectEventArgs
         Inherits EventArgs
-        Public ReadOnly OldNode As String
-        Public ReadOnly NewNode As String
-
-        Public Sub New(ByVal oldNode As String, ByVal newNode As String)
-            Me.OldNode = oldNode
-            Me.NewNode = newNode
-        End Sub
     End Class
 End Namespace
