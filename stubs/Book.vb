@@ -9,9 +9,11 @@
 '   conditional formats fcsall), the text of the column content of the template's row in the table
 '   workbooks (rtId, ver, content, locked: the lock area, caption: the save button's; any other
 '   column is an attribute of rt); process/tasks and the routes from one task to the next.
-' - the record <rc i tki wis1 newwi>: d/t/r/f of the case's saved rows (table tabledata, a column
-'   F<field id> a field; empty values left out), and ops (the drop-down lists: table droplists, sn
-'   and v).
+' - the record <rc i ti wi tki wis1 newwi>: d/t/r/f of the case's saved rows (table tabledata, a
+'   column F<field id> a field; empty values left out), and ops (the drop-down lists: table
+'   droplists, sn and v).
+' SaveCase stores a record back (with the work items of the next task); getNextTask names the tasks
+' that follow a work item's.
 Imports System.Data
 Imports System.Xml
 
@@ -42,15 +44,133 @@ Namespace Book
             Return connect(server, db)
         End Function
 
-        ''' <summary>A new case of template rtId: no record yet, and no work item until it is saved.</summary>
+        ''' <summary>
+        ''' A new case of template rtId: no record yet. For a template with tasks, wiId is the number its
+        ''' work item at the first task will have; the item is stored when the case is saved.
+        ''' </summary>
         Public Function NewOne(ByVal rtId As String, ByVal kind As String, Optional ByVal x As String = "") As Boolean
             ClearErr()
             If Not Load(rtId) Then Return False
-            wiId = ""
-            wiNo = ""
-            taskName = ""
+            Dim first As DataRow = Find("tasks", "rtId", rtId).OrderBy(Function(t) Num(t, "no")).FirstOrDefault()
+            Dim wi As DataRow = Nothing
+            If first IsNot Nothing Then
+                wi = Store.Table("workitems", "tid", "state1").NewRow()
+                wi("id") = CStr(NextId("workitems"))
+                wi("tid") = Txt(first, "id")
+            End If
+            wiId = Txt(wi, "id")
+            wiNo = CStr(IIf(first Is Nothing, "", "0"))
+            taskName = Txt(first, "name")
             qryOnly = Flag(FindOne("templates", "id", rtId), "qryOnly")
-            rcSpec = Workbooks.Record(rtId, "", Nothing)
+            rcSpec = Workbooks.Record(rtId, "", wi)
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' The tasks that follow the work item's (of the record's task tki when the item is not stored
+        ''' yet): &lt;tks&gt;&lt;tk n tid tr="0" me="0"/&gt;…, "" after the last task. method is 0:
+        ''' the participants are chosen.
+        ''' </summary>
+        Public Function getNextTask(ByRef nextTask As String, ByVal wiId As String, ByVal tp As String, ByVal rc As String, ByRef method As Integer) As Boolean
+            ClearErr()
+            Dim x As New XmlDocument
+            x.LoadXml(rc)
+            Dim tid As String = Txt(FindOne("workitems", "id", wiId), "tid")
+            If tid = "" Then tid = x.DocumentElement.GetAttribute("tki")
+            Dim task As DataRow = FindOne("tasks", "id", tid)
+            If task Is Nothing Then Return Fail(vbObjectError + 45, "No task " & tid)
+            method = 0
+            nextTask = ""
+            Dim nexts() As DataRow = Find("tasks", "rtId", Txt(task, "rtId")).Where(Function(t) Num(t, "no") = Num(task, "no") + 1).ToArray()
+            If nexts.Length = 0 Then Return True
+            Dim doc As New XmlDocument
+            Dim root As XmlElement = doc.AppendChild(doc.CreateElement("tks"))
+            For Each t As DataRow In nexts
+                Dim tk As XmlElement = root.AppendChild(doc.CreateElement("tk"))
+                tk.SetAttribute("n", Txt(t, "name"))
+                tk.SetAttribute("tid", Txt(t, "id"))
+                tk.SetAttribute("tr", "0")
+                tk.SetAttribute("me", "0")
+            Next
+            nextTask = doc.OuterXml
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Stores the record rc of template tp: its case (created when rc's i is "", which then gets
+        ''' the new id), description (the index i/idx), period (i/tm) and department (i/@fd), and its
+        ''' rows d/t/r/f (a date as yyyy-MM-dd). With a work item (rc's wi), the item is stored when it
+        ''' is new; unless saveTemp (a draft), it is handled and each next task i//tk gets a work item
+        ''' for every user of its uid (a comma list), which must not be empty.
+        ''' </summary>
+        Public Function SaveCase(ByVal tp As String, ByRef rc As String, Optional ByVal x As String = "", Optional ByVal saveTemp As Boolean = False,
+                                 Optional ByRef updId As String = "", Optional ByRef savePrompt As String = "") As Boolean
+            ClearErr()
+            Dim tpDoc As New XmlDocument, rcDoc As New XmlDocument
+            tpDoc.LoadXml(tp)
+            rcDoc.LoadXml(rc)
+            Dim root As XmlElement = rcDoc.DocumentElement
+            Dim info As XmlElement = root.SelectSingleNode("i")
+            Dim tks As XmlNodeList = root.SelectNodes("i//tk")
+            If Not saveTemp Then
+                For Each tk As XmlElement In tks
+                    If tk.GetAttribute("uid").Trim() = "" Then Return Fail(vbObjectError + 48, "Choose the participants of " & tk.GetAttribute("n") & ".")
+                Next
+            End If
+            SyncLock Store.Lock
+                Dim rcId As String = root.GetAttribute("i")
+                Dim cs As DataRow
+                If rcId = "" Then
+                    Dim rtId As String = tpDoc.DocumentElement.GetAttribute("i")
+                    cs = Store.Add("cases", "rtId", rtId, "filler", mUserId, "fillTime", Now.ToString("s"))
+                    rcId = Txt(cs, "id")
+                    If Find("tasks", "rtId", rtId).Length > 0 Then Store.Table("cases", "piId") : cs("piId") = rcId
+                Else
+                    cs = FindOne("cases", "id", rcId)
+                    If cs Is Nothing Then Return Fail(vbObjectError + 20, "No case " & rcId)
+                End If
+                Store.Table("cases", "description", "timeDesc", "tm", "fillDept")
+                If info IsNot Nothing Then
+                    If info.SelectSingleNode("idx") IsNot Nothing AndAlso info.SelectSingleNode("idx").InnerText <> "" Then cs("description") = info.SelectSingleNode("idx").InnerText
+                    If info.SelectSingleNode("tm") IsNot Nothing Then cs("timeDesc") = info.SelectSingleNode("tm").InnerText : cs("tm") = info.SelectSingleNode("tm").OuterXml
+                    cs("fillDept") = info.GetAttribute("fd")
+                End If
+                For Each old As DataRow In Find("tabledata", "rcId", rcId)
+                    old.Delete()
+                Next
+                Store.Table("tabledata").AcceptChanges()
+                For Each r As XmlElement In root.SelectNodes("d/t/r")
+                    Dim row As DataRow = Store.Add("tabledata", "tableId", CType(r.ParentNode, XmlElement).GetAttribute("i"), "rcId", rcId)
+                    For Each f As XmlElement In r.SelectNodes("f")
+                        Dim v As String = f.GetAttribute("v")
+                        If f.GetAttribute("bt") = "3" AndAlso IsNumeric(v) Then v = Date.FromOADate(CDbl(v)).ToString("yyyy-MM-dd")
+                        Store.Table("tabledata", "F" & f.GetAttribute("i"))
+                        row("F" & f.GetAttribute("i")) = v
+                    Next
+                Next
+                Dim wiId As String = root.GetAttribute("wi")
+                If wiId <> "" Then
+                    Dim wi As DataRow = FindOne("workitems", "id", wiId)
+                    If wi Is Nothing OrElse Txt(wi, "rcId") <> rcId Then
+                        wi = Store.Add("workitems", "id", CStr(IIf(wi Is Nothing, wiId, NextId("workitems"))), "tid", root.GetAttribute("tki"), "rcId", rcId, "userId", mUserId,
+                                       "state", "0", "state1", "0", "sendBy", mUserId, "sendTime", Now.ToString("s"))
+                    End If
+                    Store.Table("workitems", "description", "completeTime", "prevWi")
+                    wi("description") = Txt(cs, "description")
+                    If Not saveTemp Then
+                        wi("state") = "2"
+                        wi("completeTime") = Now.ToString("s")
+                        For Each tk As XmlElement In tks
+                            For Each uid As String In tk.GetAttribute("uid").Split(","c)
+                                Store.Add("workitems", "tid", tk.GetAttribute("tid"), "rcId", rcId, "userId", uid.Trim(), "state", "0", "state1", "0",
+                                          "sendBy", mUserId, "sendTime", Now.ToString("s"), "description", Txt(cs, "description"), "prevWi", Txt(wi, "id"))
+                            Next
+                        Next
+                    End If
+                End If
+                root.SetAttribute("i", rcId)
+            End SyncLock
+            rc = rcDoc.OuterXml
             Return True
         End Function
 
@@ -176,6 +296,7 @@ Namespace Book
                 task.SetAttribute("name", Txt(kr, "name"))
                 task.SetAttribute("type", CStr(IIf(before = "", 1, 0)))
                 task.SetAttribute("flag", "0")
+                If Txt(kr, "canUntread") <> "" Then task.SetAttribute("canUntread", Txt(kr, "canUntread"))
                 If before <> "" Then
                     Dim route As XmlElement = routes.AppendChild(doc.CreateElement("route"))
                     route.AppendChild(doc.CreateElement("fromTask")).InnerText = before
@@ -191,10 +312,12 @@ Namespace Book
             Dim doc As New XmlDocument
             Dim root As XmlElement = doc.AppendChild(doc.CreateElement("rc"))
             root.SetAttribute("i", rcId)
+            root.SetAttribute("ti", rtId)
             If wi IsNot Nothing Then
+                root.SetAttribute("wi", Txt(wi, "id"))
                 root.SetAttribute("tki", Txt(wi, "tid"))
                 root.SetAttribute("wis1", CStr(Num(wi, "state1")))
-                root.SetAttribute("newwi", "0")
+                root.SetAttribute("newwi", CStr(IIf(wi.RowState = DataRowState.Detached, 1, 0)))
             End If
             Dim d As XmlElement = root.AppendChild(doc.CreateElement("d"))
             Dim lists As New List(Of String)

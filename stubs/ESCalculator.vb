@@ -1,5 +1,6 @@
 ' Stand-in for the application server's ESCalculator library: evaluates a cell formula whose
-' references the caller has already replaced by values.
+' references the caller has already replaced by values, and seals the messages of the spreadsheet
+' client.
 Imports System.Data
 
 Namespace ESCalculator
@@ -49,6 +50,33 @@ Namespace ESCalculator
             Catch ex As Exception
                 Return "#VALUE!"
             End Try
+        End Function
+        ''' <summary>
+        ''' Encrypts a message (such as a record the spreadsheet client sends) with a key: AES over the
+        ''' key's SHA-256, a random IV before the cipher text, all in Base64.
+        ''' </summary>
+        Public Function EncryptMessage(ByVal msg As String, ByVal key As String) As String
+            Using aes As Security.Cryptography.Aes = MessageCipher(key)
+                aes.GenerateIV()
+                Dim plain() As Byte = Text.Encoding.UTF8.GetBytes(msg)
+                Dim sealed() As Byte = aes.CreateEncryptor().TransformFinalBlock(plain, 0, plain.Length)
+                Return Convert.ToBase64String(aes.IV.Concat(sealed).ToArray())
+            End Using
+        End Function
+
+        ''' <summary>The message EncryptMessage sealed with the same key.</summary>
+        Public Function DecryptMessage(ByVal msg As String, ByVal key As String) As String
+            Dim all() As Byte = Convert.FromBase64String(msg)
+            Using aes As Security.Cryptography.Aes = MessageCipher(key)
+                aes.IV = all.Take(16).ToArray()
+                Return Text.Encoding.UTF8.GetString(aes.CreateDecryptor().TransformFinalBlock(all, 16, all.Length - 16))
+            End Using
+        End Function
+
+        Private Shared Function MessageCipher(ByVal key As String) As Security.Cryptography.Aes
+            Dim aes As Security.Cryptography.Aes = Security.Cryptography.Aes.Create()
+            aes.Key = Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.UTF8.GetBytes(key))
+            Return aes
         End Function
     End Class
 End Namespace

@@ -127,6 +127,7 @@ Namespace ESSvr
             ClearErr()
             Dim r As DataRow = FindOne("cases", "id", value)
             If r Is Nothing Then Return Fail(-20, "No case " & CStr(value))
+            mRow = r
             rtId = Txt(r, "rtId")
             RepName = Txt(FindOne("templates", "id", rtId), "name")
             description = Txt(r, "description")

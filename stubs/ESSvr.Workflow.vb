@@ -174,9 +174,10 @@ Namespace ESSvr
         ''' <summary>
         ''' Takes back the work item named by op's wi. One to do is taken off the lists when undo is
         ''' set (redo fails: it is not handled yet). A handled one is the user's to do again, sent now,
-        ''' and the items it sent on are withdrawn, unless one of them has been handled.
+        ''' and the items it sent on are withdrawn, unless one of them has been handled; when they are
+        ''' sent back (sentBack, the form's Send back), they count as handled instead.
         ''' </summary>
-        Public Function reDoWorkItem(ByVal op As String, ByVal undo As Boolean, ByVal a As Boolean, ByVal b As Boolean, ByVal data As String, ByVal c As String) As Boolean
+        Public Function reDoWorkItem(ByVal op As String, ByVal undo As Boolean, ByVal sentBack As Boolean, ByVal b As Boolean, ByVal data As String, ByVal c As String) As Boolean
             ClearErr()
             Dim x As New Xml.XmlDocument
             x.LoadXml(op)
@@ -191,7 +192,8 @@ Namespace ESSvr
                     Return Fail(-44, "The next step has been handled already.")
                 Else
                     For Each r As DataRow In nexts
-                        r("state") = "3"
+                        r("state") = CStr(IIf(sentBack, "2", "3"))
+                        If sentBack Then r("completeTime") = Now.ToString("s")
                     Next
                     wi("state") = "0"
                     wi("completeTime") = ""
@@ -233,9 +235,13 @@ Namespace ESSvr
     Partial Public Class Template
         Inherits ServerObject
 
-        ''' <summary>The tables of template repref in their order; Nothing when there is no such template.</summary>
-        Public Function GetTables(ByVal repref As String, ByVal a As Integer, ByVal b As Integer, ByVal c As Short) As ESData.ESTables
+        ''' <summary>
+        ''' The tables of template repref ("": the one GetOne loaded) in their order; Nothing when there
+        ''' is no such template.
+        ''' </summary>
+        Public Function GetTables(ByVal repref As String, ByVal a As Integer, Optional ByVal b As Integer = -1, Optional ByVal c As Short = -1) As ESData.ESTables
             ClearErr()
+            If repref = "" Then repref = CStr(Id)
             If FindOne("templates", "id", repref) Is Nothing Then
                 Fail(-46, "No template " & repref)
                 Return Nothing

@@ -171,6 +171,102 @@ function moveEdit(dir) {
     if (td) beginEdit(td);
 }
 
+// Saving (the toolbar's Save, Save Draft and Send back): the cells typed in since the last save go to
+// verify.aspx, which writes them into the book and checks them (a draft or a sending back does not
+// ask for the required cells); errors mark their cells and stop the save. Then the save dialog,
+// ES.ActiveBook.saveUrl with submit naming the button, opens over the form: preSave.aspx saves and
+// answers through handleSaveResponse, OpenPrint or handleSaveOut.
+function saveBook(btn) {
+    commitEdit();
+    var k = /[?&]k=([^&]*)/.exec(ES.ActiveBook.saveUrl)[1];
+    var req = new XMLHttpRequest();
+    req.open("POST", "../Appfunc/verify.aspx?k=" + k, true);
+    req.setRequestHeader("Content-Type", "application/x-www-form-urlencoded");
+    req.onload = function () {
+        var res = parseReply(req.responseText);
+        var marked = document.querySelectorAll("td.errCell");
+        for (var i = 0; i < marked.length; i++) marked[i].className = marked[i].className.replace(/ ?errCell/g, "");
+        if (!res.isOk) { markErrors(res); return; }
+        dirtyBuffer.clear();
+        openSaveDialog(ES.ActiveBook.saveUrl + "&submit=" + btn);
+    };
+    req.send("data=" + encodeURIComponent(dirtyBuffer.toJson()) + (btn == "btnSave" ? "" : "&verifynull=false"));
+}
+
+function parseReply(text) {
+    try { return JSON.parse(text); } catch (e) { return eval("(" + text + ")"); }
+}
+
+// The cells of errSpec ({t, r, c, err}) get the class errCell; the first sheet with errors is shown.
+function markErrors(res) {
+    var spec = res.errSpec || [];
+    for (var i = 0; i < spec.length; i++) {
+        var td = document.querySelector("#Grid" + spec[i].t + " td[x='" + spec[i].r + "'][y='" + spec[i].c + "']");
+        if (td) td.className += " errCell";
+    }
+    if (res.errSheetNo !== undefined && res.errSheetNo >= 0) clkSheet(parseInt(res.errSheetNo, 10));
+    showSaveMessage(res.errMsg);
+}
+
+function showSaveMessage(html) {
+    var box = document.getElementById("saveMsg");
+    if (!box) {
+        box = document.createElement("div");
+        box.id = "saveMsg";
+        box.onclick = function () { box.style.display = "none"; };
+        document.body.appendChild(box);
+    }
+    box.innerHTML = html || "";
+    box.style.display = html ? "block" : "none";
+}
+
+function openSaveDialog(url) {
+    var dlg = document.getElementById("saveDialog");
+    if (!dlg) {
+        dlg = document.createElement("div");
+        dlg.id = "saveDialog";
+        dlg.innerHTML = "<iframe name='saveFrame' id='saveFrame'></iframe>";
+        document.body.appendChild(dlg);
+    }
+    dlg.style.display = "block";
+    document.getElementById("saveFrame").src = url;
+}
+
+function closeSaveDialog() {
+    var dlg = document.getElementById("saveDialog");
+    if (dlg) dlg.style.display = "none";
+}
+
+function messageText(html) {
+    var d = document.createElement("div");
+    d.innerHTML = (html || "").replace(/<br>/gi, "\n");
+    return d.textContent;
+}
+
+// The save dialog's answer: the message, then the page the form goes back to (url: the aepUrl, or
+// the form again), or, when newUrl is given, a new form if the user wants to enter another record.
+function handleSaveResponse(url, msg, updId, newUrl) {
+    closeSaveDialog();
+    if (newUrl) {
+        location.href = confirm(messageText(msg)) ? newUrl : url;
+    } else {
+        alert(messageText(msg));
+        location.href = url;
+    }
+}
+
+// As handleSaveResponse, after printing the saved case when the template asks for it (popPrint).
+function OpenPrint(url, msg, updId, newUrl, popPrint) {
+    if (popPrint != "0") window.print();
+    handleSaveResponse(url, msg, updId, newUrl);
+}
+
+// Saved from a login of another site: the form's window closes.
+function handleSaveOut() {
+    closeSaveDialog();
+    window.close();
+}
+
 document.addEventListener("DOMContentLoaded", function () {
     var css = document.getElementById("hidCssFile1");
     if (css && css.value) {
@@ -186,6 +282,10 @@ document.addEventListener("DOMContentLoaded", function () {
         if (menus[id] == "hidden") b.style.display = "none";
         else if (menus[id] == "disable") b.disabled = true;
     }
+    ["btnSave", "btnSaveTempWi", "btnUntreadWi"].forEach(function (id) {
+        var b = document.getElementById(id);
+        if (b) b.addEventListener("click", function () { saveBook(id); });
+    });
     var cur = document.getElementById("txtCurSheet");
     if (cur && cur.value !== "") clkSheet(parseInt(cur.value, 10));
     var total = document.getElementById("PanelTotal");

@@ -20,7 +20,9 @@ Public Class preSave
     Public mRm As System.Resources.ResourceManager
     Public msRptName As String = ""
     '
-    Dim yy%, hy%, qq%, mm%, hm%, td%, ww As Date, dd%, ws%
+    Dim yy%, hy%, qq%, mm%, hm%, td%
+    Dim ww As Date
+    Dim dd%, ws%
     '输出变量，待保存
     Dim msRc As String = ""
     ' Web 窗体设计器所必需的
@@ -230,7 +232,8 @@ Public Class preSave
                 Optional ByVal val As String = "", _
                 Optional ByVal text As String = "")
 
-        Dim i%, iCount As Integer
+        Dim i%
+        Dim iCount As Integer
         Dim oNewItem As System.Web.UI.WebControls.ListItem
         Dim desc$ = ""
         '

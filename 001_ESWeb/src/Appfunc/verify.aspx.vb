@@ -163,7 +163,7 @@ Public Class verify
         If globalmsg <> "" Then st = vbCrLf & Space(2) & globalmsg & vbCrLf
         ' Hashtable order is not kept, so sheets may be listed in any order.
         hte = sheetnos.GetEnumerator
-        Dim bk As Xml.XmlElement = moTpRoot.SelectSingleNode("bk")
+        Dim bk As Xml.XmlElement = moTpRoot.SelectSingleNode("WebContent/bk")
         While hte.MoveNext
             en = hte.Current
             ' Sheet numbers in "t" are zero-based and the template's i is one-based: t=0 finds
