@@ -16,7 +16,7 @@ Public Class FormPageTests
     End Function
 
     ''' <summary>The text and attributes of the cell at row r, column c of sheet n.</summary>
-    Private Shared Function Cell(ByVal page As String, ByVal n As Integer, ByVal r As Integer, ByVal c As Integer) As String
+    Friend Shared Function Cell(ByVal page As String, ByVal n As Integer, ByVal r As Integer, ByVal c As Integer) As String
         Dim grid As String = Regex.Match(page, "<table id=""Grid" & n & """.*?</table>", RegexOptions.Singleline).Value
         Return Regex.Match(grid, "<td x=""" & r & """ y=""" & c & """[^>]*>[^<]*").Value
     End Function

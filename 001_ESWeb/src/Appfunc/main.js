@@ -187,6 +187,7 @@ function saveBook(btn) {
         var marked = document.querySelectorAll("td.errCell");
         for (var i = 0; i < marked.length; i++) marked[i].className = marked[i].className.replace(/ ?errCell/g, "");
         if (!res.isOk) { markErrors(res); return; }
+        showSaveMessage("");
         dirtyBuffer.clear();
         openSaveDialog(ES.ActiveBook.saveUrl + "&submit=" + btn);
     };
