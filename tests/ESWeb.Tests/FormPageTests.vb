@@ -3,8 +3,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The form page (Appfunc/main.aspx) over the stand-in's workbook of "Purchase request" (template 5,
-''' stubs/data/workbooks.xml and workflow.xml): cell C3 Amount, C4 the locked tax rate (20), C5 the
-''' total (C3*(100+C4)/100, red over 1000), sheet 2 the request's lines (a table of 3 rows, grown
+''' stubs/data/workbooks.xml and workflow.xml): cell C3 Amount, C4 the tax rate (20), C5 the
+''' total (C3*(100+C4)/100, red over 1000), C8 the locked currency (EUR), sheet 2 the request's lines (a table of 3 rows, grown
 ''' for case 1's 4 lines).
 ''' </summary>
 <Collection("site")>
@@ -47,7 +47,8 @@ Public Class FormPageTests
         Dim page As String = LogIn("alice").Get("Appfunc/main.aspx?repref=5&isReadOnly=0")
         Assert.Matches("(?s)onclick=""jscript:clkSheet\(0,1\);""[^>]*>Request<.*onclick=""jscript:clkSheet\(1,1\);""[^>]*>Lines<", page)
         Assert.Matches("class=""xlInput"" s=""0"" bt=""1""[^>]*> $", Cell(page, 0, 3, 3))
-        Assert.Matches("class=""xlLocked""[^>]*s=""-1""[^>]*>20$", Cell(page, 0, 4, 3))
+        Assert.Matches("class=""xlInput"" s=""0"" bt=""1""[^>]*>20$", Cell(page, 0, 4, 3))
+        Assert.Matches("class=""xlLocked""[^>]*s=""-1""[^>]*>EUR$", Cell(page, 0, 8, 3))
         Assert.Matches("class=""xlTotal""[^>]*>0.00$", Cell(page, 0, 5, 3))
         Assert.Contains("sn=""priority""", Cell(page, 0, 7, 3))
         Assert.Contains("ops=eval(""({\""priority\"":[\""Low\"",\""Normal\"",\""High\""]})"");", page)
