@@ -50,7 +50,7 @@ Namespace ESSvr
         End Property
 
         ''' <summary>How cases are indexed (0 by default, 1 by a text, 2 by the fields flds, a comma list).</summary>
-        Public Function GetIndexFlag(ByRef type As Short, ByRef flds As String, Optional ByVal x As String = "") As Boolean
+        Public Function GetIndexFlag(ByRef type As Short, Optional ByRef flds As String = "", Optional ByVal x As String = "") As Boolean
             ClearErr()
             If Row Is Nothing Then Return Fail(-46, "No template " & Id)
             type = CShort(Num(Row, "idxType"))

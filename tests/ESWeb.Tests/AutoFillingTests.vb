@@ -42,6 +42,8 @@ Public Class AutoFillingTests
         Assert.Contains("field 2 = 1500", output)
         Assert.Contains("field 7 = 10", output)
         Assert.Contains("field 8 = 1650", output)
+        Assert.Contains("field 5 = 2026-12-31", output)
+        Assert.Contains("field 6 = High", output)
         Assert.Equal("", log)
     End Sub
 
