@@ -147,4 +147,18 @@ Public Class SaveTests
         Assert.Contains("parent.handleSaveResponse(""saveByXl.aspx?", PreSave(b, url & "&aepUrl=saveByXl.aspx", "btnSaveTempWi"))
         Assert.EndsWith(">7.00", FormPageTests.Cell(Process(b, subject), 0, 3, 3))
     End Sub
+
+    <Fact>
+    Public Sub PeriodFollowsTheCycleFromTheFirstMonthAndTheAccountingDay()
+        Dim b, e, info, desc As String
+        ESWeb.inc.pubfunc.TimeCombiner(Rm, 3, 4, 1, 2026, 1, 2, 5, 1, 1, Nothing, 1, 0, b, e, info, desc)
+        Assert.Equal("2026-07-01,2026-09-30", info)
+        Assert.Equal("2026 " & Rm.GetString("00133"), desc)
+        ESWeb.inc.pubfunc.TimeCombiner(Rm, 4, 1, 26, 2026, 1, 1, 3, 1, 1, Nothing, 1, 0, b, e, info, desc)
+        Assert.Equal("2026-03-26,2026-04-25", info)
+        ESWeb.inc.pubfunc.TimeCombiner(Rm, 6, 1, 1, 2026, 1, 1, 2, 1, 3, Nothing, 1, 0, b, e, info, desc)
+        Assert.Equal("2026-02-21,2026-02-28", info)
+        ESWeb.inc.pubfunc.TimeCombiner(Rm, 7, 1, 1, 2026, 1, 1, 12, 1, 1, ESWeb.inc.pubfunc.getMonday(#12/20/2026#), 1, 0, b, e, info, desc)
+        Assert.Equal("2026-12-14,2026-12-20", info)
+    End Sub
 End Class
