@@ -29,7 +29,7 @@ Public Class getExportUrl
         Else
 
             Me.thisConn = CType(Me.Session("conn"), inc.connInfo)
-            If Me.thisConn Is Nothing Then
+            If Me.Session("conn") Is Nothing Then
                 Me.thisConn = New inc.connInfo
             End If
         End If

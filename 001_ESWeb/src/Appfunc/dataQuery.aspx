@@ -5,11 +5,19 @@
 <body>
 <form id="Form1" method="post" runat="server">
 <asp:LinkButton id="btnGotoCond" runat="server">Conditions</asp:LinkButton>
-<span id="export" runat="server">Export the ticked cases</span>
+<span id="export" runat="server" onclick="exportCases()" style="cursor:pointer;text-decoration:underline">Export the ticked cases</span>
+<script type="text/javascript">
+// Opens the export dialog for the ticked cases (Export.aspx?s=ids).
+function exportCases() {
+  var ids = [], c = document.querySelectorAll("input[name=chkExport]:checked");
+  for (var i = 0; i < c.length; i++) ids.push(c[i].value);
+  window.open("Export.aspx?s=" + ids.join(","), "Export", "width=480,height=240");
+}
+</script>
 <p><asp:Label id="lbl1" runat="server"></asp:Label></p>
 <asp:DataGrid id="dbGrid1" runat="server" AllowSorting="True" AutoGenerateColumns="True" OnSortCommand="dataGridSort">
 <Columns>
-<asp:TemplateColumn><ItemTemplate><input type="checkbox" name="chkExport" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn><ItemTemplate><input type="checkbox" name="chkExport" value='<%# Eval("_rcId") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="_rcId" Visible="False"></asp:BoundColumn>
 <asp:ButtonColumn CommandName="Select"></asp:ButtonColumn>
 <asp:HyperLinkColumn Target="_blank" DataNavigateUrlFormatString="../main/procStateFrame.aspx?wi={0}"></asp:HyperLinkColumn>
