@@ -76,8 +76,10 @@ Public Class SaveTests
         Dim b As Browser = LogIn("gary")
         Dim subject As String = "Saved " & Guid.NewGuid().ToString("N").Substring(0, 6)
         Dim url As String = NewCase(b, subject)
-        Dim page As String = PreSave(b, url, "btnSave")
+        Dim page As String = PreSave(b, url, "btnSave", "")
         Assert.Contains(">Approve</span>", page)
+        Assert.Contains("showError.aspx?errMessage=Choose+the+participants+of+Approve.", page)
+        Assert.DoesNotContain("parent.handleSaveResponse(", page)
         Assert.Contains("parent.handleSaveResponse(", PreSave(b, url, "btnSave", "21"))
         b.Get("Appfunc/rcFrame.aspx?repref=5")
         page = b.Get("Appfunc/rptCond.aspx")
@@ -146,6 +148,16 @@ Public Class SaveTests
         Assert.Contains("isOk\"":true", b.Post("RequestUrl/preSaveByXl.aspx?k=" & Regex.Match(url, "[?&]k=([^&]*)").Groups(1).Value, data))
         Assert.Contains("parent.handleSaveResponse(""saveByXl.aspx?", PreSave(b, url & "&aepUrl=saveByXl.aspx", "btnSaveTempWi"))
         Assert.EndsWith(">7.00", FormPageTests.Cell(Process(b, subject), 0, 3, 3))
+    End Sub
+
+    <Fact>
+    Public Sub TemplateWithoutWorkflowSavesAtOnceWithThePeriodOfItsCycle()
+        Dim b As Browser = LogIn("gary")
+        Dim url As String = SaveUrl(b.Get("Appfunc/main.aspx?repref=2&isReadOnly=0"))
+        Assert.Equal("{""isOk"":true}", Verify(b, url, "[{""t"":0,""r"":2,""c"":3,""v"":""Gary""},{""t"":0,""r"":3,""c"":3,""v"":""3""}]"))
+        Assert.Contains("parent.handleSaveResponse(", PreSave(b, url, "btnSave"))
+        b.Get("Appfunc/rcFrame.aspx?repref=2")
+        Assert.Matches("<td>" & Today.ToString("yyyy-MM") & "</td><td>Gary Hall</td>", b.Get("Appfunc/rptQuery.aspx"))
     End Sub
 
     <Fact>
