@@ -91,13 +91,9 @@ Namespace Book
                 tk.SetAttribute("tid", Txt(t, "id"))
                 tk.SetAttribute("tr", "0")
                 tk.SetAttribute("me", "0")
-                ' A task of a job (column jobId) is a role's task: the filler may choose among its
-                ' holders when AssignInRoleUser is 1, else SaveCase gives it to them.
-                If Txt(t, "jobId") <> "" Then
-                    tk.SetAttribute("tr", "1")
-                    tk.SetAttribute("jobid", Txt(t, "jobId"))
-                    tk.SetAttribute("AssignInRoleUser", Txt(t, "AssignInRoleUser"))
-                End If
+                ' The participants the process names for the task (column uid), which an unattended
+                ' save keeps and the save dialog's choice replaces.
+                If Txt(t, "uid") <> "" Then tk.SetAttribute("uid", Txt(t, "uid"))
             Next
             nextTask = doc.OuterXml
             Return True
@@ -108,8 +104,7 @@ Namespace Book
         ''' the new id), description (the index i/idx), period (i/tm) and department (i/@fd), and its
         ''' rows d/t/r/f (a date as yyyy-MM-dd). With a work item (rc's wi), the item is stored when it
         ''' is new; unless saveTemp (a draft), it is handled and each next task i//tk gets a work item
-        ''' for every user of its uid (a comma list), which must not be empty; a role's task (tr 1) that
-        ''' nobody was chosen for goes to the holders of its job.
+        ''' for every user of its uid (a comma list), which must not be empty.
         ''' </summary>
         Public Function SaveCase(ByVal tp As String, ByRef rc As String, Optional ByVal x As String = "", Optional ByVal saveTemp As Boolean = False,
                                  Optional ByRef updId As String = "", Optional ByRef savePrompt As String = "") As Boolean
@@ -122,9 +117,6 @@ Namespace Book
             Dim tks As XmlNodeList = root.SelectNodes("i//tk")
             If Not saveTemp Then
                 For Each tk As XmlElement In tks
-                    If tk.GetAttribute("uid").Trim() = "" AndAlso tk.GetAttribute("tr") = "1" Then
-                        tk.SetAttribute("uid", String.Join(",", Find("userjobs", "jobId", tk.GetAttribute("jobid")).Select(Function(j) Txt(j, "userId"))))
-                    End If
                     If tk.GetAttribute("uid").Trim() = "" Then Return Fail(vbObjectError + 48, "Choose the participants of " & tk.GetAttribute("n") & ".")
                 Next
             End If
