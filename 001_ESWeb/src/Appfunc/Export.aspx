@@ -32,7 +32,7 @@ function doOk() {
 <tr><td><input type="button" id="tdOk" runat="server" value="OK" onclick="doOk()" /> <input type="button" value="Cancel" onclick="window.close()" /></td></tr>
 <tr><td id="message" runat="server"></td></tr>
 </table>
-<input type="hidden" id="hidRtId" runat="server" /><input type="hidden" id="hidRcIds" value="<%# mRcIds %>" />
+<input type="hidden" id="hidRtId" runat="server" />
 </form>
 </body>
 </html>
