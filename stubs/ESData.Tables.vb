@@ -38,8 +38,8 @@ Namespace ESData
         End Function
 
         ''' <summary>A table with a column per field (named as the field) of the given rows; extra columns follow.</summary>
-        Private Function FieldTable(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray extra() As String) As DataTable
-            Dim t As New DataTable
+        Private Function FieldTable(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray extra() As String) As System.Data.DataTable
+            Dim t As New System.Data.DataTable
             Dim flds() As DataRow = Find("fields", "tableId", Id)
             For Each f As DataRow In flds
                 t.Columns.Add(Txt(f, "name"))
@@ -80,7 +80,7 @@ Namespace ESData
                     Return New ADODB.Recordset
                 End Try
             End If
-            Dim t As DataTable
+            Dim t As System.Data.DataTable
             If kind = 0 Then
                 t = FieldTable(rows)
                 hiddenCols = ""

@@ -160,7 +160,7 @@ Namespace ESSvr
             rcId = Num(r, "rcId")
         End Sub
 
-        Public Function GetOne(ByVal wiId As String, ByVal a As Object) As Boolean
+        Public Function GetOne(ByVal wiId As String, Optional ByVal a As Object = Nothing) As Boolean
             ClearErr()
             Dim r As DataRow = FindOne("workitems", "id", wiId)
             If r Is Nothing Then Return Fail(-41, "No work item " & wiId)

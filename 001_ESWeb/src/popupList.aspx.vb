@@ -670,8 +670,8 @@ Public Class popupList
     Private Sub btnShowSearch_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnShowSearch.ServerClick
         tdSearch.Visible = Not tdSearch.Visible
         If ViewState("isMultiSel") = True Then '若为多选，添加checkbox
-            CType(dtGrid.Controls(0), Table).Rows(0).Cells(0).Controls.Clear()
-            CType(dtGrid.Controls(0), Table).Rows(0).Cells(0).Controls.Add(New LiteralControl("<input type='checkbox' id='chkAll'/>&nbsp;全选"))
+            CType(dtGrid.Controls(0), WebControls.Table).Rows(0).Cells(0).Controls.Clear()
+            CType(dtGrid.Controls(0), WebControls.Table).Rows(0).Cells(0).Controls.Add(New LiteralControl("<input type='checkbox' id='chkAll'/>&nbsp;全选"))
         End If
     End Sub
     Private Sub txtPageSize_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtPageSize.TextChanged
