@@ -85,10 +85,10 @@ function selectAll(gridId) {
     document.getElementById("hidSelRules").value = ids.join(",");
 }
 
-// A picture or link of a cell: opens it.
+// A picture of a cell: opens it (an editable cell shows its menu instead).
 function clickImage() {
     var el = window.event && (window.event.target || window.event.srcElement);
-    if (el && el.tagName == "IMG") window.open(el.src, "_blank");
+    if (el && el.tagName == "IMG" && !canEdit(el.closest("td"))) window.open(el.src, "_blank");
 }
 
 // The context menu of a picture (1) or link (0) in an editable cell: remembers what it is for.
@@ -110,8 +110,13 @@ function beginEdit(td) {
     if (!canEdit(td)) return;
     var t = parseInt(td.closest("table").id.substring(4), 10);
     var r = parseInt(td.getAttribute("x"), 10), c = parseInt(td.getAttribute("y"), 10);
+    var bt = td.getAttribute("bt"), spec = (ES.props.treeSpec || {})[td.getAttribute("sn")];
+    ES.pick = { td: td, t: t, r: r, c: c };
+    if (bt == "6" || bt == "7") return fileMenu(td, bt);
+    if (spec) return popUp(td.getAttribute("sn").split(",")[0], arrV[t][r][c], spec[0], paramValues(spec[1], r, c), ES.ActiveBook.taskName || "");
     var list = td.getAttribute("sn") && ops[td.getAttribute("sn")];
     var box = document.createElement(list ? "select" : "input");
+    if (bt == "3") box.type = "date";
     if (list) {
         box.appendChild(document.createElement("option"));
         for (var i = 0; i < list.length; i++) {
@@ -131,7 +136,7 @@ function beginEdit(td) {
         else if (e.key == "Escape") { cancelEdit(); }
         else if (e.key == "Tab") { e.preventDefault(); moveEdit(e.shiftKey ? "p" : "n"); }
     });
-    if (list) box.addEventListener("change", commitEdit);
+    if (list || bt == "3") box.addEventListener("change", commitEdit);
 }
 
 function endEdit(text) {
@@ -171,7 +176,121 @@ function moveEdit(dir) {
     if (td) beginEdit(td);
 }
 
+// A value put into a cell by a picker or a dialog: shown (as html when given) and kept in the buffer.
+function setCell(t, r, c, v, html) {
+    var td = document.querySelector("#Grid" + t + " td[x='" + r + "'][y='" + c + "']");
+    if (td) {
+        if (html) td.innerHTML = html; else td.textContent = v == "" ? "\u00a0" : v;
+    }
+    dirtyBuffer.add(t, r, c, v);
+}
+
+// The chosen row of a pick list (popupList.aspx): its columns go into the cells the list names.
+function fillCells(items) {
+    for (var i = 0; i < items.length; i++) setCell(items[i].t, items[i].r, items[i].c, items[i].v);
+}
+
+// The chosen node(s) of a tree (Scratch.aspx) go into the cell it was opened for.
+function setPicked(v) {
+    setCell(ES.pick.t, ES.pick.r, ES.pick.c, v);
+}
+
+// The values of the cells a popup's filter reads (treeSpec's "sheet:row:col" list; n: this row, r1-r2: rows joined by ":").
+function paramValues(coords, r, c) {
+    if (!coords) return "";
+    return coords.split(",").map(function (p) {
+        var a = p.split(":"), rows = a[1] == "n" ? [r] : a[1].split("-"), cols = a[2] == "n" ? [c] : a[2].split("-"), out = [];
+        for (var i = +rows[0]; i <= +(rows[1] || rows[0]); i++)
+            for (var j = +cols[0]; j <= +(cols[1] || cols[0]); j++) out.push(arrV[a[0]][i][j]);
+        return out.join(":");
+    }).join(",");
+}
+
+function bookKey() { return encodeURIComponent(document.getElementById("hidCssFile").value); }
+
+// Opens the picker of a cell whose field has a tree: the pick list of a reference table when the name is
+// also one of the book's lists (ops), else the tree.
+function popUp(tree, value, fieldId, params, taskName) {
+    var p = ES.pick, e = encodeURIComponent;
+    var q = "?k=" + bookKey() + "&id=" + fieldId + "&paras=" + e(params) + "&taskname=" + e(taskName) + "&t=" + p.t + "&r=" + p.r + "&c=" + p.c;
+    if (ops[tree]) window.open("popupList.aspx" + q + "&name=" + e(tree), "popupList", "width=640,height=480,scrollbars=yes");
+    else window.open("Scratch.aspx" + q + "&treename=" + e(tree) + "&value=" + e(value), "Scratch", "width=360,height=480,scrollbars=yes");
+}
+
+// The upload dialog (insertPic.aspx framing FileUpload.aspx) over the page, for the cell of ES.pick.
+var uploadDialog = {
+    show: function (op) {
+        var p = ES.pick, d = document.createElement("div");
+        p.i = (op == "InsertImage" ? "pic" : "lnk") + p.t + "_" + p.r + "_" + p.c + "_" + Date.now();
+        d.id = "uploadDialog";
+        d.innerHTML = "<iframe src='insertPic.aspx?k=" + bookKey() + "&op=" + op + "&p=" + p.i + "|" + p.t + "-" + p.r + "-" + p.c + "'></iframe>";
+        document.body.appendChild(d);
+    },
+    hide: function () {
+        var d = document.getElementById("uploadDialog");
+        if (d) d.parentNode.removeChild(d);
+    }
+};
+
+// FileUpload's answer: an error text, or the stored file (or the web link) to show in the cell.
+function feedback(err, id, op, name) {
+    uploadDialog.hide();
+    if (err) { alert(err); return; }
+    var p = ES.pick, a = document.createElement("a");
+    a.textContent = name;
+    a.target = "_blank";
+    a.href = op == "InsertLink" ? name : "../chart/" + id;
+    setCell(p.t, p.r, p.c, p.i, op == "InsertImage" ? "<img class='contextmenu1' onclick='if (window.clickImage) clickImage();' src='" + a.href + "'>" : a.outerHTML);
+}
+
+// The menu of a picture (bt 6) or link (bt 7) cell: insert, open, delete.
+function fileMenu(td, bt) {
+    closeMenu();
+    var m = document.createElement("div"), v = arrV[ES.pick.t][ES.pick.r][ES.pick.c], items = [];
+    if (bt == "6") items.push(["Insert picture...", function () { uploadDialog.show("InsertImage"); }]);
+    else items.push(["Attach file...", function () { uploadDialog.show("InsertFile"); }], ["Web link...", function () { uploadDialog.show("InsertLink"); }]);
+    if (v) items.push(["Delete", function () { deleteFile(td, bt); }]);
+    m.id = "cellMenu";
+    items.forEach(function (it) {
+        var b = document.createElement("button");
+        b.type = "button"; b.textContent = it[0];
+        b.onclick = function (e) { e.stopPropagation(); closeMenu(); it[1](); };
+        m.appendChild(b);
+    });
+    td.appendChild(m);
+}
+
+function closeMenu() {
+    var m = document.getElementById("cellMenu");
+    if (m) m.parentNode.removeChild(m);
+}
+
+// Removes the cell's picture or link from the book (FileUpload) and its stored file (delFile).
+function deleteFile(td, bt) {
+    var p = ES.pick, el = td.querySelector("img,a"), src = el ? el.getAttribute("src") || el.getAttribute("href") : "";
+    var body = new URLSearchParams({ OpType: bt == "6" ? "DeleteImage" : "DeleteLink", ExtraParas: arrV[p.t][p.r][p.c] + "|" + p.t + "-" + p.r + "-" + p.c });
+    fetch("FileUpload.aspx?k=" + bookKey(), { method: "POST", body: body, credentials: "same-origin" }).then(function () {
+        if (src.indexOf("../chart/") == 0)
+            return fetch("delFile.aspx", { method: "POST", body: new URLSearchParams({ sfN: decodeURIComponent(src.substring(9)) }), credentials: "same-origin" });
+    }).then(function () { setCell(p.t, p.r, p.c, ""); });
+}
+
+// Prints the book: opts from printoptions.aspx (all: every sheet, landscape, grid: cell borders).
+function printBook(opts) {
+    opts = opts || {};
+    var st = document.createElement("style"), shown = [];
+    st.textContent = "@page { size: " + (opts.landscape ? "landscape" : "portrait") + "; }" + (opts.grid === false ? ".SimpleResultTable td { border: 0; }" : "");
+    document.head.appendChild(st);
+    if (opts.all) [].forEach.call(sheetPanels(), function (d) { if (d.style.display == "none") { shown.push(d); d.style.display = "block"; } });
+    window.print();
+    shown.forEach(function (d) { d.style.display = "none"; });
+    st.parentNode.removeChild(st);
+}
+
 document.addEventListener("DOMContentLoaded", function () {
+    var prints = { tbtn_print: function () { printBook(); }, tbtn_print_preview: function () { printBook(); },
+        tbtn_print_custom: function () { window.open("printoptions.aspx", "printoptions", "width=360,height=300"); } };
+    for (var id in prints) if (document.getElementById(id)) document.getElementById(id).onclick = prints[id];
     var css = document.getElementById("hidCssFile1");
     if (css && css.value) {
         var link = document.createElement("link");
@@ -191,6 +310,8 @@ document.addEventListener("DOMContentLoaded", function () {
     var total = document.getElementById("PanelTotal");
     if (total) total.addEventListener("click", function (e) {
         var td = e.target.closest("td");
+        if (e.target.closest("a,#cellMenu")) return;
+        closeMenu();
         if (td && td.closest("table").id.indexOf("Grid") == 0) beginEdit(td);
     });
 });
