@@ -104,8 +104,8 @@ Namespace ESData
 
         ''' <summary>
         ''' Whether a value passes a condition (op: = &lt;&gt; &gt; &gt;= &lt; &lt;= between like notnull
-        ''' isnull), compared as a number (base type 1), a date (3) or text, ignoring case. like
-        ''' takes % and _ as wildcards; a text without % matches where it is contained.
+        ''' isnull), compared as a number (base type 1), a date (3) or text, ignoring case. like (or
+        ''' Contains, popupList's) takes % and _ as wildcards; a text without % matches where it is contained.
         ''' </summary>
         Private Shared Function Passes(ByVal value As String, ByVal c As Xml.XmlElement, ByVal baseType As Integer) As Boolean
             Dim op As String = c.GetAttribute("op"), v1 As String = c.GetAttribute("v1")
@@ -114,7 +114,7 @@ Namespace ESData
                     Return value = ""
                 Case "notnull"
                     Return value <> ""
-                Case "like"
+                Case "like", "Contains"
                     If Not v1.Contains("%") Then v1 = "%" & v1 & "%"
                     Return Regex.IsMatch(value, "^" & Regex.Escape(v1).Replace("%", ".*").Replace("_", ".") & "$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             End Select

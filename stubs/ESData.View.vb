@@ -31,11 +31,14 @@ Namespace ESData
 
         ''' <summary>
         ''' One page (from 1) of the view's rows that pass where (a &lt;conds&gt; XML or ""), sorted by
-        ''' fld (dir 1 descending); count gets the number of all. A failure gives a closed recordset.
+        ''' fld (dir 1 descending), without repeated rows when distinct; count gets the number of all.
+        ''' For a pick list, fldId names the field filled from the view: flds gets its fill standard's
+        ''' map (ESData.FillStandard) and hidden "" (no column hidden). A failure gives a closed recordset.
         ''' </summary>
         Public Function getData(ByVal viewId As Integer, ByVal pageSize As Integer, ByVal page As Integer, ByRef count As Long, ByVal fld As String, ByVal dir As Integer,
-                                ByVal a As Object, ByVal b As Object, ByVal user As Object, ByVal where As String, ByVal c As String, ByVal d As Integer,
-                                ByVal e As Object, ByVal f As String, ByVal g As String, ByVal h As Integer, ByVal i As String, ByVal j As Boolean) As ADODB.Recordset
+                                Optional ByVal a As Object = Nothing, Optional ByVal b As Object = Nothing, Optional ByVal user As Object = Nothing, Optional ByVal where As String = "",
+                                Optional ByRef hidden As String = "", Optional ByVal fldId As Integer = 0, Optional ByRef flds As Object = Nothing, Optional ByVal f As String = "",
+                                Optional ByVal g As String = "", Optional ByVal h As Integer = 0, Optional ByVal i As String = "", Optional ByVal distinct As Boolean = False) As ADODB.Recordset
             ClearErr()
             Dim r As DataRow = FindOne("views", "id", viewId)
             If r Is Nothing Then
@@ -48,8 +51,14 @@ Namespace ESData
                 Fail(tab.errNumber, tab.errDescription)
                 Return New ADODB.Recordset
             End If
+            If fldId > 0 Then
+                flds = FillStandard.FieldMap(fldId)
+                hidden = ""
+            End If
             Dim wis As New ESSvr.workItems
-            Dim t As DataTable = wis.Sorted(tab.FieldTable(rows), fld, dir)
+            Dim t As System.Data.DataTable = tab.FieldTable(rows)
+            If distinct Then t = t.DefaultView.ToTable(True)
+            t = wis.Sorted(t, fld, dir)
             If t Is Nothing Then
                 Fail(wis.errNumber, wis.errDescription)
                 Return New ADODB.Recordset
