@@ -223,7 +223,7 @@ Public Class FileUpload
                 sFilePath = Server.MapPath("..") & "\chart\" & filePath
                 Dim chartDir As String = Path.GetFullPath(Server.MapPath("..") & "\chart\")
                 Dim fullFilePath As String = Path.GetFullPath(sFilePath)
-                If String.Compare(Path.GetDirectoryName(fullFilePath) & "\", chartDir, True) <> 0 Then
+                If String.Compare(Path.GetDirectoryName(fullFilePath) & Path.DirectorySeparatorChar, chartDir, True) <> 0 Then
                     clickHandler += "feedback(""" & mRm.GetString("00270") & """);"
                     Err = True
                 Else

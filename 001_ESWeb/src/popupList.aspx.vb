@@ -293,7 +293,19 @@ Public Class popupList
 
         Try
             If Not rs Is Nothing Then
-                da.Fill(dt, rs)
+                ' The recordset is copied row by row, as the sibling pages' showGrid does (OleDbDataAdapter.Fill from a recordset is not implemented on Mono).
+                Dim row As System.Data.DataRow, j As Integer
+                For j = 0 To rs.Fields.Count - 1
+                    dt.Columns.Add(rs.Fields.Item(j).Name)
+                Next
+                Do While Not (rs.EOF Or rs.BOF)
+                    row = dt.NewRow
+                    For j = 0 To rs.Fields.Count - 1
+                        row(j) = rs.Fields.Item(j).Value
+                    Next
+                    dt.Rows.Add(row)
+                    rs.MoveNext()
+                Loop
                 rs.Close()
             End If
 

@@ -3,7 +3,7 @@
 <html>
 <head runat="server"><title>Form</title>
 <link rel="stylesheet" href="main.css">
-<script src="main.js"></script>
+<script src="../Appfunc/main.js"></script>
 </head><form id="Form1" method="post" runat="server">
 <input type="hidden" id="hidCssFile" runat="server"><input type="hidden" id="hidCssFile1" runat="server">
 <input type="hidden" id="txtCurSheet" runat="server"><input type="hidden" id="txtCurBtn" runat="server">

@@ -213,8 +213,8 @@ function bookKey() { return encodeURIComponent(document.getElementById("hidCssFi
 function popUp(tree, value, fieldId, params, taskName) {
     var p = ES.pick, e = encodeURIComponent;
     var q = "?k=" + bookKey() + "&id=" + fieldId + "&paras=" + e(params) + "&taskname=" + e(taskName) + "&t=" + p.t + "&r=" + p.r + "&c=" + p.c;
-    if (ops[tree]) window.open("popupList.aspx" + q + "&name=" + e(tree), "popupList", "width=640,height=480,scrollbars=yes");
-    else window.open("Scratch.aspx" + q + "&treename=" + e(tree) + "&value=" + e(value), "Scratch", "width=360,height=480,scrollbars=yes");
+    if (ops[tree]) window.open("../Appfunc/popupList.aspx" + q + "&name=" + e(tree), "popupList", "width=640,height=480,scrollbars=yes");
+    else window.open("../Appfunc/Scratch.aspx" + q + "&treename=" + e(tree) + "&value=" + e(value), "Scratch", "width=360,height=480,scrollbars=yes");
 }
 
 // The upload dialog (insertPic.aspx framing FileUpload.aspx) over the page, for the cell of ES.pick.
@@ -223,7 +223,7 @@ var uploadDialog = {
         var p = ES.pick, d = document.createElement("div");
         p.i = (op == "InsertImage" ? "pic" : "lnk") + p.t + "_" + p.r + "_" + p.c + "_" + Date.now();
         d.id = "uploadDialog";
-        d.innerHTML = "<iframe src='insertPic.aspx?k=" + bookKey() + "&op=" + op + "&p=" + p.i + "|" + p.t + "-" + p.r + "-" + p.c + "'></iframe>";
+        d.innerHTML = "<iframe src='../Appfunc/insertPic.aspx?k=" + bookKey() + "&op=" + op + "&p=" + p.i + "|" + p.t + "-" + p.r + "-" + p.c + "'></iframe>";
         document.body.appendChild(d);
     },
     hide: function () {
@@ -236,11 +236,11 @@ var uploadDialog = {
 function feedback(err, id, op, name) {
     uploadDialog.hide();
     if (err) { alert(err); return; }
-    var p = ES.pick, a = document.createElement("a");
-    a.textContent = name;
-    a.target = "_blank";
-    a.href = op == "InsertLink" ? name : "../chart/" + id;
-    setCell(p.t, p.r, p.c, p.i, op == "InsertImage" ? "<img class='contextmenu1' onclick='if (window.clickImage) clickImage();' src='" + a.href + "'>" : a.outerHTML);
+    var p = ES.pick, a = document.createElement(op == "InsertImage" ? "img" : "a");
+    a.setAttribute(op == "InsertImage" ? "src" : "href", op == "InsertLink" ? name : "../chart/" + id);
+    if (op == "InsertImage") a.setAttribute("onclick", "if (window.clickImage) clickImage();");
+    else { a.textContent = name; a.target = "_blank"; }
+    setCell(p.t, p.r, p.c, p.i, a.outerHTML);
 }
 
 // The menu of a picture (bt 6) or link (bt 7) cell: insert, open, delete.
@@ -269,9 +269,9 @@ function closeMenu() {
 function deleteFile(td, bt) {
     var p = ES.pick, el = td.querySelector("img,a"), src = el ? el.getAttribute("src") || el.getAttribute("href") : "";
     var body = new URLSearchParams({ OpType: bt == "6" ? "DeleteImage" : "DeleteLink", ExtraParas: arrV[p.t][p.r][p.c] + "|" + p.t + "-" + p.r + "-" + p.c });
-    fetch("FileUpload.aspx?k=" + bookKey(), { method: "POST", body: body, credentials: "same-origin" }).then(function () {
+    fetch("../Appfunc/FileUpload.aspx?k=" + bookKey(), { method: "POST", body: body, credentials: "same-origin" }).then(function () {
         if (src.indexOf("../chart/") == 0)
-            return fetch("delFile.aspx", { method: "POST", body: new URLSearchParams({ sfN: decodeURIComponent(src.substring(9)) }), credentials: "same-origin" });
+            return fetch("../Appfunc/delFile.aspx", { method: "POST", body: new URLSearchParams({ sfN: decodeURIComponent(src.substring(9)) }), credentials: "same-origin" });
     }).then(function () { setCell(p.t, p.r, p.c, ""); });
 }
 
@@ -289,7 +289,7 @@ function printBook(opts) {
 
 document.addEventListener("DOMContentLoaded", function () {
     var prints = { tbtn_print: function () { printBook(); }, tbtn_print_preview: function () { printBook(); },
-        tbtn_print_custom: function () { window.open("printoptions.aspx", "printoptions", "width=360,height=300"); } };
+        tbtn_print_custom: function () { window.open("../Appfunc/printoptions.aspx", "printoptions", "width=360,height=300"); } };
     for (var id in prints) if (document.getElementById(id)) document.getElementById(id).onclick = prints[id];
     var css = document.getElementById("hidCssFile1");
     if (css && css.value) {

@@ -28,7 +28,7 @@ function pick(rows) {
     for (var i = 0; i < moArrV.length; i++) {
       var col = grid.names.indexOf(moArrV[i].v), a = moArrV[i];
       if (col < 0) continue;
-      items.push({ t: a.t, r: a.r + (miTabStyle == 1 ? k : 0), c: a.c + (miTabStyle == 2 ? k : 0), v: rows[k].cells[col].textContent.trim() });
+      items.push({ t: +a.t, r: +a.r + (miTabStyle == 1 ? k : 0), c: +a.c + (miTabStyle == 2 ? k : 0), v: rows[k].cells[col].textContent.trim() });
     }
   opener.fillCells(items);
   window.close();
