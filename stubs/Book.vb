@@ -10,7 +10,8 @@
 '   workbooks (rtId, ver, content, locked: the lock area, caption: the save button's; any other
 '   column is an attribute of rt); process/tasks and the routes from one task to the next.
 ' - the record <rc i ti wi tki wis1 newwi>: d/t/r/f of the case's saved rows (table tabledata, a
-'   column F<field id> a field; empty values left out), and ops (the drop-down lists: table
+'   column F<field id> a field; empty values left out), the case's pictures and links (pics, links:
+'   as the form page last saved them, kept in the case's columns pics and links), and ops (the drop-down lists: table
 '   droplists, sn and v).
 ' SaveCase stores a record back (with the work items of the next task); getNextTask names the tasks
 ' that follow a work item's.
@@ -129,7 +130,10 @@ Namespace Book
                     cs = FindOne("cases", "id", rcId)
                     If cs Is Nothing Then Return Fail(vbObjectError + 20, "No case " & rcId)
                 End If
-                Store.Table("cases", "description", "timeDesc", "tm", "fillDept")
+                Store.Table("cases", "description", "timeDesc", "tm", "fillDept", "pics", "links")
+                For Each n As String In New String() {"pics", "links"}
+                    cs(n) = If(root.SelectSingleNode(n) Is Nothing, "", root.SelectSingleNode(n).OuterXml)
+                Next
                 If info IsNot Nothing Then
                     If info.SelectSingleNode("idx") IsNot Nothing AndAlso info.SelectSingleNode("idx").InnerText <> "" Then cs("description") = info.SelectSingleNode("idx").InnerText
                     If info.SelectSingleNode("tm") IsNot Nothing Then cs("timeDesc") = info.SelectSingleNode("tm").InnerText : cs("tm") = info.SelectSingleNode("tm").OuterXml
@@ -320,6 +324,12 @@ Namespace Book
                 root.SetAttribute("newwi", CStr(IIf(wi.RowState = DataRowState.Detached, 1, 0)))
             End If
             Dim d As XmlElement = root.AppendChild(doc.CreateElement("d"))
+            For Each n As String In New String() {"pics", "links"}
+                If Txt(FindOne("cases", "id", rcId), n) = "" Then Continue For
+                Dim x As New XmlDocument
+                x.LoadXml(Txt(FindOne("cases", "id", rcId), n))
+                root.AppendChild(doc.ImportNode(x.DocumentElement, True))
+            Next
             Dim lists As New List(Of String)
             For Each tr As DataRow In Find("tables", "rtId", rtId)
                 Dim flds() As DataRow = Find("fields", "tableId", Txt(tr, "id"))
