@@ -78,7 +78,7 @@ Public Class FormCalcTests
         Assert.Matches("\{(?=[^}]*""r"":""4"")(?=[^}]*""txt"":""5"")[^}]*\}", answer)
         Assert.Matches("\{(?=[^}]*""r"":""5"")(?=[^}]*""txt"":""1,050.00"")[^}]*\}", answer)
         answer = Post(b, "RequestUrl/applyRules.aspx?k=" & key, "data", "[]", "useBy", "rules", "t", "Grid0", "r", "0", "c", "0", "rules", "2", "input", "")
-        Assert.Contains("""ops"":{""priority"":[""Low"",""Normal"",""High"",""Urgent""]}", answer)
+        Assert.Contains("""ops"":{""supplier"":[],""priority"":[""Low"",""Normal"",""High"",""Urgent""]}", answer)
         answer = Post(b, "RequestUrl/applyRules.aspx?k=" & key, "data", "[]", "useBy", "rules", "t", "Grid0", "r", "0", "c", "0", "rules", "9", "input", "")
         Assert.Contains("""errMsg"":""No rule 9""", answer)
     End Sub

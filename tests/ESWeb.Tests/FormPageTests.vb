@@ -50,7 +50,7 @@ Public Class FormPageTests
         Assert.Matches("class=""xlLocked""[^>]*s=""-1""[^>]*>20$", Cell(page, 0, 4, 3))
         Assert.Matches("class=""xlTotal""[^>]*>0.00$", Cell(page, 0, 5, 3))
         Assert.Contains("sn=""priority""", Cell(page, 0, 7, 3))
-        Assert.Contains("ops=eval(""({\""priority\"":[\""Low\"",\""Normal\"",\""High\""]})"");", page)
+        Assert.Contains("ops=eval(""({\""supplier\"":[],\""priority\"":[\""Low\"",\""Normal\"",\""High\""]})"");", page)
         Assert.Contains("ES.ActiveBook.readonly = false;", page)
         Assert.Contains("""hidCssFile1"" type=""hidden"" value=""5.1.css""", page)
     End Sub
