@@ -61,11 +61,11 @@ Public Class CellPickerTests
     <Fact>
     Public Sub PictureFileAndWebLinkStayWithTheSavedCaseAndTheDeletedPictureIsGone()
         Dim k As String = Nothing, url As String = Nothing, b As Browser = NewCase("gary", k, url), id As String = Guid.NewGuid().ToString("N").Substring(0, 8)
-        Assert.Equal("feedback("""", ""p" & id & "_dot.png"", ""InsertImage"",""dot.png"");", Upload(b, k, "InsertImage", "p" & id & "|0-11-3", "dot.png", Png))
-        Assert.Equal("feedback("""", ""f" & id & "_notes.txt"", ""InsertFile"",""notes.txt"");", Upload(b, k, "InsertFile", "f" & id & "|0-12-3", "notes.txt", Encoding.UTF8.GetBytes("notes")))
-        Assert.Equal("feedback("""", ""w" & id & """, ""InsertLink"", ""https://example.org/"");", Upload(b, k, "InsertLink", "w" & id & "|0-13-3", "", New Byte() {}, "https://example.org/"))
-        Dim cells As String = "[{""t"":0,""r"":2,""c"":3,""v"":""Files " & id & """},{""t"":0,""r"":3,""c"":3,""v"":""8""},{""t"":0,""r"":11,""c"":3,""v"":""p" & id &
-            """},{""t"":0,""r"":12,""c"":3,""v"":""f" & id & """},{""t"":0,""r"":13,""c"":3,""v"":""w" & id & """}]"
+        Assert.Equal("feedback("""", ""p" & id & "_dot.png"", ""InsertImage"",""dot.png"");", Upload(b, k, "InsertImage", "p" & id & "|0-12-3", "dot.png", Png))
+        Assert.Equal("feedback("""", ""f" & id & "_notes.txt"", ""InsertFile"",""notes.txt"");", Upload(b, k, "InsertFile", "f" & id & "|0-13-3", "notes.txt", Encoding.UTF8.GetBytes("notes")))
+        Assert.Equal("feedback("""", ""w" & id & """, ""InsertLink"", ""https://example.org/"");", Upload(b, k, "InsertLink", "w" & id & "|0-14-3", "", New Byte() {}, "https://example.org/"))
+        Dim cells As String = "[{""t"":0,""r"":2,""c"":3,""v"":""Files " & id & """},{""t"":0,""r"":3,""c"":3,""v"":""8""},{""t"":0,""r"":12,""c"":3,""v"":""p" & id &
+            """},{""t"":0,""r"":13,""c"":3,""v"":""f" & id & """},{""t"":0,""r"":14,""c"":3,""v"":""w" & id & """}]"
         Assert.Equal("{""isOk"":true}", b.Post("Appfunc/verify.aspx?k=" & Uri.EscapeDataString(k), New Dictionary(Of String, String) From {{"data", cells}}))
         url &= "&submit=btnSave"
         Assert.Contains("parent.handleSaveResponse(", b.PostBack(b.Get(url), url, "GridUser$ctl01$txtUser", "21", "btnSave", "Save"))
@@ -73,14 +73,14 @@ Public Class CellPickerTests
         Dim page As String = b.PostBack(b.Get("Appfunc/rptCond.aspx"), "Appfunc/rptCond.aspx", "cbofiller", "-1", "cbofillDept", "All", "txtrepName", "",
                                          "txtkeywords", "Files " & id, "txtfillTime1", "", "txtfillTime2", "", "btnQry", "Query")
         page = b.Get("Appfunc/main.aspx?repref=5&flag=R&rcId=" & Regex.Match(page, "rcId=(\d+)").Groups(1).Value)
-        Assert.Contains("src='../chart/p" & id & "_dot.png'", Cell(page, 11))
-        Assert.Matches("href=""../chart/f" & id & "_notes.txt""[^>]*>notes.txt</a>", Cell(page, 12))
-        Assert.Matches("href=""https://example.org/""[^>]*>https://example.org/</a>", Cell(page, 13))
+        Assert.Contains("src='../chart/p" & id & "_dot.png'", Cell(page, 12))
+        Assert.Matches("href=""../chart/f" & id & "_notes.txt""[^>]*>notes.txt</a>", Cell(page, 13))
+        Assert.Matches("href=""https://example.org/""[^>]*>https://example.org/</a>", Cell(page, 14))
         Assert.Equal(Png, New WebClient().DownloadData(Site.Root & "chart/p" & id & "_dot.png"))
 
         b = NewCase("gary", k)
-        Upload(b, k, "InsertImage", "p" & id & "|0-11-3", "dot.png", Png)
-        Assert.Equal("{""isOk"":true}", b.Post("Appfunc/FileUpload.aspx?k=" & Uri.EscapeDataString(k), New Dictionary(Of String, String) From {{"OpType", "DeleteImage"}, {"ExtraParas", "p" & id & "|0-11-3"}}))
+        Upload(b, k, "InsertImage", "p" & id & "|0-12-3", "dot.png", Png)
+        Assert.Equal("{""isOk"":true}", b.Post("Appfunc/FileUpload.aspx?k=" & Uri.EscapeDataString(k), New Dictionary(Of String, String) From {{"OpType", "DeleteImage"}, {"ExtraParas", "p" & id & "|0-12-3"}}))
         Assert.Equal("{""isOk"":true,""bOk"":true}", b.Post("Appfunc/delFile.aspx", New Dictionary(Of String, String) From {{"sfN", "p" & id & "_dot.png"}}))
         Assert.Throws(Of WebException)(Function() New WebClient().DownloadData(Site.Root & "chart/p" & id & "_dot.png"))
     End Sub
@@ -88,10 +88,10 @@ Public Class CellPickerTests
     <Fact>
     Public Sub PickListHandsTwoCellsTheChosenRowAndItsSearchCanFindNothing()
         Dim k As String = Nothing, b As Browser = NewCase("alice", k)
-        Dim url As String = "Appfunc/popupList.aspx?k=" & Uri.EscapeDataString(k) & "&id=30&paras=&taskname=&t=0&r=8&c=3&name=supplier"
+        Dim url As String = "Appfunc/popupList.aspx?k=" & Uri.EscapeDataString(k) & "&id=30&paras=&taskname=&t=0&r=9&c=3&name=supplier"
         Dim page As String = b.Get(url)
         Assert.Matches("(?s)<td>Acme Office</td><td>555-0100</td>.*<td>Brightline Tech</td>.*<td>Coastal Paper</td>", page)
-        Assert.Contains("{\""txt\"":\""\"",\""c\"":\""3\"",\""t\"":\""0\"",\""r\"":\""8\"",\""v\"":\""Supplier\""},{\""txt\"":\""\"",\""c\"":\""3\"",\""t\"":\""0\"",\""r\"":\""9\"",\""v\"":\""Phone\""}", page)
+        Assert.Contains("{\""txt\"":\""\"",\""c\"":\""3\"",\""t\"":\""0\"",\""r\"":\""9\"",\""v\"":\""Supplier\""},{\""txt\"":\""\"",\""c\"":\""3\"",\""t\"":\""0\"",\""r\"":\""10\"",\""v\"":\""Phone\""}", page)
         page = b.PostBack(page, url, "__EVENTTARGET", "btnShowSearch")
         Dim found As String = b.PostBack(page, url, "searchName0", "s42_2", "searchOp0", "Contains", "searchValue0", "york", "btnSearch", "Search")
         Assert.Contains("id=""lblRecordNum"">1<", found)
@@ -104,7 +104,7 @@ Public Class CellPickerTests
     <Fact>
     Public Sub TreePickerShowsTheTwoLevelTreeForLeavesOnly()
         Dim k As String = Nothing, b As Browser = NewCase("alice", k)
-        Dim page As String = b.Get("Appfunc/Scratch.aspx?k=" & Uri.EscapeDataString(k) & "&id=32&paras=&taskname=&t=0&r=10&c=3&treename=category&value=")
+        Dim page As String = b.Get("Appfunc/Scratch.aspx?k=" & Uri.EscapeDataString(k) & "&id=32&paras=&taskname=&t=0&r=11&c=3&treename=category&value=")
         Assert.Contains("<a data-id=""1"" data-type=""nonleaf"" target="""">IT</a><ul><li class=""collapsed""><a data-id=""11"" data-type=""leaf"" target="""">Laptops</a>", page)
         Assert.Contains("<a data-id=""22"" data-type=""leaf"" target="""">Stationery</a>", page)
         Assert.Contains("initTree(true,false,0,0,0,'');", page)
