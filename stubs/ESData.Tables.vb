@@ -41,8 +41,8 @@ Namespace ESData
         ''' A table with a column per field (named as the field, a number for base type 1) of the
         ''' given rows; extra columns follow.
         ''' </summary>
-        Friend Function FieldTable(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray extra() As String) As DataTable
-            Dim t As New DataTable
+        Friend Function FieldTable(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray extra() As String) As System.Data.DataTable
+            Dim t As New System.Data.DataTable
             Dim flds() As DataRow = Find("fields", "tableId", Id)
             For Each f As DataRow In flds
                 t.Columns.Add(Txt(f, "name"), CType(IIf(Num(f, "baseType") = ESDataType.esTypeInteger, GetType(Double), GetType(String)), Type))
@@ -76,7 +76,7 @@ Namespace ESData
             ClearErr()
             Dim rows() As DataRow = Filtered(filter)
             If rows Is Nothing Then Return New ADODB.Recordset
-            Dim t As DataTable
+            Dim t As System.Data.DataTable
             If kind = 0 Then
                 t = FieldTable(rows, "_rcId", "_lstFiller", "_lockstate", "_wiId", "_comby")
                 hiddenCols = (t.Columns.Count - 5) & "|1|2|3|4|5"
