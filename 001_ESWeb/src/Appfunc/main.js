@@ -97,6 +97,58 @@ function createMenu(kind) {
     ES.menu = { kind: kind, target: el };
 }
 
+// The charts the server placed (inc/chartCLs.vb): img chartImg<sheet>_<no> in a box that can be
+// dragged; its context menu changes the chart's type through getChart.aspx, which redraws the
+// picture from the values typed so far.
+ES.chart = {
+    types: [["Bars", 0], ["Lines", 6], ["Pie", 18]],
+    moveChart: function (box) {
+        var e = window.event;
+        if (e.button != 0) return;
+        var x0 = e.clientX - box.offsetLeft, y0 = e.clientY - box.offsetTop;
+        e.preventDefault();
+        function move(ev) { box.style.left = (ev.clientX - x0) + "px"; box.style.top = (ev.clientY - y0) + "px"; }
+        function up() { document.removeEventListener("mousemove", move); document.removeEventListener("mouseup", up); }
+        document.addEventListener("mousemove", move);
+        document.addEventListener("mouseup", up);
+    },
+    initChartMenu: function () {
+        var img = window.event.target;
+        img.oncontextmenu = function (e) {
+            e.preventDefault();
+            var menu = document.getElementById("chartMenu") || document.body.appendChild(document.createElement("div"));
+            menu.id = "chartMenu";
+            menu.innerHTML = "";
+            ES.chart.types.forEach(function (t) {
+                var item = menu.appendChild(document.createElement("div"));
+                item.textContent = t[0];
+                item.onclick = function () { menu.remove(); ES.chart.setType(img, t[1]); };
+            });
+            menu.style.left = e.clientX + "px";
+            menu.style.top = e.clientY + "px";
+            setTimeout(function () { document.addEventListener("click", function () { menu.remove(); }, { once: true }); }, 0);
+        };
+    },
+    setType: function (img, type) {
+        var x = new XMLHttpRequest();
+        x.open("POST", "getChart.aspx?k=" + encodeURIComponent(document.getElementById("hidCssFile").value));
+        x.setRequestHeader("Content-Type", "application/x-www-form-urlencoded");
+        x.onload = function () {
+            var r = eval("(" + x.responseText + ")");
+            if (r.isOk) ES.chart.refresh([img.id]);
+            else alert(r.errMsg);
+        };
+        x.send("p=" + encodeURIComponent(img.src.split("?")[0]) + "&t=" + type + "&data=" + encodeURIComponent(dirtyBuffer.toJson()));
+    },
+    // Reloads the pictures (img ids) the server has drawn anew.
+    refresh: function (ids) {
+        for (var i = 0; ids && i < ids.length; i++) {
+            var img = document.getElementById(ids[i]);
+            if (img) img.src = img.src.split("?")[0] + "?" + new Date().getTime();
+        }
+    }
+};
+
 var editing = null;
 
 function canEdit(td) {
@@ -153,7 +205,7 @@ function commitEdit() {
     var e = endEdit(v == "" ? "\u00a0" : v);
     dirtyBuffer.add(e.t, e.r, e.c, v);
     var auto = e.td.getAttribute("auto");
-    if (auto) postBook("../RequestUrl/requestCal.aspx", { t: e.t, r: e.r, c: e.c, auto: auto });
+    if (auto) postBook("../RequestUrl/requestCal.aspx", { useBy: "cal", t: e.t, r: e.r, c: e.c, auto: auto });
     else if (dirtyBuffer.items.length >= dirtyBuffer.bufferSize) postBook("common.aspx", { opType: "flush" });
 }
 
@@ -173,6 +225,7 @@ function postBook(url, fields) {
         if (a.expand) { document.getElementById("Form1").submit(); return a; }
         for (var sn in a.ops || {}) ops[sn] = a.ops[sn];
         (a.res || []).forEach(writeCell);
+        ES.chart.refresh(a.charts);
         return a;
     });
 }
@@ -204,7 +257,130 @@ function moveEdit(dir) {
     if (td) beginEdit(td);
 }
 
+// Saving (the toolbar's Save, Save Draft and Send back): the cells typed in since the last save go to
+// verify.aspx, which writes them into the book and checks them (a draft or a sending back does not
+// ask for the required cells); errors mark their cells and stop the save. Then the save dialog,
+// ES.ActiveBook.saveUrl with submit naming the button, opens over the form: preSave.aspx saves and
+// answers through handleSaveResponse, OpenPrint or handleSaveOut.
+function saveBook(btn) {
+    commitEdit();
+    var k = /[?&]k=([^&]*)/.exec(ES.ActiveBook.saveUrl)[1];
+    var req = new XMLHttpRequest();
+    req.open("POST", "../Appfunc/verify.aspx?k=" + k, true);
+    req.setRequestHeader("Content-Type", "application/x-www-form-urlencoded");
+    req.onload = function () {
+        var res = parseReply(req.responseText);
+        var marked = document.querySelectorAll("td.errCell");
+        for (var i = 0; i < marked.length; i++) marked[i].className = marked[i].className.replace(/ ?errCell/g, "");
+        if (!res.isOk) { markErrors(res); return; }
+        showSaveMessage("");
+        dirtyBuffer.clear();
+        openSaveDialog(ES.ActiveBook.saveUrl + "&submit=" + btn);
+    };
+    req.send("data=" + encodeURIComponent(dirtyBuffer.toJson()) + (btn == "btnSave" ? "" : "&verifynull=false"));
+}
+
+function parseReply(text) {
+    try { return JSON.parse(text); } catch (e) { return eval("(" + text + ")"); }
+}
+
+// The cells of errSpec ({t, r, c, err}) get the class errCell; the first sheet with errors is shown.
+function markErrors(res) {
+    var spec = res.errSpec || [];
+    for (var i = 0; i < spec.length; i++) {
+        var td = document.querySelector("#Grid" + spec[i].t + " td[x='" + spec[i].r + "'][y='" + spec[i].c + "']");
+        if (td) td.className += " errCell";
+    }
+    if (res.errSheetNo !== undefined && res.errSheetNo >= 0) clkSheet(parseInt(res.errSheetNo, 10));
+    showSaveMessage(res.errMsg);
+}
+
+function showSaveMessage(html) {
+    var box = document.getElementById("saveMsg");
+    if (!box) {
+        box = document.createElement("div");
+        box.id = "saveMsg";
+        box.onclick = function () { box.style.display = "none"; };
+        document.body.appendChild(box);
+    }
+    box.innerHTML = html || "";
+    box.style.display = html ? "block" : "none";
+}
+
+function openSaveDialog(url) {
+    var dlg = document.getElementById("saveDialog");
+    if (!dlg) {
+        dlg = document.createElement("div");
+        dlg.id = "saveDialog";
+        dlg.innerHTML = "<iframe name='saveFrame' id='saveFrame'></iframe>";
+        document.body.appendChild(dlg);
+    }
+    dlg.style.display = "block";
+    document.getElementById("saveFrame").src = url;
+}
+
+function closeSaveDialog() {
+    var dlg = document.getElementById("saveDialog");
+    if (dlg) dlg.style.display = "none";
+}
+
+function messageText(html) {
+    var d = document.createElement("div");
+    d.innerHTML = (html || "").replace(/<br>/gi, "\n");
+    return d.textContent;
+}
+
+// The save dialog's answer: the message, then the page the form goes back to (url: the aepUrl, or
+// the form again), or, when newUrl is given, a new form if the user wants to enter another record.
+function handleSaveResponse(url, msg, updId, newUrl) {
+    closeSaveDialog();
+    if (newUrl) {
+        location.href = confirm(messageText(msg)) ? newUrl : url;
+    } else {
+        alert(messageText(msg));
+        location.href = url;
+    }
+}
+
+// As handleSaveResponse, after printing the saved case when the template asks for it (popPrint).
+function OpenPrint(url, msg, updId, newUrl, popPrint) {
+    if (popPrint != "0") window.print();
+    handleSaveResponse(url, msg, updId, newUrl);
+}
+
+// Saved from a login of another site: the form's window closes.
+function handleSaveOut() {
+    closeSaveDialog();
+    window.close();
+}
+
+// The button Apply rules: the ticked rules of GridRules go into hidSelRules; when one of them has
+// input variables (hidInputVars), InputVar.aspx asks for their values and calls applyRules.
+function clickAppRules() {
+    commitEdit();
+    var ids = [], boxes = document.querySelectorAll("#GridRules input[type=checkbox]");
+    for (var i = 0; i < boxes.length; i++) {
+        if (boxes[i].checked) ids.push(boxes[i].parentNode.querySelector("input[type=hidden]").value);
+    }
+    document.getElementById("hidSelRules").value = ids.join(",");
+    if (ids.length == 0) return;
+    var vars = document.getElementById("hidInputVars").value;
+    if (ids.some(function (id) { return vars.indexOf('InputVars id="' + id + '"') >= 0; })) {
+        window.open("InputVar.aspx?k=" + encodeURIComponent(document.getElementById("hidCssFile").value) + "&sSelRules=" + ids.join(","), "InputVar", "width=480,height=320");
+    } else applyRules("");
+}
+
+// Applies the rules of hidSelRules with the input values ("rule id,name,value;...").
+function applyRules(input) {
+    return postBook("../RequestUrl/applyRules.aspx", {
+        useBy: "rules", t: "Grid" + (document.getElementById("txtCurSheet").value || 0), r: 0, c: 0,
+        rules: document.getElementById("hidSelRules").value, input: input
+    });
+}
+
 document.addEventListener("DOMContentLoaded", function () {
+    var rulesBtn = document.getElementById("btnAppRules");
+    if (rulesBtn) rulesBtn.addEventListener("click", clickAppRules);
     var css = document.getElementById("hidCssFile1");
     if (css && css.value) {
         var link = document.createElement("link");
@@ -219,6 +395,10 @@ document.addEventListener("DOMContentLoaded", function () {
         if (menus[id] == "hidden") b.style.display = "none";
         else if (menus[id] == "disable") b.disabled = true;
     }
+    ["btnSave", "btnSaveTempWi", "btnUntreadWi"].forEach(function (id) {
+        var b = document.getElementById(id);
+        if (b) b.addEventListener("click", function () { saveBook(id); });
+    });
     var cur = document.getElementById("txtCurSheet");
     if (cur && cur.value !== "") clkSheet(parseInt(cur.value, 10));
     var total = document.getElementById("PanelTotal");
