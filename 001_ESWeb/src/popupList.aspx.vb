@@ -293,7 +293,19 @@ Public Class popupList
 
         Try
             If Not rs Is Nothing Then
-                da.Fill(dt, rs)
+                ' The recordset is copied row by row, as the sibling pages' showGrid does (OleDbDataAdapter.Fill from a recordset is not implemented on Mono).
+                Dim row As System.Data.DataRow, j As Integer
+                For j = 0 To rs.Fields.Count - 1
+                    dt.Columns.Add(rs.Fields.Item(j).Name)
+                Next
+                Do While Not (rs.EOF Or rs.BOF)
+                    row = dt.NewRow
+                    For j = 0 To rs.Fields.Count - 1
+                        row(j) = rs.Fields.Item(j).Value
+                    Next
+                    dt.Rows.Add(row)
+                    rs.MoveNext()
+                Loop
                 rs.Close()
             End If
 
@@ -670,8 +682,8 @@ Public Class popupList
     Private Sub btnShowSearch_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnShowSearch.ServerClick
         tdSearch.Visible = Not tdSearch.Visible
         If ViewState("isMultiSel") = True Then '若为多选，添加checkbox
-            CType(dtGrid.Controls(0), Table).Rows(0).Cells(0).Controls.Clear()
-            CType(dtGrid.Controls(0), Table).Rows(0).Cells(0).Controls.Add(New LiteralControl("<input type='checkbox' id='chkAll'/>&nbsp;全选"))
+            CType(dtGrid.Controls(0), WebControls.Table).Rows(0).Cells(0).Controls.Clear()
+            CType(dtGrid.Controls(0), WebControls.Table).Rows(0).Cells(0).Controls.Add(New LiteralControl("<input type='checkbox' id='chkAll'/>&nbsp;全选"))
         End If
     End Sub
     Private Sub txtPageSize_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtPageSize.TextChanged
