@@ -211,7 +211,7 @@ function commitEdit() {
     dirtyBuffer.add(e.t, e.r, e.c, v);
     var auto = e.td.getAttribute("auto");
     if (auto) postBook("../RequestUrl/requestCal.aspx", { useBy: "cal", t: e.t, r: e.r, c: e.c, auto: auto });
-    else if (dirtyBuffer.items.length >= dirtyBuffer.bufferSize) postBook("common.aspx", { opType: "flush" });
+    else if (dirtyBuffer.items.length >= dirtyBuffer.bufferSize) postBook("../Appfunc/common.aspx", { opType: "flush" });
 }
 
 // Posts fields and the cells typed in since the last call (data) to a page of the open book
@@ -482,7 +482,7 @@ function clickAppRules() {
     if (ids.length == 0) return;
     var vars = document.getElementById("hidInputVars").value;
     if (ids.some(function (id) { return vars.indexOf('InputVars id="' + id + '"') >= 0; })) {
-        window.open("InputVar.aspx?k=" + encodeURIComponent(document.getElementById("hidCssFile").value) + "&sSelRules=" + ids.join(","), "InputVar", "width=480,height=320");
+        window.open("../Appfunc/InputVar.aspx?k=" + encodeURIComponent(document.getElementById("hidCssFile").value) + "&sSelRules=" + ids.join(","), "InputVar", "width=480,height=320");
     } else applyRules("");
 }
 
