@@ -105,7 +105,7 @@ Namespace Book
         ''' the new id), description (the index i/idx), period (i/tm) and department (i/@fd), and its
         ''' rows d/t/r/f (a date as yyyy-MM-dd). With a work item (rc's wi), the item is stored when it
         ''' is new; unless saveTemp (a draft), it is handled and each next task i//tk gets a work item
-        ''' for every user of its uid (a comma list), which must not be empty.
+        ''' for every user of its uid (a comma list), which must not be empty. The save is logged.
         ''' </summary>
         Public Function SaveCase(ByVal tp As String, ByRef rc As String, Optional ByVal x As String = "", Optional ByVal saveTemp As Boolean = False,
                                  Optional ByRef updId As String = "", Optional ByRef savePrompt As String = "") As Boolean
@@ -175,6 +175,8 @@ Namespace Book
                         Next
                     End If
                 End If
+                Store.Add("logs", "time", Now.ToString("yyyy-MM-ddTHH:mm:ss.fffffff"), "type", 1, "userId", mUserId, "title", "Web - Save",
+                          "desc", Txt(cs, "description"), "op", "<op ui=""" & mUserId & """ ri=""" & Txt(cs, "rtId") & """ />")
                 root.SetAttribute("i", rcId)
             End SyncLock
             rc = rcDoc.OuterXml

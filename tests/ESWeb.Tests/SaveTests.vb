@@ -81,6 +81,7 @@ Public Class SaveTests
         Assert.Contains("showError.aspx?errMessage=Choose+the+participants+of+Approve.", page)
         Assert.DoesNotContain("parent.handleSaveResponse(", page)
         Assert.Contains("parent.handleSaveResponse(", PreSave(b, url, "btnSave", "21"))
+        Assert.Contains("<td>Web - Save</td><td>" & subject & "</td>", b.Get("Appfunc/log.aspx?type=1&operator=&desc=" & Uri.EscapeDataString(subject) & "&rtid=5&startdate=&enddate="))
         b.Get("Appfunc/rcFrame.aspx?repref=5")
         page = b.Get("Appfunc/rptCond.aspx")
         page = b.PostBack(page, "Appfunc/rptCond.aspx", "cbofiller", "-1", "cbofillDept", "All", "txtrepName", "", "txtkeywords", subject,
