@@ -22,7 +22,9 @@ Public Class LoginTests
         page = b.Get("main/frameset.aspx")
         Assert.Contains("name=""leftFrame"" src=""left_begin.aspx""", page)
         Assert.Contains("name=""main"" src=""todolist.aspx""", page)
-        Assert.Contains(">Sales Order</a>", b.Get("main/left_begin.aspx"))
+        page = b.Get("main/left_begin.aspx")
+        Assert.Contains(">Sales Order</a>", page)
+        Assert.Contains("rcFrame.aspx?repref="" + a[i].getAttribute(""data-id"") + ""&flag=B""", page)
         Assert.Contains("value=""alice"" name=""txtUid""", b.Get("index.aspx"))
     End Sub
 

@@ -9,7 +9,7 @@
 function initTree() {
   var a = document.querySelectorAll("#tvTreeView a[data-type=leaf]");
   for (var i = 0; i < a.length; i++) {
-    a[i].href = "../Appfunc/rcFrame.aspx?repref=" + a[i].getAttribute("data-id");
+    a[i].href = "../Appfunc/rcFrame.aspx?repref=" + a[i].getAttribute("data-id") + "&flag=B";
     var d = a[i].parentNode.insertBefore(document.createElement("a"), a[i].nextSibling);
     d.href = "#"; d.textContent = " Download"; d.style.fontSize = "smaller";
     d.onclick = dloadRt.bind(null, a[i].getAttribute("data-id"), a[i].textContent);
