@@ -8,7 +8,7 @@
 <form id="Form1" method="post" runat="server">
 <asp:ValidationSummary id="ValidationSummary1" runat="server" />
 <asp:Table id="tCond" runat="server"></asp:Table>
-<input type="submit" id="btnQry" runat="server" />
+<input type="submit" id="btnQry" runat="server" causesvalidation="false" onclick="return Page_ClientValidate();" />
 <input type="submit" id="btnBack" runat="server" causesvalidation="false" />
 </form>
 </body>
