@@ -450,6 +450,7 @@ function messageText(html) {
 // the form again), or, when newUrl is given, a new form if the user wants to enter another record.
 function handleSaveResponse(url, msg, updId, newUrl) {
     closeSaveDialog();
+    url = new URL(url, document.URL).href;   // relative to the form page, not to the dialog that calls this
     if (newUrl) {
         location.href = confirm(messageText(msg)) ? newUrl : url;
     } else {
