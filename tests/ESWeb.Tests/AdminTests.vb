@@ -5,12 +5,6 @@ Imports Xunit
 <Collection("site")>
 Public Class AdminTests
 
-    Private Shared Function LogIn(ByVal user As String, ByVal pwd As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, pwd)
-        Return b
-    End Function
-
     Private Shared Function AddLink(ByVal b As Browser, ByVal ParamArray fields() As String) As String
         Dim page As String = b.Get("sys/AddDefinedUrl.aspx?sType=AddRs")
         Return b.PostBack(page, "sys/AddDefinedUrl.aspx?sType=AddRs", {"btnSave", "Save", "cboIsView", "Yes", "cboIsOpen", "No"}.Concat(fields).ToArray())

@@ -16,8 +16,7 @@ Public Class CellPickerTests
 
     ''' <summary>A new Purchase request opened for editing by user; k gets its book's key, saveUrl its save dialog's URL.</summary>
     Private Shared Function NewCase(ByVal user As String, ByRef k As String, Optional ByRef saveUrl As String = Nothing) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, user & "123")
+        Dim b As Browser = LogIn(user)
         Dim page As String = b.Get("Appfunc/main.aspx?repref=5&isReadOnly=0")
         k = Regex.Match(page, "id=""hidCssFile"" type=""hidden"" value=""([^""]*)""").Groups(1).Value
         saveUrl = Regex.Match(page, "ES.ActiveBook.saveUrl = ""\.\./([^""]*)""").Groups(1).Value.Replace("\u0026", "&")
@@ -112,8 +111,7 @@ Public Class CellPickerTests
 
     <Fact>
     Public Sub LinkFieldOpensTheRequestWhoseSubjectItHolds()
-        Dim b As New Browser
-        UserRegTests.LogIn(b, "alice", "alice123")
+        Dim b As Browser = LogIn("alice")
         Dim page As String = b.Get("RequestUrl/openLink.aspx?fld=36&v=Monitors")
         Assert.Matches("<td x=""2"" y=""3""[^>]*s=""0""[^>]*>Monitors</td>", page)
         Assert.Contains("action=""/Appfunc/main.aspx?repref=5&amp;rcId=9&amp;flag=B", page)
@@ -122,8 +120,7 @@ Public Class CellPickerTests
 
     <Fact>
     Public Sub PrintOptionsPrintTheFormWithTheChosenOptions()
-        Dim b As New Browser
-        UserRegTests.LogIn(b, "alice", "alice123")
+        Dim b As Browser = LogIn("alice")
         Dim page As String = b.Get("Appfunc/printoptions.aspx")
         Assert.Contains("<title>Print</title>", page)
         Assert.Contains("opener.printBook(", page)

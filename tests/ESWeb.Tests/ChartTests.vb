@@ -33,8 +33,7 @@ Public Class ChartTests
 
     <Fact>
     Public Sub ChartIsDrawnAtRenderAndRedrawnAfterAnEdit()
-        Dim b As New Browser
-        UserRegTests.LogIn(b, "alice", "alice123")
+        Dim b As Browser = LogIn("alice")
         Dim page As String = b.Get("Appfunc/main.aspx?repref=5&isReadOnly=0")
         Dim key As String = Regex.Match(page, "id=""hidCssFile"" type=""hidden"" value=""([^""]*)""").Groups(1).Value
         Dim file As String = ChartSrc(page)
@@ -50,8 +49,7 @@ Public Class ChartTests
 
     <Fact>
     Public Sub GetChartChangesTheTypeAndTheNextRenderKeepsIt()
-        Dim b As New Browser
-        UserRegTests.LogIn(b, "alice", "alice123")
+        Dim b As Browser = LogIn("alice")
         Dim page As String = b.Get("Appfunc/main.aspx?repref=5&rcId=1&flag=R")
         Dim key As String = Regex.Match(page, "id=""hidCssFile"" type=""hidden"" value=""([^""]*)""").Groups(1).Value
         Dim blue, red As Integer

@@ -14,8 +14,7 @@ Public Class ExportTests
     Private Shared ReadOnly Chart As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../001_ESWeb/src/chart/")
 
     Private Shared Function LogIn(ByVal user As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, user & "123")
+        Dim b As Browser = Sessions.LogIn(user)
         b.Get("Appfunc/rcFrame.aspx?repref=5")
         Return b
     End Function

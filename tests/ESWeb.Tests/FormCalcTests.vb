@@ -13,8 +13,7 @@ Public Class FormCalcTests
 
     ''' <summary>A browser of alice's with a new case open, and the book's key (hidCssFile).</summary>
     Friend Shared Function OpenNewCase(ByRef key As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, "alice", "alice123")
+        Dim b As Browser = LogIn("alice")
         Dim page As String = b.Get("Appfunc/main.aspx?repref=5&isReadOnly=0")
         key = Regex.Match(page, "id=""hidCssFile"" type=""hidden"" value=""([^""]*)""").Groups(1).Value
         Return b

@@ -10,12 +10,6 @@ Imports Xunit
 <Collection("site")>
 Public Class FormPageTests
 
-    Private Shared Function LogIn(ByVal user As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, user & "123")
-        Return b
-    End Function
-
     ''' <summary>The text and attributes of the cell at row r, column c of sheet n.</summary>
     Friend Shared Function Cell(ByVal page As String, ByVal n As Integer, ByVal r As Integer, ByVal c As Integer) As String
         Dim grid As String = Regex.Match(page, "<table id=""Grid" & n & """.*?</table>", RegexOptions.Singleline).Value

@@ -11,12 +11,6 @@ Imports Xunit
 <Collection("site")>
 Public Class LogTests
 
-    Private Shared Function LogIn(ByVal user As String, ByVal pwd As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, pwd)
-        Return b
-    End Function
-
     ''' <summary>The grid's data rows, each as its cells' texts.</summary>
     Private Shared Function Rows(ByVal page As String) As List(Of String())
         Dim list As New List(Of String())

@@ -9,12 +9,6 @@ Imports Xunit
 <Collection("site")>
 Public Class PickTests
 
-    Private Shared Function LogIn(ByVal user As String, ByVal pwd As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, pwd)
-        Return b
-    End Function
-
     Private Shared Function Tree(ByVal page As String) As String
         Return Regex.Match(page, "<div id=""tvTreeView"".*?</div>", RegexOptions.Singleline).Value
     End Function

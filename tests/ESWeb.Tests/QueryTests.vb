@@ -10,12 +10,6 @@ Imports Xunit
 <Collection("site")>
 Public Class QueryTests
 
-    Private Shared Function LogIn(ByVal user As String, ByVal pwd As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, pwd)
-        Return b
-    End Function
-
     ''' <summary>A user in template 5's frame (flag B).</summary>
     Private Shared Function InFrame(ByVal user As String, ByVal pwd As String) As Browser
         Dim b As Browser = LogIn(user, pwd)

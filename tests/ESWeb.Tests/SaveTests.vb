@@ -12,12 +12,6 @@ Imports Xunit
 Public Class SaveTests
     Private Shared ReadOnly Rm As New Resources.ResourceManager("ESWeb.res", GetType(ESWeb.Global).Assembly)
 
-    Private Shared Function LogIn(ByVal user As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, user & "123")
-        Return b
-    End Function
-
     ''' <summary>The form page's save dialog URL (ES.ActiveBook.saveUrl), from the site's root.</summary>
     Private Shared Function SaveUrl(ByVal page As String) As String
         Return Regex.Match(page, "ES.ActiveBook.saveUrl = ""\.\./([^""]*)""").Groups(1).Value.Replace("\u0026", "&")

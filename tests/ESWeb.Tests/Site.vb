@@ -38,6 +38,16 @@ Public Class Site
     End Sub
 End Class
 
+''' <summary>The page tests' way in: a new browser logged in at main/login.aspx.</summary>
+Public Module Sessions
+    ''' <summary>pwd: the sample users' name + 123 when not given.</summary>
+    Public Function LogIn(ByVal user As String, Optional ByVal pwd As String = Nothing) As Browser
+        Dim b As New Browser
+        UserRegTests.LogIn(b, user, If(pwd, user & "123"))
+        Return b
+    End Function
+End Module
+
 <CollectionDefinition("site")>
 Public Class SiteCollection
     Implements ICollectionFixture(Of Site)

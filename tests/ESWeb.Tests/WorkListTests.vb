@@ -9,12 +9,6 @@ Imports Xunit
 <Collection("site")>
 Public Class WorkListTests
 
-    Private Shared Function LogIn(ByVal user As String, ByVal pwd As String) As Browser
-        Dim b As New Browser
-        UserRegTests.LogIn(b, user, pwd)
-        Return b
-    End Function
-
     ''' <summary>The postback target of the link with that text in the grid row holding rowText.</summary>
     Private Shared Function RowLink(ByVal page As String, ByVal rowText As String, ByVal linkText As String) As String
         For Each row As Match In Regex.Matches(page, "<tr[^>]*>.*?</tr>", RegexOptions.Singleline)
