@@ -5,7 +5,8 @@ Imports Xunit
 ''' The template frame, the data query, the report list and the views, over the saved cases of
 ''' Purchase request (template 5) in stubs/data/workflow.xml and stubs/data/query.xml. Each test
 ''' that changes a case uses its own: bob deletes Paper clips and alice Monitors, admin locks
-''' Whiteboard and Office chairs, carl takes back his step of Toner.
+''' Whiteboard and Office chairs, carl takes back his step of Toner, admin deletes an Expense Claim
+''' he saved.
 ''' </summary>
 <Collection("site")>
 Public Class QueryTests
@@ -81,6 +82,24 @@ Public Class QueryTests
         page = b.PostBack(page, "Appfunc/rptQuery.aspx", "__EVENTTARGET", RowLink(page, "Paper clips", "Delete"))
         Assert.DoesNotContain("Paper clips", page)
         Assert.DoesNotContain("showError.aspx", page)
+    End Sub
+
+    <Fact>
+    Public Sub ReportListDeletingItsOnlyCaseLeavesNoRow()
+        Dim b As Browser = LogIn("admin", "admin123")
+        Dim url As String = SaveTests.SaveUrl(b.Get("Appfunc/main.aspx?repref=2&isReadOnly=0"))
+        SaveTests.Verify(b, url, "[{""t"":0,""r"":2,""c"":3,""v"":""Admin""},{""t"":0,""r"":3,""c"":3,""v"":""3""}]")
+        SaveTests.PreSave(b, url, "btnSave")
+        b.Get("Appfunc/rcFrame.aspx?repref=2&flag=B")
+        b.Get("Appfunc/rcHead.aspx")
+        Dim page As String = b.Get("Appfunc/rptCond.aspx")
+        Dim today As String = Now.ToString("yyyy-MM-dd")
+        page = b.PostBack(page, "Appfunc/rptCond.aspx", "cbofiller", "1", "cbofillDept", "All", "txtrepName", "", "txtkeywords", "",
+                          "txtfillTime1", today, "txtfillTime2", today, "btnQry", "Query")
+        Assert.Equal("1", Count(page))
+        page = b.PostBack(page, "Appfunc/rptQuery.aspx?ifHasCond=1", "__EVENTTARGET", RowLink(page, "Administrator", "Delete"))
+        Assert.Equal("0", Count(page))
+        Assert.DoesNotContain(">Delete<", page)
     End Sub
 
     <Fact>

@@ -13,7 +13,7 @@ Public Class SaveTests
     Private Shared ReadOnly Rm As New Resources.ResourceManager("ESWeb.res", GetType(ESWeb.Global).Assembly)
 
     ''' <summary>The form page's save dialog URL (ES.ActiveBook.saveUrl), from the site's root.</summary>
-    Private Shared Function SaveUrl(ByVal page As String) As String
+    Friend Shared Function SaveUrl(ByVal page As String) As String
         Return Regex.Match(page, "ES.ActiveBook.saveUrl = ""\.\./([^""]*)""").Groups(1).Value.Replace("\u0026", "&")
     End Function
 
@@ -25,14 +25,14 @@ Public Class SaveTests
     End Function
 
     ''' <summary>Posts typed cells ({t, r, c, v} as the client's dirty buffer) of the book to verify.aspx.</summary>
-    Private Shared Function Verify(ByVal b As Browser, ByVal saveUrl As String, ByVal cells As String, Optional ByVal nullCheck As Boolean = True) As String
+    Friend Shared Function Verify(ByVal b As Browser, ByVal saveUrl As String, ByVal cells As String, Optional ByVal nullCheck As Boolean = True) As String
         Dim data As New Dictionary(Of String, String) From {{"data", cells}}
         If Not nullCheck Then data("verifynull") = "false"
         Return b.Post("Appfunc/verify.aspx?k=" & Regex.Match(saveUrl, "[?&]k=([^&]*)").Groups(1).Value, data)
     End Function
 
     ''' <summary>The save dialog for that button; with a participant, its Save clicked with him chosen.</summary>
-    Private Shared Function PreSave(ByVal b As Browser, ByVal saveUrl As String, ByVal submit As String, Optional ByVal participant As String = Nothing) As String
+    Friend Shared Function PreSave(ByVal b As Browser, ByVal saveUrl As String, ByVal submit As String, Optional ByVal participant As String = Nothing) As String
         Dim url As String = saveUrl & "&submit=" & submit
         Dim page As String = b.Get(url)
         If participant IsNot Nothing Then page = b.PostBack(page, url, "GridUser$ctl01$txtUser", participant, "btnSave", "Save")

@@ -194,6 +194,8 @@ Partial Public Class rptQuery
 			ViewState("PageCount") = 1
 			ViewState("CurrentPageIndex") = 0
 			Call ShowButton()
+			dbGrid.DataSource = Nothing
+			dbGrid.DataBind()
 
 			Exit Sub
 		End If
@@ -234,6 +236,8 @@ Partial Public Class rptQuery
 				ViewState("PageCount") = 1
 				ViewState("CurrentPageIndex") = 0
 				Call ShowButton()
+				dbGrid.DataSource = Nothing
+				dbGrid.DataBind()
 				Return
 			End If
 
