@@ -94,7 +94,7 @@ Public Class DefinedUrl
             Me.cboIsOpen.Items.Add(mRm.GetString("00491"))
             Me.cboIsOpen.Items.Add(mRm.GetString("00492"))
 
-            If Request.QueryString("sType").Trim <> "" Then
+            If Trim(Request.QueryString("sType")) <> "" Then
                 Me.hidsType.Value = Request.QueryString("sType").Trim
                 If Me.hidsType.Value = "AddRs" Then
                     ' Add mode clears the id, so Save receives an empty link id.
@@ -102,7 +102,7 @@ Public Class DefinedUrl
                     Me.hidDridCurPage.Value = ""
                     Me.hidDridSortExp.Value = ""
                 ElseIf Me.hidsType.Value = "EditRs" Then
-                    If Request.QueryString("sUrlID").Trim <> "" Then
+                    If Trim(Request.QueryString("sUrlID")) <> "" Then
                         Me.hidLinkid.Value = Request.QueryString("sUrlID").Trim
                     Else
                         errDebug(Me, 3859, mRm.GetString("00062"), True)
@@ -110,14 +110,14 @@ Public Class DefinedUrl
                         Exit Sub
                     End If
 
-                    If Request.QueryString("sSendDgridCurPage").Trim <> "" Then
+                    If Trim(Request.QueryString("sSendDgridCurPage")) <> "" Then
                         ' The list's page and sort values are URL-decoded and kept in hidden
                         ' fields across postbacks.
                         Me.hidDridCurPage.Value = Server.UrlDecode(Request.QueryString("sSendDgridCurPage").Trim)
                     Else
                         Me.hidDridCurPage.Value = ""
                     End If
-                    If Request.QueryString("sSendDgridSortExp").Trim <> "" Then
+                    If Trim(Request.QueryString("sSendDgridSortExp")) <> "" Then
                         Me.hidDridSortExp.Value = Server.UrlDecode(Request.QueryString("sSendDgridSortExp").Trim)
                     Else
                         Me.hidDridSortExp.Value = ""
