@@ -562,7 +562,7 @@ Public Class Agentset
         rdo_Yes.Checked = False
         rdo_No.Checked = True
         tb_endDate.Enabled = True
-        If Not Uuser.connect(thisConn.Server, thisConn.DBName) Then
+        If Not Agentstyle.connect(thisConn.Server, thisConn.DBName) Then
             Exit Sub
         End If
         ' An existing fixed end date is restored. Without stored settings the end date defaults to
