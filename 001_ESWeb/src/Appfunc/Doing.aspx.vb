@@ -165,8 +165,8 @@ Partial Public Class Doing
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         aepUrl = "../Appfunc/Doing.aspx"
         If (Session("conn") Is Nothing) Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
             If Not mRm Is Nothing Then
+                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
                 Me.Page.DataBind()
             End If
             Exit Sub
