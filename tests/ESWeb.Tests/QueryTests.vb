@@ -136,6 +136,10 @@ Public Class QueryTests
         page = Query(b, "chkAlias_2", "on", "cboop_2", ">", "txtv1_2", "100000")
         Assert.Equal("0", Count(page))
         Assert.DoesNotContain("showError.aspx", page)
+        ' Text in the number condition keeps the conditions page, with nothing queried.
+        Dim cond As String = "Appfunc/dataCond.aspx?aepUrl=../Appfunc/dataQuery.aspx"
+        b.PostBack(b.Get(cond), cond, "chkAlias_2", "on", "cboop_2", ">", "txtv1_2", "abc", "btnQry", "Query")
+        Assert.EndsWith("/" & cond, b.LastUrl)
     End Sub
 
     <Fact>

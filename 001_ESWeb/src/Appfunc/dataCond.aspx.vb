@@ -351,6 +351,8 @@ Public Class dataCond
     End Sub
 
     Private Sub btnQry_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnQry.ServerClick
+        Me.Validate()
+        If Not Me.IsValid Then Exit Sub
         Call newXML()
         ' The conditions are saved to the session before leaving, so the calling page can read
         ' them when ifHasCond is 1.
