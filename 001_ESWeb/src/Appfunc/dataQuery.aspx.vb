@@ -678,7 +678,7 @@ showTable:
                     End With
                 End If
                 If canProcAdmin Then
-                    delProcCi = IIf(canAppActUndo, tRow.Cells.Count - 2, tRow.Cells.Count - 1)
+                    delProcCi = IIf(thisConn.User.isAdministrator Or thisConn.User.isOwner, tRow.Cells.Count - 2, tRow.Cells.Count - 1)
                     With tRow.Cells(delProcCi)
                         .Controls.Clear()
                         .Text = mRm.GetString("00307")
