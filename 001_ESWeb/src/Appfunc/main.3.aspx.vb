@@ -134,7 +134,13 @@ Partial Public Class main1
         End If
     End Sub
 
+    Private mCalFsPath As New Hashtable
+
     Public Sub calServerFs(ByVal Sheet As String, ByVal r As Long, ByVal c As Long)
+        Dim sPathKey As String = Sheet + "-" + r.ToString + "-" + c.ToString
+        If mCalFsPath.ContainsKey(sPathKey) Then Exit Sub
+        mCalFsPath.Add(sPathKey, 1)
+        Try
         Dim iSheet, i, j, c1, c2, r1, r2 As Long
         Dim oFsList As System.Xml.XmlNodeList
         oFsList = moFsRoot.SelectNodes("fm/rcs/rc[pc[@sh='" + Sheet + "' and @r1<=" + r.ToString + " and @r2>=" + _
@@ -148,6 +154,9 @@ Partial Public Class main1
             sResult = Calculate(oFsNode, sSheet, r1, c1)
             calServerFs(sSheet, r1, c1)
         Next
+        Finally
+            mCalFsPath.Remove(sPathKey)
+        End Try
     End Sub
 
     Private Sub btnAppFormula_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAppFormula.ServerClick, btnQry.ServerClick
