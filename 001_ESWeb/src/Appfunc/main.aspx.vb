@@ -273,7 +273,7 @@ Partial Public Class main1
             End If
             [btnPrint].Attributes.Add("onclick", "javascript:printit();return false;")
             [btnPrintPre].Attributes.Add("onclick", "javascript:printpre();return false;")
-            If Not Session("lastRcXml") Is Nothing And Not Session("lastRepref") Is Nothing Then
+            If Not Session("lastRcXml") Is Nothing And Not Session("lastRepref") Is Nothing AndAlso Not ViewState("repref") Is Nothing Then
                 If Session("lastRepref").ToString = ViewState("repref").ToString And mbNewCase Then
                     Call noClear()
                     Session("lastRcXml") = ""
