@@ -298,6 +298,7 @@ Namespace Appfunc
                             Dim varElem As XmlElement = xmlAllVars.CreateElement("InputVar")
                             indexNumber = InStr(1, part(i), "[")
                             If indexNumber = 0 Then
+                                indexNumber = Len(part(i)) + 1
                             End If
                             sName = Mid(part(i), 1, indexNumber - 1)
                             sType = Mid(part(i), indexNumber + 1, 1)
