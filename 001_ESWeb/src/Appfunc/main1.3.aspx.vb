@@ -66,10 +66,10 @@ Partial Public Class main1
             End If
             If lock > -1 Then '如果此单元格允许修改
                 If Not moLockAreaRoot Is Nothing Then
-                    ' A lock area matches only when its r1/c1 equal this cell exactly. Cells
-                    ' inside a wider range but not at its corner stay editable.
-                    lockTb = moLockAreaRoot.SelectSingleNode("sh/cell[../@i=" & sheetNo.ToString & " and @r1=" & _
-                                                r.ToString & " and @c1=" & c.ToString & "]")
+                    ' A lock area matches when this cell lies inside r1..r2/c1..c2; a missing r2 or c2 means the single row or column r1 or c1.
+                    lockTb = moLockAreaRoot.SelectSingleNode("sh/cell[../@i=" & sheetNo.ToString & " and @r1<=" & r.ToString & _
+                                                " and (@r2>=" & r.ToString & " or (not(@r2) and @r1=" & r.ToString & ")) and @c1<=" & c.ToString & _
+                                                " and (@c2>=" & c.ToString & " or (not(@c2) and @c1=" & c.ToString & "))]")
                     If Not IsNothing(lockTb) Then
                         lock = -1 '只读
                     End If
@@ -200,7 +200,7 @@ Partial Public Class main1
             End Try
         ElseIf lock = -2 Then
             td.ID = id
-            td.Text = fv
+            td.Text = Server.HtmlEncode(fv)
         Else '生成普通格
             ff = ""
             If lock = 0 Or lock = -1 Then '除去锁定状态，没有日期子类控件
@@ -300,7 +300,7 @@ Partial Public Class main1
 
             Else
                 td.ID = id
-                td.Text = fv
+                td.Text = Server.HtmlEncode(fv)
             End If
 
         End If
