@@ -311,7 +311,7 @@ Partial Public Class main1
                         _ctlAdj1 = td.Controls(1)
                         If LCase(_ctlAdj1.GetType().Name) = "textbox" Then
                             With CType(_ctlAdj1, System.Web.UI.WebControls.TextBox).Style
-                                If _strBgColor = "#FFFFFF" And Not CType(_ctlAdj, System.Web.UI.WebControls.TextBox).ReadOnly And Not _bBtn Then
+                                If _strBgColor = "#FFFFFF" And Not CType(_ctlAdj1, System.Web.UI.WebControls.TextBox).ReadOnly And Not _bBtn Then
                                     _strBgColor = Application("txtbgcolor")
                                 End If
                                 If _strBgColor <> "" Then
@@ -326,7 +326,7 @@ Partial Public Class main1
                                     .Remove("text-align")
                                     .Add("text-align", _strAlign)
                                 End If
-                                .Add("wordWrap", "break-word")
+                                .Add("word-wrap", "break-word")
 
                                 If _strVertical <> "" Then
                                     .Remove("vertical-align")
