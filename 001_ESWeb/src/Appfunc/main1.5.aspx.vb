@@ -101,9 +101,9 @@ Partial Public Class main1
                     oFld.SetAttribute("i", sSheetId)
                     If iType = 3 Then
                         oRowType = CType(oShtType.selectSingleNode("f[@hm=1]"), xmlelement)
-                        oFld.SetAttribute("rn1", CType(CType(oRowType.getAttribute("r2"), Long) - CType(oRowType.getAttribute("r1"), Long), String))
+                        oFld.SetAttribute("rn1", CType(CType(oRowType.getAttribute("r2"), Long) - CType(oRowType.getAttribute("r1"), Long) + 1, String))
                         oRowType = CType(oShtType.selectSingleNode("f[@hm=2]"), xmlelement)
-                        oFld.SetAttribute("rn2", CType(CType(oRowType.getAttribute("c2"), Long) - CType(oRowType.getAttribute("c1"), Long), String))
+                        oFld.SetAttribute("rn2", CType(CType(oRowType.getAttribute("c2"), Long) - CType(oRowType.getAttribute("c1"), Long) + 1, String))
                     End If
                 End If
 
