@@ -46,8 +46,10 @@ Namespace Appfunc
                         End If
                 End Select
             End If
-            For ii = 0 To ctl.RowSpan - 1
-                For jj = 0 To ctl.ColumnSpan - 1
+            lrowspan = Math.Max(1, ctl.RowSpan)
+            lcolspan = Math.Max(1, ctl.ColumnSpan)
+            For ii = 0 To lrowspan - 1
+                For jj = 0 To lcolspan - 1
                     ' The top-left position (0,0) already holds the value and is skipped.
                     If ii > 0 Or jj > 0 Then
                         ' Covered positions are reached by offset, so the row must still contain a
