@@ -295,6 +295,7 @@ Namespace Appfunc
                     Dim strFlN As String
                     strFlN = arr(arr.Length - 1)
                     strPicType = Mid(strFlN, InStrRev(strFlN, "."))
+                    If IsBlockedUploadExt(strPicType) Then Throw New ArgumentException("File type not allowed.")
 
                     Randomize()
                     strFileName = Server.MapPath("..") & "\chart\" & Timer & Rnd() & strPicType
@@ -399,11 +400,11 @@ Namespace Appfunc
 
                 strTdAttri = "style='border:0;"
 
-                If moCtl.style.item("width").ToString <> "" Then
+                If CStr(moCtl.style.item("width")) <> "" Then
                     strTdAttri = strTdAttri & "width:" & moCtl.style.item("width").ToString & ";"
                 End If
 
-                If moCtl.style.item("height").ToString <> "" Then
+                If CStr(moCtl.style.item("height")) <> "" Then
                     strTdAttri = strTdAttri & "height:" & moCtl.style.item("height").ToString & ";"
                 End If
                 strShowPic = strShowPic & strTdAttri & "'></img>"
@@ -451,7 +452,7 @@ Namespace Appfunc
                     strFileName = myFile.PostedFile.FileName
                     '判断地址是否为网络地址
                     If strFileName.Length > 4 Then
-                        If Left(strFileName, 5).ToLower = "http:" Then
+                        If Left(strFileName, 5).ToLower = "http:" Or Left(strFileName, 6).ToLower = "https:" Then
                             isNetAddress = True
                         End If
                     End If
@@ -463,6 +464,7 @@ Namespace Appfunc
                         arr = Split(strFileName, "\")
                         strFlN = arr(arr.Length - 1)
                         strLinkType = Mid(strFlN, InStrRev(strFlN, "."))
+                        If IsBlockedUploadExt(strLinkType) Then Throw New ArgumentException("File type not allowed.")
 
                         Randomize()
                         strFileName = Server.MapPath("..") & "\chart\" & Timer & Rnd() & strLinkType
@@ -558,7 +560,11 @@ Namespace Appfunc
                 moAtag = New HtmlAnchor
                 With moAtag
                     .ID = strLinkId
-                    .HRef = strFileName
+                    If isNetAddress Then
+                        .HRef = strFileName
+                    Else
+                        .HRef = "../chart/" & Mid(strFileName, InStrRev(strFileName, "\") + 1)
+                    End If
                     .Target = "_blank"
                     .InnerText = strFlN
                 End With
@@ -569,6 +575,20 @@ Namespace Appfunc
                 makeRcXml(False, False)
             End If
         End Sub
+
+        Private Function IsBlockedUploadExt(ByVal strExt As String) As Boolean
+            Dim strTest As String
+            strTest = strExt.ToLower().TrimEnd("."c, " "c)
+            If strTest.IndexOf(":") >= 0 Then Return True
+            Select Case strTest
+                Case ".aspx", ".asp", ".ashx", ".asmx", ".ascx", ".asax", ".axd", ".config", ".cs", ".vb", _
+                     ".svc", ".soap", ".rem", ".master", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", _
+                     ".cer", ".cdx", ".idc", ".htr", ".php", ".jsp", ".pl", ".cgi", ".exe", ".dll", ".com", _
+                     ".bat", ".cmd", ".js", ".vbs", ".wsf", ".hta", ".ps1"
+                    Return True
+            End Select
+            Return False
+        End Function
     End Class
 
 End Namespace
