@@ -390,10 +390,10 @@ Namespace Appfunc
                                                     Dim HL As New HtmlControls.HtmlAnchor
                                                     sImg = oFldNode.GetAttribute("path")
                                                     With HL
-                                                        ' Only paths containing "http:" in any case are
+                                                        ' Only paths containing "http:" or "https:" in any case are
                                                         ' linked as given. Any other path is reduced to its
                                                         ' file name and served from ../chart/.
-                                                        If InStr(sImg.ToLower, "http:") > 0 Then
+                                                        If InStr(sImg.ToLower, "http:") > 0 Or InStr(sImg.ToLower, "https:") > 0 Then
                                                             .HRef = sImg
                                                         Else
                                                             sImg = Mid(sImg, InStrRev(sImg, "\") + 1)
@@ -403,7 +403,7 @@ Namespace Appfunc
                                                         .ID = eventName
                                                         .Target = "_blank"
                                                         ' The link text falls back to sImg: the file name
-                                                        ' for local paths, or the whole URL for http: paths.
+                                                        ' for local paths, or the whole URL for http: or https: paths.
                                                         .InnerText = IIf(oFldNode.GetAttribute("display") = "", sImg, oFldNode.GetAttribute("display"))
                                                     End With
                                                     oCELL.Controls.Add(HL)
@@ -646,7 +646,7 @@ Namespace Appfunc
                                             Dim HL As New HtmlControls.HtmlAnchor
                                             sImg = oFldNode.GetAttribute("path")
                                             With HL
-                                                If InStr(sImg.ToLower, "http:") > 0 Then
+                                                If InStr(sImg.ToLower, "http:") > 0 Or InStr(sImg.ToLower, "https:") > 0 Then
                                                     .HRef = sImg
                                                 Else
                                                     sImg = Mid(sImg, InStrRev(sImg, "\") + 1)
@@ -710,9 +710,15 @@ Namespace Appfunc
                                                 '---- 如果可鈕與文字不同則再加上文字
                                                 If sValue <> sValue2 Then
                                                     oSpanTx = New TextBox()
-                                                    oSpanTx = oTx
+                                                    With oSpanTx
+                                                        .ID = sRngName & "_a"
+                                                        .BorderStyle = BorderStyle.None
+                                                        .ReadOnly = True
+                                                    End With
                                                     oSpanTx.Text = sValue2
                                                     oCELL.Controls.Add(oSpanTx)
+                                                    CType(oTx, WebControl).Style.Add("display", "none")
+                                                    CType(oSpanTx, WebControl).Style.Add("display", "inline")
                                                 End If
                                             End If
                                         End If
@@ -814,7 +820,7 @@ Namespace Appfunc
                                                 If Not .ReadOnly Then
                                                     If .Attributes("onchange") <> "" Then
                                                         objDD.Attributes.Add("onchange", .Attributes("onchange"))
-                                                        If InStr(.Attributes("onchange"), "__doPostBack") >= 0 Then
+                                                        If InStr(.Attributes("onchange"), "__doPostBack") > 0 Then
                                                             AddHandler objDD.SelectedIndexChanged, AddressOf refresh
                                                         End If
                                                     End If
@@ -830,7 +836,7 @@ Namespace Appfunc
                                                     onchangeCode = CType(oCELL.Controls(0), TextBox).Attributes("onchange")
                                                     If Not onchangeCode = "" Then
                                                         objDD.Attributes.Add("onchange", onchangeCode)
-                                                        If InStr(onchangeCode, "__doPostBack") >= 0 Then
+                                                        If InStr(onchangeCode, "__doPostBack") > 0 Then
                                                             AddHandler objDD.SelectedIndexChanged, AddressOf refresh
                                                         End If
                                                     End If
@@ -889,7 +895,7 @@ Namespace Appfunc
 
                                         If Not onchangeCode = "" Then
                                             CType(oTx, WebControl).Attributes.Add("onchange", onchangeCode)
-                                            If InStr(onchangeCode, "__doPostBack") >= 0 Then '---- In Cascade when DropDownList change, Enable Postback event, Rerender
+                                            If InStr(onchangeCode, "__doPostBack") > 0 Then '---- In Cascade when DropDownList change, Enable Postback event, Rerender
                                                 AddHandler oTx.TextChanged, AddressOf refresh
                                             End If
                                         End If
@@ -913,7 +919,7 @@ Namespace Appfunc
                                             CType(oTx, WebControl).Attributes.Add("onfocusout", "javascript:document.all('" & sRngName & "_a').style.display='inline';document.all('" & sRngName & "').style.display='none';")
                                             ' The part starting at the first "obj_onfocus" is
                                             ' kept, with "obj_onfocus" renamed to "obj_a_onfocus".
-                                            If InStr(onfocusScript, "obj_onfocus") > 1 Then
+                                            If InStr(onfocusScript, "obj_onfocus") > 0 Then
                                                 oldOnchange = Replace(Mid(onfocusScript, InStr(onfocusScript, "obj_onfocus")), "obj_onfocus", "obj_a_onfocus")
                                             End If
                                             '---- Add Textbox Attribute, onfocus, for rerendered TextBox
