@@ -226,6 +226,7 @@ Public Class preSave
                 End If
             End If
         Catch ex As Exception
+            errWindow.errDebug(Me, -852, ex.Message, True)
         End Try
     End Sub
     Public Sub cboBandList(ByRef cbo As System.Web.UI.WebControls.DropDownList, _
@@ -626,7 +627,7 @@ Public Class preSave
                 txtYy0.Text = yy
             Case 2      ''half year
                 Panel0.Visible = True
-                txtYy0.Text = Today.Year.ToString
+                txtYy0.Text = yy
                 cboHy.Visible = True
                 ctrlItem = New ListItem(mRm.GetString("00130"), 1)
                 cboHy.Items.Add(ctrlItem)
@@ -721,9 +722,9 @@ Public Class preSave
                 cboWs.Visible = True
                 ctrlItem = New ListItem(mRm.GetString("00142"), 1)
                 cboWs.Items.Add(ctrlItem)
-                ctrlItem = New ListItem(mRm.GetString("00143"), 1)
+                ctrlItem = New ListItem(mRm.GetString("00143"), 2)
                 cboWs.Items.Add(ctrlItem)
-                ctrlItem = New ListItem(mRm.GetString("00144"), 1)
+                ctrlItem = New ListItem(mRm.GetString("00144"), 3)
                 cboWs.Items.Add(ctrlItem)
                 cboWs.SelectedIndex = ws
         End Select
@@ -824,7 +825,7 @@ Public Class preSave
 
             Call case_saveLast("", updId, savePrompt)
         Catch ex As Exception
-
+            errWindow.errDebug(Me, -852, ex.Message, True)
         End Try
     End Sub
 
@@ -1101,7 +1102,7 @@ exit1:
             .SetAttribute("dd", hidDd.Value)
             .SetAttribute("ws", hidWs.Value)
             '写两次
-            .SetAttribute("starttime", txtEndDate.Text)
+            .SetAttribute("starttime", txtStartDate.Text)
             .SetAttribute("endtime", txtEndDate.Text)
             '案例提交时再向server.request取隐藏域的值
             .InnerText = hidMsTimeDesc.Value
