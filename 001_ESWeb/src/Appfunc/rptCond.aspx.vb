@@ -72,7 +72,7 @@ Public Class rptCond
                 objDepts.connect(thisConn.Server, thisConn.DBName)
                 ' The placeholder is added before the query, so it stays in the list even when
                 ' GetAll fails.
-                cboItem = New ListItem("", mRm.GetString("00107"))
+                cboItem = New ListItem(mRm.GetString("00107"), "")
                 cbo.Items.Add(cboItem)
                 If Not objDepts.GetAll(-1, "") Then
                     ' The COM error number is offset into the &H80040000 range. For example,
