@@ -102,7 +102,11 @@ Public Class verify
                 End If
                 Str = toJson(ht, False)
             Catch ex As Exception
-                Str = "{isOk:false,errNum:-2,errMsg:'" & ex.Message & "'}"
+                Dim eht As New Hashtable
+                eht.Add("isOk", False)
+                eht.Add("errNum", -2)
+                eht.Add("errMsg", ex.Message)
+                Str = toJson(eht, False)
             Finally
                 ' Whatever Str holds is written here, so every outcome ends the response.
                 Response.Write(Str)
