@@ -171,6 +171,7 @@ Public Class QueryTests
         Dim b As Browser = LogIn("bob", "bob123")
         Dim page As String = b.Get("Appfunc/view.aspx?repref=1&name=Requests")
         Assert.Contains("<h3 id=""viewName"">Requests</h3>", page)
+        Assert.Contains("<h3 id=""viewName"">A+B</h3>", b.Get("Appfunc/view.aspx?repref=1&name=A%2BB"))
         page = b.PostBack(page, "Appfunc/view.aspx", "__EVENTTARGET", "btnGotoCond")
         Assert.EndsWith("/Appfunc/viewCond.aspx?repref=1&name=Requests", b.LastUrl)
         page = b.PostBack(page, b.LastUrl, "chkfldName_2", "on", "cboop_2", ">=", "txtv1_2", "300", "btnQry", "Query")

@@ -151,7 +151,7 @@ Namespace Appfunc
 			thisstyle = CType(Session("GridStyleStructure"), inc.styleInfo)
 			If Not Page.IsPostBack Then
 				If Not Request.QueryString("name") Is Nothing Then
-					msRptName = Server.UrlDecode(Request.QueryString("name"))
+					msRptName = Request.QueryString("name")
 				End If
 
 				If Not mRm Is Nothing Then
