@@ -230,6 +230,10 @@ Public Class DefinedUrlList
             End If
             olnk = Nothing
             dbGridDefinedUrl.DataBind()
+            Me.lblRecordNum.Text = 0
+            ViewState("PageCount") = 1
+            ViewState("CurrentPageIndex") = 0
+            ShowButton()
             Exit Sub
         End If
 

@@ -49,6 +49,11 @@ Public Class AdminTests
         Assert.Contains("alert('Deleted successfully.')", page)
         Assert.DoesNotContain("A reports " & key, page)
         Assert.Contains("B wiki " & key, page)
+        ' Deleting every link left: the list counts 0 records on 1 page.
+        page = b.PostBack(page, "sys/DefinedUrlList.aspx", "btnDel", "Delete", "hidDelOuterLinkIds",
+                          String.Join(",", Regex.Matches(page, "value=""(\d+)"" /><span").Cast(Of Match)().Select(Function(m) m.Groups(1).Value)))
+        Assert.Contains("id=""lblRecordNum"">0<", page)
+        Assert.Contains("id=""lblPageNum"">1<", page)
     End Sub
 
     <Fact>
