@@ -101,7 +101,10 @@ exit_Renamed:
         _File = Nothing
         Exit Function
 err_Renamed:
-        Response.Write(Err.Description)
+        serverPath = ""
+        localPath = ""
+        getPath = False
+        Response.Write("The file list could not be read.")
         Resume exit_Renamed
     End Function
 
