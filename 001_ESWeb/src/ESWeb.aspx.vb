@@ -54,14 +54,15 @@ Partial Public Class Main1
         While True
             ' Only a request that found no marker on its first check registers the name. A request
             ' that had to wait never adds it.
+            Application.Lock()
             If Not CType(Application("WritingCssFiles"), Hashtable).ContainsKey(sFileName) Then
                 If Not bLoop Then
-                    Application.Lock()
                     CType(Application("WritingCssFiles"), Hashtable).Add(sFileName, Now)
-                    Application.UnLock()
                 End If
+                Application.UnLock()
                 Exit While
             Else
+                Application.UnLock()
                 ' Another request is writing this file, so poll once a second until its Finally
                 ' removes the marker.
                 Thread.Sleep(1000)
@@ -76,7 +77,16 @@ Partial Public Class Main1
 
         ' CreateText overwrites. This request holds the marker, so no other request writes the
         ' same path now.
-        Dim oFileWriter As StreamWriter = File.CreateText(sFileName)
+        Dim oFileWriter As StreamWriter
+        Try
+            oFileWriter = File.CreateText(sFileName)
+        Catch
+            Application.Lock()
+            CType(Application("WritingCssFiles"), Hashtable).Remove(sFileName)
+            Application.UnLock()
+            Throw
+        End Try
+        Dim bFailed As Boolean = False
         Try
             ' The body font comes from the workbook's standard attributes. The body size is always
             ' 10pt.
@@ -186,11 +196,13 @@ Partial Public Class Main1
                 End If
             Next
         Catch ex As Exception
+            bFailed = True
         Finally
-            ' Any exception is swallowed above. The file keeps whatever was written before it, and
+            ' Any exception is swallowed above. A file left incomplete by it is deleted, and
             ' the marker is always removed so waiting requests stop polling.
             oFileWriter.Flush()
             oFileWriter.Close()
+            If bFailed Then File.Delete(sFileName)
 
             Application.Lock()
             CType(Application("WritingCssFiles"), Hashtable).Remove(sFileName)
@@ -276,7 +288,7 @@ Partial Public Class Main1
         Try
             ' This is the index of the last visible sheet, not a count. For example, 3 visible
             ' sheets give 2. It is passed on as maxNo.
-            Dim cShNos As Integer = moBkRoot.SelectNodes("sh[not(@hide)]").Count - 1
+            Dim cShNos As Integer = moBkRoot.SelectNodes("sh[not(@hide) or @hide=0]").Count - 1
             createWindow_newSheetsPosBtn(trSheetsPos, cShNos)
             Dim no As Integer = -1
             ' Every child is looked up as sh[@i = j+1], so the children must be sh elements
