@@ -12,14 +12,14 @@ Namespace EsImgCode
 		Private Shared miCharNum As Integer = 4     '验证码字符数
 		Private Shared miCharMode As Integer = 1    '验证码字符种类 1数字   2字符
 		Private Shared miVerityMode As Integer = 0  '验证模式 0不区分大小写  1区分
-		Private Shared msCode As String                '产生的验证码
+		<ThreadStatic()> Private Shared msCode As String                '产生的验证码
 		Private Shared msFont As String = "Arial"   '字体
 		Private Shared miWidth As Integer = 0           '图片宽度
 		Private Shared miHeight As Integer = 20         '图片高度
 		Private Const miFontSize As Integer = 12        '文字字体
 		Private Const miConstWidthDegree As Integer = 12       '每个字符所占的宽度
 		Private Const miConstHeight As Integer = 20         '高度
-		Private Shared mImg As Image                    '产生的图片
+		<ThreadStatic()> Private Shared mImg As Image                    '产生的图片
 		Private Shared miErrNumber As Integer                '错误号
 		Private Shared msErrDescription As String          '错误描述
 		Public Shared WriteOnly Property CharNum() As Integer
@@ -88,14 +88,15 @@ Namespace EsImgCode
 				miCharNum = 4
 			End If
 			msCode = GetRandomCode()
-			If miWidth <= 0 Then
-				miWidth = System.Math.Ceiling(miCharNum * miConstWidthDegree)
+			Dim iWidth As Integer = miWidth
+			If iWidth <= 0 Then
+				iWidth = System.Math.Ceiling(miCharNum * miConstWidthDegree)
 			End If
 			If miHeight <= 0 Then
 				miHeight = miConstHeight
 			End If
 
-			Dim bmp As New Bitmap(miWidth, miHeight)
+			Dim bmp As New Bitmap(iWidth, miHeight)
 			Dim g As Graphics = Graphics.FromImage(bmp)
 			Try
 				g.Clear(Color.White)
@@ -103,12 +104,16 @@ Namespace EsImgCode
 				Dim rt As New Rectangle(0, 0, bmp.Width, bmp.Width)
 				Dim lg As New LinearGradientBrush(rt, Color.Blue, Color.Purple, 1.2F, True)
 				g.DrawString(msCode, ft, lg, 2, 2)
-				g.DrawRectangle(New Pen(Color.SaddleBrown), 0, 0, bmp.Width - 1, bmp.Height - 1)
+				ft.Dispose()
+				lg.Dispose()
+				Dim pn As New Pen(Color.SaddleBrown)
+				g.DrawRectangle(pn, 0, 0, bmp.Width - 1, bmp.Height - 1)
+				pn.Dispose()
 				Dim ms As New MemoryStream
 				bmp.Save(ms, ImageFormat.Gif)
 				Dim bm As Image = Image.FromStream(ms)
 				ms = Nothing
-				g.DrawImage(bm, 2, 2, miWidth, miHeight)
+				g.DrawImage(bm, 2, 2, iWidth, miHeight)
 				mImg = bm
 			Catch e As Exception
 				miErrNumber = -2
