@@ -93,7 +93,7 @@ Public Class FileUpload
         sRngAddress = ColCombiner(lCol) & lRow.ToString
         clickHandler = "<script language=""javascript"">"
         sUrl = msUrl
-        clickHandler += "feedback("""", """ & i & """, """ & msOpType & """, """ & sUrl & """);"
+        clickHandler += "feedback("""", """ & jsEncode(CStr(i)) & """, """ & jsEncode(msOpType) & """, """ & jsEncode(sUrl) & """);"
         clickHandler += "</script>"
         RegisterStartupScript("upload_notifier", clickHandler)
         Dim sTmp As String
@@ -144,7 +144,7 @@ Public Class FileUpload
         Dim picNode As XmlElement
         If msOpType = "DeleteImage" Then
             picNode = CType(rcRoot.SelectSingleNode("pics"), XmlElement)
-        ElseIf msOpType = "DeleteLink" Then
+        ElseIf msOpType = "DeleteLink" Or msOpType = "DeleteFile" Then
             picNode = CType(rcRoot.SelectSingleNode("links"), XmlElement)
         End If
         If Not (picNode Is Nothing) Then
@@ -226,13 +226,16 @@ Public Class FileUpload
                 If String.Compare(Path.GetDirectoryName(fullFilePath) & Path.DirectorySeparatorChar, chartDir, True) <> 0 Then
                     clickHandler += "feedback(""" & mRm.GetString("00270") & """);"
                     Err = True
+                ElseIf isServerScriptExt(fullFilePath) Then
+                    clickHandler += "feedback(""" & mRm.GetString("00270") & """);"
+                    Err = True
                 Else
                     File1.PostedFile.SaveAs(fullFilePath)
                     If System.IO.File.Exists(fullFilePath) Then
                         If System.Configuration.ConfigurationSettings.AppSettings("LinkURLEncode") Is Nothing OrElse System.Configuration.ConfigurationSettings.AppSettings("LinkURLEncode") = "1" Then
-                            clickHandler += "feedback("""", """ & Server.UrlPathEncode(filePath) & """, """ & msOpType & """,""" & fileName & """);"
+                            clickHandler += "feedback("""", """ & jsEncode(Server.UrlPathEncode(filePath)) & """, """ & jsEncode(msOpType) & """,""" & jsEncode(fileName) & """);"
                         Else
-                            clickHandler += "feedback("""", """ & filePath & """, """ & msOpType & """,""" & fileName & """);"
+                            clickHandler += "feedback("""", """ & jsEncode(filePath) & """, """ & jsEncode(msOpType) & """,""" & jsEncode(fileName) & """);"
                         End If
                     Else
                         clickHandler += "feedback(""" & mRm.GetString("00270") & """);"
@@ -325,5 +328,16 @@ Public Class FileUpload
             Root.RemoveChild(pic)
         Next
         Return picNodes.Count > 0
+    End Function
+
+    Private Function jsEncode(ByVal s As String) As String
+        If s Is Nothing Then Return ""
+        Return s.Replace("\", "\\").Replace("""", "\""").Replace("'", "\'").Replace("<", "\x3c").Replace(">", "\x3e").Replace(vbCr, "\r").Replace(vbLf, "\n")
+    End Function
+
+    Private Function isServerScriptExt(ByVal filePath As String) As Boolean
+        Dim ext As String = Path.GetExtension(filePath.TrimEnd("."c, " "c)).ToLower()
+        Dim blocked() As String = {".asp", ".aspx", ".asa", ".asax", ".ascx", ".ashx", ".asmx", ".axd", ".cer", ".cdx", ".config", ".cs", ".vb", ".svc", ".soap", ".rem", ".shtml", ".shtm", ".stm", ".cshtml", ".vbhtml", ".xamlx", ".php", ".exe", ".dll", ".bat", ".cmd", ".cgi", ".pl", ".idc", ".htr"}
+        Return Array.IndexOf(blocked, ext) >= 0
     End Function
 End Class
