@@ -31,11 +31,27 @@ Public Class GetFile
     End Sub
     Private Sub DownFile(ByVal fileName As String)
         Dim dFile As New FileInfo(fileName)
-        If dFile.Exists Then
+        If dFile.Exists AndAlso Not IsProtectedFile(dFile) Then
             Response.WriteFile(dFile.FullName)
             Response.Flush()
             Response.Close()
         End If
         dFile = Nothing
     End Sub
+    Private Function IsProtectedFile(ByVal dFile As FileInfo) As Boolean
+        Dim sRoot As String = Path.GetFullPath(Request.PhysicalApplicationPath).TrimEnd(Path.DirectorySeparatorChar).ToLower() & Path.DirectorySeparatorChar
+        Dim sFull As String = dFile.FullName.ToLower()
+        If Not sFull.StartsWith(sRoot) Then Return True
+        Select Case dFile.Extension.ToLower()
+            Case ".config", ".vb", ".cs", ".aspx", ".asax", ".ascx", ".asmx", ".ashx", ".resx", ".resources", _
+                 ".vbproj", ".csproj", ".sln", ".suo", ".user", ".dll", ".pdb", ".licx", ".webinfo", ".mdb", ".mdf", ".ldf"
+                Return True
+        End Select
+        Dim sTopDir As String = sFull.Substring(sRoot.Length).Split(Path.DirectorySeparatorChar)(0)
+        Select Case sTopDir
+            Case "bin", "app_code", "app_data", "app_globalresources", "app_localresources", "app_webreferences", "app_browsers"
+                Return True
+        End Select
+        Return False
+    End Function
 End Class
