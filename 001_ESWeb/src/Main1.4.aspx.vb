@@ -399,6 +399,7 @@ Partial Class Main1
 
             iType = CInt(ht("bt"))
 
+            iStat = 0
             If ht.ContainsKey("s") Then iStat = CInt(ht("s"))
             '-------------处理表达式 ....）
             If iType = 6 Then
