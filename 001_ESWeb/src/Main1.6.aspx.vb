@@ -136,9 +136,9 @@ Partial Public Class Main1
 
                                 CellMap.Add(x & ":" & y, cellInfo) '新增拉伸格位置
                                 ' Sets the previous kept cell's "n" to this cell. The first
-                                ' kept cell, and any cell after one at 0:0, instead becomes
-                                ' oldPos, the head that is joined to the tail below.
-                                If CellMap.Count > 1 And rowIndex + colIndex > 0 Then
+                                ' kept cell instead becomes oldPos, the head that is joined
+                                ' to the tail below.
+                                If CellMap.Count > 1 Then
                                     Dim upperCell As Hashtable = CType(CellMap.Item(rowIndex & ":" & colIndex), Hashtable)
                                     upperCell.Item("n") = x & ":" & y '更新上一位置
                                     CellMap.Item(rowIndex & ":" & colIndex) = upperCell
