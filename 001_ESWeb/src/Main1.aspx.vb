@@ -189,7 +189,7 @@ Partial Public Class Main1
             ' The catch falls back to Rnd, so hidCssFile always gets a fresh value.
             Try
                 Dim dtNow As Date = Date.Now
-                Dim ranGen As New Random(dtNow.Ticks)
+                Dim ranGen As New Random(CInt(dtNow.Ticks And Integer.MaxValue))
                 hidCssFile.Value = Timer() & "." & ranGen.Next().ToString
             Catch
                 Randomize()
