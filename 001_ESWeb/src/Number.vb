@@ -53,7 +53,7 @@ Public Class Number
 
         ' Removes Excel's "_x" space-width codes and "*" fill codes, which have no meaning in
         ' plain text.
-        sNfl = System.Text.RegularExpressions.Regex.Replace(sNfl, "(_.?)|(\*.*)", "")
+        sNfl = System.Text.RegularExpressions.Regex.Replace(sNfl, "(_.?)|(\*.?)", "")
         sNfl = System.Text.RegularExpressions.Regex.Replace(sNfl, "^\s+|\s+$", "")
 
         arrNfl = sNfl.Split(";")
@@ -281,7 +281,9 @@ Public Class Number
         ''if removing any place values, need to round the whole {ldigits+rdigits+1}
         ''and trim the zeros.
         ' f is our rounded, unscientificized, padded number
-        f = Math.Round(CDbl(tf), 0).ToString("F0")
+        f = Math.Round(Microsoft.VisualBasic.Val(tf), 0).ToString("F0").PadRight(ldigits + rdigits, "0")
+        Dim carry As Integer = 0
+        If f.Length > ldigits + rdigits Then carry = 1 : f = f.Substring(0, ldigits + rdigits)
 
         If f.Length >= ldigits Then
             f = f.Substring(0, ldigits) & "." & f.Substring(ldigits)
@@ -290,7 +292,7 @@ Public Class Number
         End If
 
         ' factor adjusts if f after rounding gets bigger than before
-        factor = (tval.IndexOf(".") - tval.IndexOfAny("123456789".ToCharArray)) - (f.IndexOf("."))
+        factor = (tval.IndexOf(".") - tval.IndexOfAny("123456789".ToCharArray)) - (f.IndexOf(".")) + carry
 
         If factor < 0 Then factor += 1 'tval = "0.x"
 
