@@ -34,7 +34,7 @@ Public Class ProcStateMain
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'check the session var exist
         If Session.Item("conn") Is Nothing Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+            If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
             Return
         End If
         If Not IsPostBack Then
@@ -98,6 +98,7 @@ Public Class ProcStateMain
             tbr = dtRoot.NewRow
             'locate node
             xiWi = xv.SelectSingleNode("wi[@i=" & XPathLiteral(wiId) & "]")
+            If Not xiWi Is Nothing Then
             'for each node
             With xiWi
                 tbr.Item("taskName") = .GetAttribute("name")
@@ -112,6 +113,7 @@ Public Class ProcStateMain
                 tbr.Item("s") = .GetAttribute("s")
             End With
             dtRoot.Rows.Add(tbr)
+            End If
         Next
         'sort it by wi no.asc
         Dim dvRoot As DataView = New DataView(dtRoot)

@@ -89,6 +89,9 @@ Public Class LogTests
         Assert.Equal({"Fill in", "Approve"}, tasks.Select(Function(r) Regex.Replace(r(0), "<[^>]*>", "")).ToArray())
         Assert.Equal({"Handled", "To do"}, tasks.Select(Function(r) r(3)).ToArray())
         Assert.Matches("(?s)LemonChiffon;"">\s*<td><span[^>]*>Approve<", page)
+        ' A second process window, for case 1, leaves the first window's tasks unknown: no row.
+        b.Get("main/procStateFrame.aspx?wi=1")
+        Assert.Empty(Rows(b.Get("main/ProcStateMain.aspx?ids=6,5")).Skip(1))
         Assert.Contains(Uri.EscapeDataString("Your session has expired.").Replace("%20", "+"), New Browser().Get("main/ProcStateMain.aspx?ids=5"))
     End Sub
 End Class
