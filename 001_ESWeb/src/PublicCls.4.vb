@@ -107,6 +107,15 @@ Partial Public Class publicCls
 
 
 
+                ' Areas that span the anchor only lose num from their end; their start stays.
+                tmpNodelist = tpRoot.SelectNodes("ts/t[@i!='" & tId & "' and @sh=" & tsId & " and (@" & insertAt & "1<=" & CStr(bIdx) & " and @" & insertAt & "2>" & CStr(bIdx) & ")]")
+                For Each tNode_tmp In tmpNodelist
+                    tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - num) '若合并单元格删除后的合并单元格小于2个单元格，取消合并单元格
+                    If CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - CType(tNode_tmp.GetAttribute(insertAt + "1"), Double) + 1 < 2 Then
+                        tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "1"), Double))
+                    End If
+                Next
+
                 ' Areas of this sheet that start at or after bIdx+num move back by num at both
                 ' ends.
                 tmpNodelist = tpRoot.SelectNodes("ts/t[@i!='" & tId & "' and @sh=" & tsId & " and @" & insertAt & "1>=" & CStr(bIdx + num) & "]")
@@ -115,22 +124,8 @@ Partial Public Class publicCls
                     tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - num)
                 Next
 
-                ' Areas that span the anchor only lose num from their end; their start stays.
-                tmpNodelist = tpRoot.SelectNodes("ts/t[@i!='" & tId & "' and @sh=" & tsId & " and (@" & insertAt & "1<=" & CStr(bIdx) & " and @" & insertAt & "2>" & CStr(bIdx) & ")]")
-                For Each tNode_tmp In tmpNodelist
-                    tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - num) '若合并单元格删除后的合并单元格小于2个单元格，取消合并单元格
-                    If CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - CType(tNode_tmp.GetAttribute(insertAt + "1"), Double) + 1 < 2 Then
-                        tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "1"), Double) + 2)
-                    End If
-                Next
-
                 'XML文件说明：
                 '　　f节点
-                tmpNodelist = tpRoot.SelectNodes("ts/t/f[../@i!='" & tId & "' and @sh=" & tsId & " and @" & insertAt & "1>=" & CStr(bIdx + num) & "]")
-                For Each tNode_tmp In tmpNodelist
-                    tNode_tmp.SetAttribute(insertAt + "1", CType(tNode_tmp.GetAttribute(insertAt + "1"), Double) - num)
-                    tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - num)
-                Next
                 '　　其他f节点不算父亲节点t,因为在合并单元格之前处理，在处理合并单元格之后删除空节点
                 tmpNodelist = tpRoot.SelectNodes("ts/t/f[../@i!='" & tId & "' and @sh=" & tsId & " and (@" & insertAt & "1<=" & CStr(bIdx) & " and @" & insertAt & "2>" & CStr(bIdx) & ")]")
                 For Each tNode_tmp In tmpNodelist
@@ -138,8 +133,13 @@ Partial Public Class publicCls
                     tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - num)
 
                     If CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - CType(tNode_tmp.GetAttribute(insertAt + "1"), Double) + 1 < 2 Then
-                        tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "1"), Double) + 2)
+                        tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "1"), Double))
                     End If
+                Next
+                tmpNodelist = tpRoot.SelectNodes("ts/t/f[../@i!='" & tId & "' and @sh=" & tsId & " and @" & insertAt & "1>=" & CStr(bIdx + num) & "]")
+                For Each tNode_tmp In tmpNodelist
+                    tNode_tmp.SetAttribute(insertAt + "1", CType(tNode_tmp.GetAttribute(insertAt + "1"), Double) - num)
+                    tNode_tmp.SetAttribute(insertAt + "2", CType(tNode_tmp.GetAttribute(insertAt + "2"), Double) - num)
                 Next
 
                 '30）修改锁定区 lockareaRoot	"sh/cell	""	_
