@@ -95,18 +95,31 @@ Namespace RequestUrl
                         sRuleIds &= "," & oRuleList.Item(i).Id
                     End If
                 Next
+            Else
+                failPreSave("Failed to load the pre-save rules.")
             End If
             '(3)应用规则
             Dim sRes As String = ""
             Dim sTp As String = publicCls.Decrypt(thisBookData.TpXml, publicCls.esSec_op.Tpxml)
             Dim oESMgr As New ESSvr.ESMgr
             If Not oESMgr.connect(oConn.Server, oConn.DBName, "") Then
+                failPreSave("Failed to connect to the rule service.")
             End If
             If Not oESMgr.AppRules1(oConn.UserId, sRuleIds, sTp, rc, sRes, sRes, _
             "<allInputVars/>", 1, 1, bCancel, sRes, _
             Me.Page.Server.MapPath("..") + "\chart", sRes, False) Then
+                failPreSave("Failed to apply the pre-save rules.")
             End If
             oESMgr = Nothing
+        End Sub
+
+        Private Sub failPreSave(ByVal sMsg As String)
+            Dim output As New Hashtable()
+            output.Add("isOk", False)
+            output.Add("errMsg", sMsg)
+            Response.Write(publicCls.toJson(output))
+            Response.Flush()
+            Response.End()
         End Sub
 
     End Class
