@@ -8,7 +8,7 @@ Imports ESSvr
 Namespace Rules
 Module Rules
     ''' <summary>
-    ''' Module fields are shared by every request, and thisOp and mRm are overwritten at the start
+    ''' Module fields are kept per thread, and thisOp and mRm are set at the start
     ''' of each call.
     ''' </summary>
     Private Structure op
@@ -18,9 +18,9 @@ Module Rules
         Dim SessionId As String
         Dim UserId As Integer
     End Structure
-    Private thisOp As op
+    <ThreadStatic()> Private thisOp As op
     ' ''*****添加应用页面***************
-    Private mRm As System.Resources.ResourceManager
+    <ThreadStatic()> Private mRm As System.Resources.ResourceManager
     ''' <summary>
     ''' Applies the rules through the server component, replaces the ByRef XML roots, fills values
     ''' and edit options, and returns False only on an unhandled rule error.
@@ -39,6 +39,10 @@ Module Rules
         Dim m_report As ESSvr.ESMgr
         m_report = New ESSvr.ESMgr
         If Not m_report.connect(thisOp.ServerName, thisOp.DBName, "") Then
+            errNum = m_report.errNumber
+            errDesc = m_report.ErrDescription
+            m_report = Nothing
+            Return False
         End If
         newXML = tpRoot.OuterXml
         newRcXML = rcRoot.OuterXml
@@ -281,9 +285,9 @@ Module Rules
         path = ""
         '判断单元格内容中文件中是否有图列，i是链接cell所在的画片ID，如“1”，txt是文件中的名称如runsheet，link类型是运行某份表
         If bt = 6 Then
-            cv = rcRoot.SelectSingleNode("pics/pic[@name='" & txt & "']")
+            cv = rcRoot.SelectSingleNode("pics/pic[@name=" & Scratch.xpathLiteral(txt) & "]")
         ElseIf bt = 7 Then
-            cv = rcRoot.SelectSingleNode("links/link[@name='" & txt & "']")
+            cv = rcRoot.SelectSingleNode("links/link[@name=" & Scratch.xpathLiteral(txt) & "]")
         End If
         If (bt = 6 Or bt = 7) AndAlso (cv IsNot Nothing) Then
             chartWizard = ""
@@ -340,7 +344,7 @@ Module Rules
         list = arrV(sheetNo - 1)
         Dim newItem As ArrayList, i As Integer
         Dim colsInsert As String = ""
-        colsInsert = colsInsert.PadLeft(list(0).Count, ",")
+        colsInsert = colsInsert.PadLeft(Math.Max(list(0).Count - 1, 0), ",")
         Dim vCnt As Integer = insertNum
         If insertAt.ToLower = "r" Then
             For i = 1 To vCnt
@@ -349,7 +353,7 @@ Module Rules
                 list.Insert(baseRC, newItem)
             Next
         Else
-            colsInsert = colsInsert.PadLeft(insertNum, ",")
+            colsInsert = "".PadLeft(Math.Max(insertNum - 1, 0), ",")
             'for every row
             For Each newItem In list
                 newItem.InsertRange(baseRC, Split(colsInsert, ","))
