@@ -92,7 +92,9 @@ Public Class Scratch
         thisBookData = IIf(mhBookDatas(ViewState("thisBookKey")) Is Nothing, New inc.bookData, mhBookDatas(ViewState("thisBookKey")))
 
         msValue = Request.QueryString("value")
-        TextBox1.Text = msValue
+        If Not IsPostBack Then
+            TextBox1.Text = msValue
+        End If
         ' The original value is also kept in a hidden field, apart from the editable text box.
         txtOldValue.Value = msValue
 
@@ -256,9 +258,11 @@ Public Class Scratch
         ' The empty key collects every top-level node, because rows with no fkey hang under it.
         oNodeV = IIf(ohash("") Is Nothing, New nodeValue, ohash(""))
         sChildren = oNodeV.children
-        For Each sChild As String In sChildren
-            showTree(tvTreeView.Nodes, ohash, sChild)
-        Next
+        If Not sChildren Is Nothing Then
+            For Each sChild As String In sChildren
+                showTree(tvTreeView.Nodes, ohash, sChild)
+            Next
+        End If
     End Sub
 
     '获取特殊属性
@@ -369,7 +373,7 @@ Public Class Scratch
                 [oR] = oRowX.ChildNodes(0)
             End If
 
-            If IsArray(uR) Then
+            If IsArray(uR) AndAlso [iF] <= UBound(uR) Then
                 sValue = uR([iF])
             Else
                 sValue = ""
@@ -420,7 +424,7 @@ Public Class Scratch
     ''' quotes if it has no double quote, otherwise concat, e.g. a'b"c becomes
     ''' concat('a',"'",'b"c').
     ''' </summary>
-    Private Function xpathLiteral(ByVal sValue As String) As String
+    Friend Shared Function xpathLiteral(ByVal sValue As String) As String
         If sValue Is Nothing Then Return "''"
         If sValue.IndexOf("'"c) < 0 Then Return "'" & sValue & "'"
         If sValue.IndexOf(""""c) < 0 Then Return """" & sValue & """"
