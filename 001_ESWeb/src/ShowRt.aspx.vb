@@ -133,7 +133,7 @@ Public Class ShowRt
         If sMenu = "" Then sMenu = mRm.GetString("00003") : sFullDirectory = sMenu
         ' The lookup searches every depth, so a folder name already present anywhere in the tree
         ' is reused and the template is added there, whatever its full path.
-        Dim oJ As XmlElement = oMenuRoot.SelectSingleNode("descendant::menu[@text='" & sMenu & "']")
+        Dim oJ As XmlElement = oMenuRoot.SelectSingleNode("descendant::menu[not(@Mid) and @text=" & Scratch.xpathLiteral(sMenu) & "]")
         If oJ Is Nothing Then
             ' With no comma the path is one level, so a new top-level folder is enough.
             If sFullDirectory.IndexOf(",") < 0 Then
@@ -150,7 +150,7 @@ Public Class ShowRt
                 For j As Integer = 0 To k
                     Dim sScmDB As String = oFuLN(j)
                     If j = 0 Then
-                        Dim oScm As XmlElement = oMenuRoot.SelectSingleNode("menu[@text='" & sScmDB & "']")
+                        Dim oScm As XmlElement = oMenuRoot.SelectSingleNode("menu[@text=" & Scratch.xpathLiteral(sScmDB) & "]")
                         If oScm Is Nothing Then
                             oScm = oXml.CreateElement("menu")
                             oMenuRoot.AppendChild(oScm)
@@ -158,7 +158,7 @@ Public Class ShowRt
                         End If
                         oJ = oScm
                     Else
-                        Dim oScmDB As XmlElement = oJ.SelectSingleNode("menu[@text='" & sScmDB & "']")
+                        Dim oScmDB As XmlElement = oJ.SelectSingleNode("menu[not(@Mid) and @text=" & Scratch.xpathLiteral(sScmDB) & "]")
                         If oScmDB Is Nothing Then
                             oScmDB = oXml.CreateElement("menu")
                             oJ.AppendChild(oScmDB)
