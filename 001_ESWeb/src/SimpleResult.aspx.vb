@@ -489,6 +489,8 @@ Partial Public Class Main1
 
                 If Not Me.PanelTotal.FindControl("Panel" & i.ToString) Is Nothing Then
                     oTG = Me.PanelTotal.FindControl("Panel" & i.ToString).FindControl("Grid" & i.ToString)
+                Else
+                    Continue For
                 End If
 
                 ' s = 3 hands the whole entry to the cross-table evaluator. The other layouts
@@ -536,11 +538,11 @@ Partial Public Class Main1
 
                                 ' A position outside the grid writes the row to the response and
                                 ' ends the request without evaluating the remaining cells.
-                                If lr > oTG.Controls.Count Then
+                                If lr >= oTG.Controls.Count Then
                                     Response.Write("lr=" & lr & "<br>")
                                     Response.End()
                                 End If
-                                If lc > oTG.Controls(lr).Controls.Count Then
+                                If lc >= oTG.Controls(lr).Controls.Count Then
                                     Response.Write("lr=" & lr & "<br>")
                                     Response.End()
                                 End If
