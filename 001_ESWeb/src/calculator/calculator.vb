@@ -423,7 +423,7 @@ Module calculator
                                     If IsDate(value) Then
                                         value = "#" & value & "#"
                                     ElseIf value <> "" Then
-                                        value = """" & value & """"
+                                        value = """" & value.Replace("""", """""") & """"
                                     End If
                                 End If
                             Else
@@ -495,7 +495,7 @@ Module calculator
     Public Function clearDblMarks(ByVal result As String, Optional ByVal useBy As String = "") As String
         result = Trim(result)
         If Len(result) = 0 Then Return ""
-        If Left(result, 1) = """" And Right(result, 1) = """" Then
+        If Len(result) > 1 And Left(result, 1) = """" And Right(result, 1) = """" Then
             result = Mid(result, 2, Len(result) - 2)
         End If
         If IsNumeric(result) Then
@@ -666,7 +666,7 @@ Module calculator
         Dim r1 As Int64, c1 As Int64, r2 As Int64, c2 As Int64
         Dim paramSheet As Integer, paramTxt As String, paCs As XmlElement, cpCs As XmlElement
         Dim midr As Int64, curr As Int64, isF As Integer, value As String, rc As XmlElement
-        Dim rRange As Boolean, cRange As Boolean, v As String
+        Dim rRange As Boolean, cRange As Boolean, v As String, max As Int64
 
         Dim calculator As ESCalculator.Calculator
 
@@ -681,6 +681,20 @@ Module calculator
 
             If paramSheet = 0 Then
             Else
+                If rRange Then
+                    max = CType(mArrV(paramSheet - 1), ArrayList).Count - 1
+                    If r1 > max Or r2 > max Then
+                        r1 = cpCs.GetAttribute("r1")
+                        r2 = cpCs.GetAttribute("r2")
+                    End If
+                End If
+                If cRange Then
+                    max = CType(mArrV(paramSheet - 1)(0), ArrayList).Count - 1
+                    If c1 > max Or c2 > max Then
+                        c1 = cpCs.GetAttribute("c1")
+                        c2 = cpCs.GetAttribute("c2")
+                    End If
+                End If
                 v = ""
                 For curr = r1 To r2
                     For midr = c1 To c2
@@ -708,7 +722,7 @@ Module calculator
                             Else
                                 ' Here a type-0 date is quoted as text rather than wrapped in #,
                                 ' and no ISBLANK or "(ref)" rewrite is done.
-                                If value <> "" Then value = """" & value & """"
+                                If value <> "" Then value = """" & value.Replace("""", """""") & """"
                             End If
                         Else
                             If value <> "" Then value = """" & publicCls.instead(value, 2) & """"
