@@ -377,6 +377,7 @@ Public Class frmSelectUserS
 
 
         Dim tempname, deptNameId As String
+        Dim tempuser As String = ""
         If Not Uuser.connect(thisConn.Server, thisConn.DBName) Then
             Exit Sub
         End If
@@ -390,22 +391,24 @@ Public Class frmSelectUserS
             For i As Integer = 0 To stemp.Length - 1
 
                 If Uuser.GetOne(2, stemp(i).Trim, False) Then
-                    tempname = tempname + Uuser.deptName
-                    list.Add(Uuser.deptName)
-                    tempid = tempid & Uuser.Id.ToString
-                    If i < stemp.Length - 1 Then
+                    If list.Count > 0 Then
 
                         tempname = tempname + ","
                         tempid = tempid + ","
+                        tempuser = tempuser + ","
                     End If
+                    tempname = tempname + Uuser.deptName
+                    list.Add(Uuser.deptName)
+                    tempid = tempid & Uuser.Id.ToString
+                    tempuser = tempuser + stemp(i).Trim
                 End If
             Next
             For i As Integer = 0 To list.Count - 1
                 If depart.GetOne(2, CStr(list(i))) Then
                     deptNameId = deptNameId & depart.Id
-                    If i < list.Count - 1 Then
-                        deptNameId = deptNameId & ","
-                    End If
+                End If
+                If i < list.Count - 1 Then
+                    deptNameId = deptNameId & ","
                 End If
             Next
         Else
@@ -414,7 +417,7 @@ Public Class frmSelectUserS
         ' Every value goes through JsString because it sits in a single-quoted literal. set_value
         ' runs before the opener posts back through btnAddUser, so the postback sees the new
         ' values.
-        Response.Write("<script language=javascript>opener.set_value('" & JsString(tempname) & "','" & JsString(tb_name.Text.Trim) & "','" & JsString(tempid) & "','" & JsString(deptNameId) & "');opener.__doPostBack('btnAddUser','');</script>")
+        Response.Write("<script language=javascript>opener.set_value('" & JsString(tempname) & "','" & JsString(tempuser) & "','" & JsString(tempid) & "','" & JsString(deptNameId) & "');opener.__doPostBack('btnAddUser','');</script>")
 
         Response.Write("<script language=javascript>window.close();</script>")
     End Sub

@@ -28,6 +28,9 @@ Public Class PickTests
         pop = b.PostBack(pop, "Agent/frmSelectUserS.aspx?aname=", "__EVENTTARGET", chk, chk, "on")
         pop = b.PostBack(pop, "Agent/frmSelectUserS.aspx?aname=", chk, "on", "tb_name", "Fiona Green", "bt_Save", "Save")
         Assert.Contains("opener.set_value('Finance','Fiona Green','21','4');opener.__doPostBack('btnAddUser','');", pop)
+        ' A typed name that is no user is left out of every list.
+        Assert.Contains("opener.set_value('Finance','Fiona Green','21','4')",
+                        b.PostBack(pop, "Agent/frmSelectUserS.aspx?aname=", chk, "on", "tb_name", "Fiona Green,Nobody", "bt_Save", "Save"))
 
         Dim f() As String = {"tb_deptN", "Finance", "tb_agentN", "Fiona Green", "tb_agentId", "21", "tb_deptId", "4", "due", "rdo_Yes"}
         Dim page As String = b.Get("Agent/AgentSet.aspx")
