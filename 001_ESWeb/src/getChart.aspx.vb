@@ -91,6 +91,8 @@ Public Class getChart
         XmlDoc.LoadXml(publicCls.Decrypt(thisBookData.tpXml, publicCls.esSec_op.tpxml))
         Dim xndTp As Xml.XmlElement = XmlDoc.DocumentElement
         Dim xdePall As Xml.XmlElement = xndTp.GetElementsByTagName("charts").Item(0)
+        miErrNum = -84  '-84 操作失败
+        msErrMsg = "操作失败"
         If xdePall Is Nothing Then Exit Function
         Dim xdeP As Xml.XmlElement
         If xdePall.ChildNodes.Count = 0 Then Exit Function
@@ -104,7 +106,6 @@ Public Class getChart
 
         Try
             updateChart = inc.chartCLs.setChart(xdeP, mArrv)
-            updateChart = True
         Catch ex As Exception
             mbHasError = True
             miErrNum = -89
