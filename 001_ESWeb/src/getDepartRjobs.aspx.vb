@@ -54,8 +54,8 @@ Public Class getDepartRjobs
             Exit Sub
         End If
 
-        If Request.Item("sSelDepID").Trim = "" Then Exit Sub
-        If Request.Item("sSelDepType").Trim = "" Then Exit Sub
+        If Request.Item("sSelDepID") Is Nothing OrElse Request.Item("sSelDepID").Trim = "" Then Exit Sub
+        If Request.Item("sSelDepType") Is Nothing OrElse Request.Item("sSelDepType").Trim = "" Then Exit Sub
 
         Dim strSelDepID As String = Request.Item("sSelDepID").Trim
         Dim strSelDepType As String = Request.Item("sSelDepType").Trim
@@ -71,6 +71,7 @@ Public Class getDepartRjobs
             Response.Write(rtnStr)
             Response.Flush()
             Response.Close()
+            Exit Sub
         End If
         Dim objJob As ESSa.Job
         If objJobs.GetAll("", "", 0) Then
@@ -90,6 +91,7 @@ Public Class getDepartRjobs
                 Response.Write(rtnStr)
                 Response.Flush()
                 Response.Close()
+                Exit Sub
             ElseIf strAry.GetUpperBound(0) < 1 Or strSelDepID.IndexOf(",") < 0 Then
                 mStr = strSelDepID
                 For i = 1 To objJobs.Count
