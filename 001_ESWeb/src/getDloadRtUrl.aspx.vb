@@ -52,7 +52,7 @@ Public Class getDloadRtUrl
             Response.Close()
             Exit Sub
         End If
-        If Request.Item("sTid").Trim = "" Then Exit Sub
+        If Request.Item("sTid") Is Nothing OrElse Request.Item("sTid").Trim = "" Then Exit Sub
         Dim strCfgPath As String = Server.MapPath("../chart")
         Dim strRtPath As String = ""
         Dim strRtPathEx As String = "../chart"
