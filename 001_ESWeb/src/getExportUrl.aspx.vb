@@ -52,8 +52,8 @@ Public Class getExportUrl
             Response.Close()
             Exit Sub
         End If
-        If Request.Item("sTid").Trim = "" Then Exit Sub
-        If Request.Item("sPath").Trim = "" Then Exit Sub
+        If Request.Item("sTid") Is Nothing OrElse Request.Item("sTid").Trim = "" Then Exit Sub
+        If Request.Item("sPath") Is Nothing OrElse Request.Item("sPath").Trim = "" Then Exit Sub
 
         Dim strPath As String = Request.Item("sPath").Trim
         If Request.Cookies("ESWeb1") Is Nothing OrElse Request.Cookies("ESWeb1")("userPath") = Nothing OrElse Request.Cookies("ESWeb1")("userPath") = "" Then
@@ -71,11 +71,13 @@ Public Class getExportUrl
         strExportFileName = Timer & Rnd() & ".xls"
         Dim strRtPath As String = ""
         Dim strRtPathEx As String = ""
+        Dim strScheme As String = "HTTP://"
+        If Request.IsSecureConnection Then strScheme = "HTTPS://"
 
         If Request.ServerVariables("SERVER_PORT") = "80" Then
-            strRtPathEx = "HTTP://" + Request.ServerVariables("SERVER_NAME") + Request.ServerVariables("URL")
+            strRtPathEx = strScheme + Request.ServerVariables("SERVER_NAME") + Request.ServerVariables("URL")
         Else
-            strRtPathEx = "HTTP://" & Request.ServerVariables("SERVER_NAME") & ":" & Request.ServerVariables("SERVER_PORT") & Request.ServerVariables("URL")
+            strRtPathEx = strScheme & Request.ServerVariables("SERVER_NAME") & ":" & Request.ServerVariables("SERVER_PORT") & Request.ServerVariables("URL")
         End If
 
         strRtPath = strRtPathEx.ToLower.Replace("requesturl/getexporturl.aspx", "chart/" & strExportFileName.ToLower)
