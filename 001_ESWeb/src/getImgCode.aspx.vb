@@ -52,6 +52,7 @@ Public Class getImgCode
 
 
     Public mRm As System.Resources.ResourceManager
+    Private Shared ReadOnly imgLock As New Object
 
 
 
@@ -94,10 +95,12 @@ Public Class getImgCode
 
         If Request.QueryString("sType") = Nothing Or Request.QueryString("sType") = "" Then
             subExitPage(False, 484, mRm.GetString("00484"))
+            Exit Sub
         End If
         If Request.QueryString("sType") = 1 Then
             If Request.QueryString("sSendVfCode") = Nothing Or Request.QueryString("sSendVfCode") = "" Then
                 subExitPage(False, 479, mRm.GetString("00479"))
+                Exit Sub
             End If
         End If
 
@@ -109,6 +112,7 @@ Public Class getImgCode
                 Dim TmpAry As Array = strTmp.Split(CType(",", Char()))
                 If TmpAry.Length < 4 Then
                     subExitPage(False, 486, mRm.GetString("00486"))
+                    Exit Sub
                 Else
                     If Not TmpAry(0) = Nothing And Not TmpAry(0) = "" Then
                         iShow = TmpAry(0)
@@ -127,6 +131,7 @@ Public Class getImgCode
 
         Catch ex As Exception
             subExitPage(False, -2, ex.Message)
+            Exit Sub
         End Try
 
         Dim objImgCode As New EsImgCode.ImgCode
@@ -135,7 +140,7 @@ Public Class getImgCode
                 subDelImgFile(Session("ImgPath"))
             End If
             Try
-
+                SyncLock imgLock
 
                 EsImgCode.ImgCode.CharNum = iCharNum
                 EsImgCode.ImgCode.CharMode = iCharMode
@@ -152,7 +157,7 @@ Public Class getImgCode
 
                 If EsImgCode.ImgCode.CreateImg Then
                     Dim strC As String = EsImgCode.ImgCode.Code
-                    Dim strFName As String = DateTime.Now.ToString("yyMMddThhmmssTZD")
+                    Dim strFName As String = DateTime.Now.ToString("yyMMddTHHmmssTZD") & Guid.NewGuid().ToString("N")
                     Dim objImg As Image = EsImgCode.ImgCode.Img
                     Session("ImgCode") = EsImgCode.ImgCode.Code
                     objImg.Save(Server.MapPath("../chart/" & strFName & ".gif"), ImageFormat.Gif)
@@ -179,6 +184,7 @@ Public Class getImgCode
                     objImgCode = Nothing
                     subExitPage(False, -2, trueMsg)    '程序调用、操作过程出错
                 End If
+                End SyncLock
             Catch ex As Exception
                 objImgCode = Nothing
                 subExitPage(False, -2, ex.Message)
@@ -192,6 +198,7 @@ Public Class getImgCode
                 EsImgCode.ImgCode.VerityMode = iVerityMode
 
                 If EsImgCode.ImgCode.GetVerity(Session("ImgCode"), Request.QueryString("sSendVfCode").Trim) = True Then
+                    Session.Remove("ImgCode")
                     objImgCode = Nothing
                     If Not Session("ImgPath") = Nothing Then
                         subDelImgFile(Session("ImgPath"))
