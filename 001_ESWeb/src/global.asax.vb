@@ -89,6 +89,9 @@ Public Class [Global]
 	''' </summary>
 	Sub Session_End(ByVal sender As Object, ByVal e As EventArgs)
 		' Session 结束时引发
+		Application.Lock()
+		Application("SessionCount") -= 1 '记录该网站访问的用户数
+		Application.UnLock()
 		If (Session("conn") Is Nothing) Then Exit Sub
 		mRm = CType(Application("RM"), Resources.ResourceManager)
 		If (mRm Is Nothing) Then Exit Sub
@@ -117,10 +120,6 @@ Public Class [Global]
 			oSession = Nothing
 			thisConn.ConnId = Nothing
 		End If
-
-		Application.Lock()
-		Application("SessionCount") -= 1 '记录该网站访问的用户数
-		Application.UnLock()
 
 
 	End Sub
