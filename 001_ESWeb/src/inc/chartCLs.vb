@@ -35,9 +35,8 @@ Partial Public Class chartCLs
         Dim chartPath_Public As String = page.Server.MapPath("../chart")
         Dim chartURI_Public As String = "../chart"
         Randomize()
-        ' Timer gives seconds since midnight and Rnd a fresh fraction after Randomize, so requests
-        ' get different file names without a shared counter.
-        Dim chartFileName As String = Timer & Rnd() & ".gif"
+        ' A new GUID gives each placed chart its own file name without a shared counter.
+        Dim chartFileName As String = Guid.NewGuid().ToString("N") & ".gif"
         chartPath = chartPath_Public & "\" & chartFileName
         Dim chartUri = chartURI_Public & "/" & chartFileName
 
@@ -61,7 +60,7 @@ Partial Public Class chartCLs
             oY = ChartNode.GetAttribute("top")
         End If
 
-        oPanelS = PanelMain.FindControl("chartBox_" & sheet & "_" & no.ToString)
+        oPanelS = PanelMain.FindControl("chartBox" & sheet & "_" & no.ToString)
         If oPanelS Is Nothing Then
             oPanelS = New Panel
             oPanelS.ID = "chartBox" & sheet & "_" & no.ToString
