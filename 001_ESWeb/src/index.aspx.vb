@@ -328,6 +328,10 @@ Public Class index
         If oHome.useOTPAuth And user.useOTPAuth Then
             Dim codeFile As String = Server.MapPath(".") & "\bin"
             If (Not chkOtpAuth.Checked) Or sOtpPwd = "" Then
+                Dim oSession As New ESSa.Sessions
+                oSession.connect(thisConn.Server, "")
+                oSession.Terminate(strSession)
+                oSession = Nothing
                 doError(mRm.GetString("00023") & mRm.GetString("00636"))
                 chkOtpAuth.Checked = True
                 txtOtpAuth.Style("display") = ""
@@ -336,6 +340,10 @@ Public Class index
             code = OtpAuth(sUid, sOtpPwd, codeFile)
 
             If code <> 0 Then
+                Dim oSession As New ESSa.Sessions
+                oSession.connect(thisConn.Server, "")
+                oSession.Terminate(strSession)
+                oSession = Nothing
                 doError(mRm.GetString("00023") & rmFunc(mRm.GetString("00637"), code))
                 Exit Sub
             End If
@@ -375,7 +383,10 @@ Public Class index
             End If
         End If
         If System.Configuration.ConfigurationSettings.AppSettings("useOtpAuth") = "1" Then
+            Dim sSavedUid As String = Nothing
+            If Not Request.Cookies("ESWeb") Is Nothing Then sSavedUid = Request.Cookies("ESWeb")("userName")
             Response.Cookies("ESWeb")("OtpAuth") = IIf(chkOtpAuth.Checked, "1", "0")
+            If Response.Cookies("ESWeb")("userName") = Nothing Then Response.Cookies("ESWeb")("userName") = sSavedUid
             Response.Cookies("ESWeb").Expires = DateTime.Now.AddYears(1)
         End If
     End Sub
@@ -423,7 +434,7 @@ Public Class index
         For i = 1 To Count
             Dim objNotice As ESSvr.Notice = objNotices.Item(i)
             datestr = objNotice.CreateTime.Date
-            sb.Append(String.Format("<tr><td  height='10' class='topiccontent'><h4>·<a href='Appfunc/notice1.aspx?id={0}' target=_blank>{1}</a>&nbsp;({2})</h4></td>", objNotice.Id, objNotice.Title, datestr))
+            sb.Append(String.Format("<tr><td  height='10' class='topiccontent'><h4>·<a href='Appfunc/notice1.aspx?id={0}' target=_blank>{1}</a>&nbsp;({2})</h4></td>", objNotice.Id, Server.HtmlEncode(objNotice.Title), datestr))
             If i >= 6 Then Exit For
         Next
         If Count <= 6 Then
