@@ -9,6 +9,7 @@ Public Class ErrorPageTests
         Assert.Contains("Disk full<p>retry", page)
         Dim rm As New Resources.ResourceManager("ESWeb.res", GetType(ESWeb.Global).Assembly)
         Assert.Contains(rm.GetString("00070"), page)
+        Assert.Contains(">5<", New Browser().Get("main/showError.aspx?errNumber=5"))
     End Sub
 
     <Fact>

@@ -35,7 +35,7 @@ Public Class showError
             Page.DataBind()
         End If
         Me.lblNumber.Text = Server.HtmlEncode(Request.QueryString("errNumber"))
-        Me.lblError.Text = Server.HtmlEncode(Request.QueryString("errMessage").ToString()).Replace("&lt;p&gt;", "<p>").Replace(vbCrLf, "<br><br>")
+        Me.lblError.Text = Server.HtmlEncode(Request.QueryString("errMessage") & "").Replace("&lt;p&gt;", "<p>").Replace(vbCrLf, "<br><br>")
         Me.lblDesc.Text = mRm.GetString("00070")
     End Sub
 
