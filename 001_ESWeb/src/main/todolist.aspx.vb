@@ -155,7 +155,7 @@ Partial Public Class todolist
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Session.Item("conn") Is Nothing Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+            If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
             If Not mRm Is Nothing Then Page.DataBind()
             Exit Sub
         End If
@@ -379,7 +379,7 @@ Partial Public Class todolist
 
         If panelMain.Controls.Count > 0 Then panelMain.Controls.Clear()
 
-        If l_Int_RepId <= 1 Then Exit Sub
+        If l_Int_RepId <= 1 Then GoTo bye
         If Not miTid = 0 And l_Coll_TableDefine.Count > 1 Then
             For i = 2 To l_Coll_TableDefine.Count
                 l_Estb_title = l_Coll_TableDefine.Item(i)
