@@ -292,7 +292,7 @@ Public Class userreq
     End Sub
 
     Private Sub doError(ByVal errMsg As String)
-        Response.Write("<script language='javaScript'>alert('" + errMsg + "');</script>")
+        Response.Write("<script language='javaScript'>alert('" + HttpUtility.JavaScriptStringEncode(errMsg) + "');</script>")
     End Sub
 
     Private Sub btnReset_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnReset.Click
