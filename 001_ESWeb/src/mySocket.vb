@@ -20,13 +20,18 @@ Public Class mySocket
                 Dim ipep As New IPEndPoint(add, port)
                 Dim tempSocket As New Socket(ipep.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
 
-                ' Connect throws when it fails, so an error on one address ends the loop through
-                ' the Catch.
-                tempSocket.Connect(ipep)
+                ' Connect throws when it fails; the error is kept in errMsg and the next address
+                ' is tried.
+                Try
+                    tempSocket.Connect(ipep)
+                Catch connectEx As SocketException
+                    errMsg = connectEx.Message
+                End Try
                 If tempSocket.Connected Then
                     s = tempSocket
                     Exit For
                 End If
+                tempSocket.Close()
             Next '  For Each add As IPAddress In ie.AddressList
 
         Catch ex As SocketException
@@ -42,6 +47,9 @@ Public Class mySocket
         Dim sendBuffer As Byte()
         Dim receiveBuffer(255) As Byte
         Dim receiveSize As Integer
+        Dim dec As Decoder = enc.GetDecoder()
+        Dim charBuffer(enc.GetMaxCharCount(receiveBuffer.Length)) As Char
+        Dim charCount As Integer
         Dim serverSock As Socket
         Dim strSend As String
         Dim strReceived As String = Nothing    ' サーバーから受信した文字列
@@ -54,23 +62,28 @@ Public Class mySocket
         ' Fixed request text, sent as UTF-8.
         strSend = "B|" & 23 & "|" & 1111
         sendBuffer = enc.GetBytes(strSend)
+        Try
         serverSock.Send(sendBuffer, sendBuffer.Length, SocketFlags.None)
 
         ' 応答受信処理
         receiveSize = serverSock.Receive(receiveBuffer, receiveBuffer.Length, SocketFlags.None)
         ' The first Receive blocks until the server sends data, reading at most 256 bytes at a
         ' time.
-        strReceived = strReceived & enc.GetString(receiveBuffer, 0, receiveSize)
+        charCount = dec.GetChars(receiveBuffer, 0, receiveSize, charBuffer, 0)
+        strReceived = strReceived & New String(charBuffer, 0, charCount)
 
         ' 残りのデータもすべて受信し、文字列に変換する。
         Do While (serverSock.Available > 0)
             ' Only data that has already arrived is read here; the loop ends as soon as Available
             ' is 0.
             receiveSize = serverSock.Receive(receiveBuffer, receiveBuffer.Length, SocketFlags.None)
-            strReceived = strReceived & enc.GetString(receiveBuffer, 0, receiveSize)
+            charCount = dec.GetChars(receiveBuffer, 0, receiveSize, charBuffer, 0)
+            strReceived = strReceived & New String(charBuffer, 0, charCount)
         Loop
-        ' ソケットを切断する
-        serverSock.Close()
+        Finally
+            ' ソケットを切断する
+            serverSock.Close()
+        End Try
         Return strReceived
     End Function
 
