@@ -50,7 +50,7 @@ Public Class openLink
         If Not Request.QueryString("id") Is Nothing Then
             Dim sId As String, oWiMgr As ESSvr.workItem, oRcCase As ESSvr.RepCase
             sId = Request.QueryString("id")
-            If sId.Substring(0, 2).ToLower = "wi" Then
+            If sId.ToLower.StartsWith("wi") Then
                 oWiMgr = New ESSvr.workItem()
                 oWiMgr.connect(thisConn.Server, thisConn.DBName)
                 oWiMgr.GetOne(sId)
@@ -67,6 +67,8 @@ Public Class openLink
                     outputfileUrl = String.Format("../Appfunc/main.aspx?repref={0}&rcId={1}&flag={2}&aepUrl=rcFrame.aspx&isReadOnly={3}&isLink=1", _
                             sRepref, sId, "B", 0)
                 Else
+                    Response.Write("<script>window.opener=null;window.close()</script>")
+                    Exit Sub
                 End If
                 oRcCase = Nothing
             End If

@@ -116,6 +116,7 @@ Public Class CellPickerTests
         Assert.Matches("<td x=""2"" y=""3""[^>]*s=""0""[^>]*>Monitors</td>", page)
         Assert.Contains("action=""/Appfunc/main.aspx?repref=5&amp;rcId=9&amp;flag=B", page)
         Assert.Equal("<script>window.opener=null;window.close()</script>", b.Get("RequestUrl/openLink.aspx?fld=36&v=Nobody"))
+        Assert.Equal("<script>window.opener=null;window.close()</script>", b.Get("RequestUrl/openLink.aspx?id=99999"))
     End Sub
 
     <Fact>
