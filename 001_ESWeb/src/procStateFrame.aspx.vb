@@ -29,9 +29,8 @@ Public Class procStateFrame
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'check the session var exist
         If Session.Item("conn") Is Nothing Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
             If Not mRm Is Nothing Then
-
+                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
                 Page.DataBind()
             End If
             Return
