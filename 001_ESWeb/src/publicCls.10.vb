@@ -141,10 +141,10 @@ Partial Public Class publicCls
                 If intStyleNo = 3 Then
                     xeSpecDetail = xeSpec.SelectSingleNode("f[@hm=1]")
                     '行
-                    xeSpecParent.SetAttribute("rn1", CStr(CLng(xeSpecDetail.GetAttribute("r2")) - CLng(xeSpecDetail.GetAttribute("r1"))))
+                    xeSpecParent.SetAttribute("rn1", CStr(CLng(xeSpecDetail.GetAttribute("r2")) - CLng(xeSpecDetail.GetAttribute("r1")) + 1))
                     '列
                     xeSpecDetail = xeSpec.SelectSingleNode("f[@hm=2]")
-                    xeSpecParent.SetAttribute("rn2", CStr(CLng(xeSpecDetail.GetAttribute("c2")) - CLng(xeSpecDetail.GetAttribute("c1"))))
+                    xeSpecParent.SetAttribute("rn2", CStr(CLng(xeSpecDetail.GetAttribute("c2")) - CLng(xeSpecDetail.GetAttribute("c1")) + 1))
                 End If
             End If
 
@@ -233,6 +233,7 @@ Partial Public Class publicCls
                     End If
                 Next
                 xeSpecParent.SetAttribute("rn", 1)
+                strRepv = ""
             ElseIf intStyleNo = 1 Or intStyleNo = 2 Then
                 ' Style 1 lists grow down the rows and style 2 lists grow across the columns from
                 ' r1/c1.
@@ -421,7 +422,7 @@ Partial Public Class publicCls
                                 sstrRepv = rcRows.ToString & ":" & rcCols.ToString
                                 ' Header cells are shared by a whole grid row or column, so
                                 ' positions already collected in strRepv2 are not added again.
-                                If ("|" & strRepv2 & "|").IndexOf("|" & sstrRepv & "|") < 0 Then strRepv = strRepv & "|" & sstrRepv
+                                If ("|" & strRepv2 & "|").IndexOf("|" & sstrRepv & ":") < 0 Then strRepv = strRepv & "|" & sstrRepv & ":" & xmlField.GetAttribute("pp")
                                 ' pf is not reset per cell, so once one data cell misses a
                                 ' required value, missing headers of all later cells in this sheet
                                 ' are reported too.
@@ -483,9 +484,10 @@ Partial Public Class publicCls
                         htErrSpec3.Add("r", Split(arrPos2(j), ":")(0))
                         htErrSpec3.Add("c", Split(arrPos2(j), ":")(1))
                         htErrSpec3.Add("err", "*")
-                        If xmlField.GetAttribute("pp") <> "" Then htErrSpec3.Add("pp", xmlField.GetAttribute("pp"))
+                        If Split(arrPos2(j), ":")(2) <> "" Then htErrSpec3.Add("pp", Split(arrPos2(j), ":")(2))
                         errSpec.Add(htErrSpec3)
                     Next
+                    strRepv2 = ""
                 End If
 
                 ' Grid records are never removed, so rn counts every cell, blank ones included.

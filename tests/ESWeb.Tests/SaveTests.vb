@@ -101,6 +101,9 @@ Public Class SaveTests
         Assert.Contains("C3&nbsp;" & Msg("00416"), reply)
         Assert.Contains("""isOk"":false", Verify(b, url, "[]", False))
         Assert.Equal("{""isOk"":true}", Verify(b, url, "[{""t"":0,""r"":3,""c"":3,""v"":""5""}]", False))
+        ' A Lines row typed beside an empty Subject: Subject is still the one cell refused.
+        reply = Verify(b, SaveUrl(b.Get("Appfunc/main.aspx?repref=5&isReadOnly=0")), "[{""t"":1,""r"":2,""c"":2,""v"":""Pens""}]")
+        Assert.Contains("C2&nbsp;" & Msg("00415"), reply)
     End Sub
 
     <Fact>
