@@ -243,8 +243,6 @@ Partial Public Class publicCls
                     End If
                     If rcELe.Attributes.GetNamedItem(insertAt & "2_n") Is Nothing Then
                         rcELe.SetAttribute(insertAt & "2_n", CDbl(rcELe.GetAttribute(insertAt & "2")) + insertRowNum)
-                    Else
-                        rcELe.SetAttribute(insertAt & "2_n", CDbl(rcELe.GetAttribute(insertAt & "2_n")) + insertRowNum)
                     End If
                 End If
             Next
