@@ -27,7 +27,7 @@ Partial Public Class publicCls
 
         ' This picks ranges that begin inside the deleted band and end at or past its end. They
         ' keep their tail and are handled as "middle".
-        nodeList = propNode.SelectNodes("c[@" & insertAt & "1>=" & lOldR2 & "and @" & insertAt & "1<" & (lOldR2 + insertRowNum) & " and @" & insertAt & "2>=" & (lOldR2 + insertRowNum) & "]")
+        nodeList = propNode.SelectNodes("Prop[@" & insertAt & "1>=" & lOldR2 & " and @" & insertAt & "1<" & (lOldR2 + insertRowNum) & " and @" & insertAt & "2>=" & (lOldR2 + insertRowNum) & "]")
         If nodeList.Count > 0 Then
             delRc_procNode(nodeList, insertAt, lOldR2, insertRowNum, "middle", True)
         End If
