@@ -327,7 +327,7 @@ Partial Public Class publicCls
 
     Private Shared Function toJSON_execTranslate(ByVal s As String) As String
         s = s.Replace("\", "\\")
-        s = s.Replace(vbCrLf, "\n" & "\r")
+        s = s.Replace(vbCrLf, "\r" & "\n")
         s = s.Replace(vbLf, "\n")
         s = s.Replace(vbCr, "\r")
         s = s.Replace(Chr(8), "\b")
