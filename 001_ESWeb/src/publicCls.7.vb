@@ -55,8 +55,10 @@ Partial Public Class publicCls
                 sNfl = Replace(sNfl, "h:MM", "H:mm")
                 myFormatDateTime = Format(CDate(sV), sNfl)
             Case "d12" '＝格式十二 HH:MM:SS
+                sNfl = Replace(Replace(sNfl, ":MM", ":mm"), ":M", ":m")
                 myFormatDateTime = Format(CDate(sV), sNfl)
             Case "d13" '＝格式十三 xxxx年xx月xx日HH:MM
+                sNfl = Replace(Replace(sNfl, ":MM", ":mm"), ":M", ":m")
                 myFormatDateTime = Format(CDate(sV), sNfl)
             Case "d14" '＝格式十四 yyyyy/MM/dd
                 myFormatDateTime = Format(CDate(sV), sNfl)
