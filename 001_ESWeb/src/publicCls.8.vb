@@ -196,13 +196,13 @@ getvale:
         ' Example: 25 with units gives ns(2)+u(1)+ns(5); without units it gives ns(2)+ns(5).
         For i = k To 0 Step -1
             If hasUnit Then
-                sV += d(1, i) + d(2, i)
+                If d(0, i) <> "0" OrElse u(1) = "" Then sV += d(1, i) + d(2, i)
             Else
                 sV += d(1, i)
             End If
         Next
         ' A leading ns(1)+u(1) loses its first character, so 12 becomes u(1)+ns(2).
-        If sV.Length > 2 AndAlso Left(sV, 2) = rm.GetString("00255") + rm.GetString("00264") Then sV = Mid(sV, 2)
+        If sV.Length >= 2 AndAlso Left(sV, 2) = rm.GetString("00255") + rm.GetString("00264") Then sV = Mid(sV, 2)
         Return sV
     End Function
 
@@ -288,6 +288,10 @@ getvale:
         If IsNumeric(v) Then PointsToCentimeters = Math.Round((v * 0.035), 1)
     End Function
 
+    Private Shared Function jsStr(ByVal v As String) As String
+        Return v.Replace("\", "\\").Replace(Chr(34), "\" + Chr(34)).Replace(vbCr, "\r").Replace(vbLf, "\n")
+    End Function
+
     ''' <summary>
     ''' Writes into an already existing client "printing" object as a startup script. It does
     ''' nothing when "set" is missing or 0, or when a "setPrint" block is already registered.
@@ -299,8 +303,8 @@ getvale:
         Dim stScript As StringBuilder = New StringBuilder
         With stScript
             .Append("<script language=javascript>" + vbCrLf)
-            .Append("printing.header = " + Chr(34) + node.GetAttribute("head") + Chr(34) + ";" + vbCrLf)
-            .Append("printing.footer = " + Chr(34) + node.GetAttribute("foot") + Chr(34) + ";" + vbCrLf)
+            .Append("printing.header = " + Chr(34) + jsStr(node.GetAttribute("head")) + Chr(34) + ";" + vbCrLf)
+            .Append("printing.footer = " + Chr(34) + jsStr(node.GetAttribute("foot")) + Chr(34) + ";" + vbCrLf)
             ' The convention here is the reverse of setPrintProp: "way" = 0 means portrait.
             If CDbl(node.GetAttribute("way")) = 0 Then
                 .Append("printing.portrait = true" + ";" + vbCrLf)
