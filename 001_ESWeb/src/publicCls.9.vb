@@ -179,8 +179,8 @@ Partial Public Class publicCls
         regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\MSSQLSERVER\Cluster", False)
         If Not regKey Is Nothing Then
             szTest1 = regKey.GetValue("ClusterName")
-            ' The registry value is cut at its first Chr(0).
-            szTest1 = Left(szTest1, InStr(szTest1, Chr(0)) - 1)
+            ' The registry value is cut at its first Chr(0), when it has one.
+            If InStr(szTest1, Chr(0)) > 0 Then szTest1 = Left(szTest1, InStr(szTest1, Chr(0)) - 1)
             str1 = szTest1
             regKey.Close()
         End If
