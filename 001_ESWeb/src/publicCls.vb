@@ -42,9 +42,8 @@ Partial Public Class publicCls
 			End If
 			If strCommand.Trim() <> "" Then
 				If itemLen >= 5 Then
-					' With a fifth field, the language name is placed between "javascript:"
-					' and the script.
-					lb.Attributes.Add("onclick", "javascript:" & arrayItem(4) & ":" & strCommand)
+					' With a fifth field, the language name is placed before the script.
+					lb.Attributes.Add("onclick", arrayItem(4) & ":" & strCommand)
 				Else
 					lb.Attributes.Add("onclick", "javascript:" + strCommand)
 				End If
@@ -266,7 +265,8 @@ Partial Public Class publicCls
                                headText = CType(tr.Cells(i).Controls(0), System.Web.UI.WebControls.LinkButton).Text.Trim
                                If headText <> "" Then
                                    If (headText.LastIndexOf("(D)") = headText.Length - 3 Or headText.LastIndexOf("(A)") = headText.Length - 3) And headText.Length > 3 Then
-                                       CType(tr.Cells(i).Controls(0), System.Web.UI.WebControls.LinkButton).Text = headText.Substring(0, headText.Length - 3)
+                                       headText = headText.Substring(0, headText.Length - 3)
+                                       CType(tr.Cells(i).Controls(0), System.Web.UI.WebControls.LinkButton).Text = headText
                                    End If
 
                                    If (String.Compare(headText, strT, True) = 0) Then CType(tr.Cells(i).Controls(0), System.Web.UI.WebControls.LinkButton).Text = headText & strB
@@ -385,7 +385,11 @@ Partial Public Class publicCls
 			tagName = i.GetType.Name.ToLower
 			' The pipes around the name keep a type name from matching part of another entry.
 			If validityControls.IndexOf("|" & tagName & "|") <> -1 Then
-				i.enabled = False
+				If tagName = "htmlinputtext" Then
+					i.Disabled = True
+				Else
+					i.enabled = False
+				End If
 			End If
 			' Nested panels are handled recursively. Inputs inside other containers are not
 			' visited.
@@ -489,7 +493,7 @@ Partial Public Class publicCls
 			Dim Sevalue As String = nd.Attributes("value").Value
 			If IsNumeric(Sevalue) Then
 				' For example, 1234567.5 gives "1,234,567.5".
-				Dim val As String = Format(CDbl(Sevalue), "###,###,###,###,###.####")
+				Dim val As String = Format(CDbl(Sevalue), "###,###,###,###,##0.####")
 				nd.InnerText = val
 			End If
 		Next
