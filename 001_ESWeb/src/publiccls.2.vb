@@ -83,7 +83,8 @@ Partial Public Class publicCls
                 dataRowAdded = (sourceRowCount = oldRowCount)
             End If
         End If
-        sRuleData = rcRoot.SelectSingleNode("d").OuterXml
+        sRuleData = ""
+        If rcRoot IsNot Nothing Then sRuleData = rcRoot.SelectSingleNode("d").OuterXml
         If Not rule.ExpandTableForWeb(sTp, CType(pUID, Integer), sLkAr, printProp, insertRowNum, insertAt, baseRc, dataRowAdded, sRuleData) Then
         End If
         rule = Nothing
