@@ -157,7 +157,7 @@ Public Class ShowRtClass
 		' Searches at any depth, so a single name equal to a nested segment is not added again at
 		' the top. Segment texts hold no commas, so a full path with commas normally finds nothing
 		' here and falls to the loop.
-		oElem = oMenuRoot.SelectSingleNode("descendant::menu[@text='" & sMenu & "']")
+		oElem = oMenuRoot.SelectSingleNode("descendant::menu[@text=" & Scratch.xpathLiteral(sMenu) & "]")
 		If oElem Is Nothing Then
 			If (sFullDirectory.IndexOf(",") < 0) Then
 				Dim nElem As Xml.XmlElement
@@ -174,7 +174,7 @@ Public Class ShowRtClass
 					sText = arr(i)
 					Dim nElem As Xml.XmlElement
 					If (i = 0) Then
-						nElem = oMenuRoot.SelectSingleNode("menu[@text='" & sText & "']")
+						nElem = oMenuRoot.SelectSingleNode("menu[@text=" & Scratch.xpathLiteral(sText) & "]")
 						If (nElem Is Nothing) Then
 							nElem = oXml.CreateElement("menu")
 							oMenuRoot.AppendChild(nElem)
@@ -183,7 +183,7 @@ Public Class ShowRtClass
 						End If
 						oElem = nElem
 					Else
-						nElem = oElem.SelectSingleNode("menu[@text='" & sText & "']")
+						nElem = oElem.SelectSingleNode("menu[@text=" & Scratch.xpathLiteral(sText) & "]")
 						If (nElem Is Nothing) Then
 							nElem = oXml.CreateElement("menu")
 							oElem.AppendChild(nElem)
