@@ -401,6 +401,7 @@ Public Class ComClass_AutoFillingAgent
     Private Function LoggingError(ByRef Ex As Exception)
         Dim oFile As FileStream
         Dim oStream As StreamWriter
+        If AppPath = "" Then Exit Function
         oFile = New FileStream(AppPath & "\\ESLog.txt", FileMode.OpenOrCreate, FileAccess.Write)
         oStream = New StreamWriter(oFile, System.Text.ASCIIEncoding.Default)
         ' OpenOrCreate starts at position 0, so without this seek new text would overwrite the
@@ -418,8 +419,11 @@ Public Class ComClass_AutoFillingAgent
             If msAppPath = "" Then
                 Dim key As Microsoft.Win32.RegistryKey
                 key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\Cynoren\\Excel Server", _
-                    True)
-                msAppPath = CStr(key.GetValue("AppPath"))
+                    False)
+                If Not key Is Nothing Then
+                    msAppPath = CStr(key.GetValue("AppPath"))
+                    key.Close()
+                End If
 
             End If
             Return msAppPath
