@@ -50,9 +50,12 @@ Public Class ReportDataArray
                 cols = CType(tableElement.GetAttribute("c1"), Long) + CType(tableElement.GetAttribute("cn"), Long) - 1
                 rows = CType(tableElement.GetAttribute("r1"), Long) + CType(tableElement.GetAttribute("rn"), Long) - 1
 
-                ' A sheet with zero rows or columns ends the whole method, so neither it nor any
-                ' later sheet gets a grid.
-                If rows = 0 Or cols = 0 Then Return
+                ' A sheet with zero rows or columns gets an empty grid, so later sheets keep their
+                ' indexes.
+                If rows = 0 Or cols = 0 Then
+                    moArrV.Add(New ArrayList)
+                    Continue For
+                End If
 
                 ' The extra 1 lets the 1-based last row and column be used directly as indexes.
                 iR = rows + 1
@@ -143,7 +146,7 @@ Public Class ReportDataArray
         Dim sectionTypeElementL As XmlNodeList
         Dim removedCells As ArrayList
 
-        If valueTable Is Nothing Then Return
+        If valueTable IsNot Nothing Then
 
         For Each sectionTypeElement In valueTable.ChildNodes
             iSheet = CInt(sectionTypeElement.GetAttribute("i") - 1)
@@ -158,6 +161,7 @@ Public Class ReportDataArray
             Next
 
         Next
+        End If
 
         sectionTypeElementL = moReport.moRcRoot.GetElementsByTagName("t")
         For Each reportRowE As XmlElement In sectionTypeElementL
