@@ -138,6 +138,7 @@ Public Class ReportToFill
         ApplyRules()
 
         Save()
+        Return True
 
     End Function
 
@@ -423,9 +424,9 @@ Public Class ReportToFill
                 tblData1.SetAttribute("i", _val)
                 If tblType = 3 Then
                     cellNode = DirectCast(tblNode.SelectSingleNode("f[@hm=1]"), XmlElement)
-                    tblData1.SetAttribute("rn1", CStr(CLng(cellNode.GetAttribute("r2")) - CLng(cellNode.GetAttribute("r1"))))
+                    tblData1.SetAttribute("rn1", CStr(CLng(cellNode.GetAttribute("r2")) - CLng(cellNode.GetAttribute("r1")) + 1))
                     cellNode = DirectCast(tblNode.SelectSingleNode("f[@hm=2]"), XmlElement)
-                    tblData1.SetAttribute("rn2", CStr(CLng(cellNode.GetAttribute("c2")) - CLng(cellNode.GetAttribute("c1"))))
+                    tblData1.SetAttribute("rn2", CStr(CLng(cellNode.GetAttribute("c2")) - CLng(cellNode.GetAttribute("c1")) + 1))
                 End If
             End If
 
@@ -495,6 +496,7 @@ Public Class ReportToFill
                     End If
                 Next
                 tblData1.SetAttribute("rn", CStr(1))
+                pConR = ""
             ElseIf tblType = esStyleByRow _
                 Or tblType = esStyleByCol Then
                 J6 = CLng(tblNode.GetAttribute("r1"))
@@ -544,7 +546,7 @@ Public Class ReportToFill
                             Or (bt = 1) And (Not vTemp1 = "0") And (Not vTemp1 = "") Then
                             isNull = False
                         ElseIf needChkNull And CDbl(cellNode.GetAttribute("nn")) = 1 Then
-                            pConR = pConR + "," + row.ToString + ":" + col.ToString
+                            pConR = pConR + "," + row.ToString + ":" + col.ToString + ":" + _val
                         End If
                         If Not I4 Then
                             colNode = DirectCast(rowData.SelectSingleNode("f[@i='" + _val + "']"), XmlElement)
@@ -594,8 +596,9 @@ Public Class ReportToFill
                             tempTbl.Add("r", Split(CStr(arrTemp(J3)), ":")(0))
                             tempTbl.Add("c", Split(CStr(arrTemp(J3)), ":")(1))
                             tempTbl.Add("err", "*")
-                            If Not CStr(cellNode.GetAttribute("pp")) = "" Then
-                                tempTbl.Add("pp", CStr(cellNode.GetAttribute("pp")))
+                            Dim errCell As XmlElement = DirectCast(tblNode.SelectSingleNode("f[@i='" + Split(CStr(arrTemp(J3)), ":")(2) + "']"), XmlElement)
+                            If Not CStr(errCell.GetAttribute("pp")) = "" Then
+                                tempTbl.Add("pp", CStr(errCell.GetAttribute("pp")))
                             End If
                             errSpec.Add(tempTbl)
                         Next
@@ -665,14 +668,14 @@ Public Class ReportToFill
                             Dim vTemp1 As String = GetVal(arrV, sheetNo, row, col, hasError, errSheetNo, errSpec, needChkDataType, bt)
                             ' isNull looks only at hm=0 cells; isNull_1, which sets nu, looks at
                             ' every cell of the combination.
-                            If ((Not bt = 1) And (Not vTemp1 = "") Or (bt = 1) And (Not vTemp1 = "0")) _
+                            If ((Not bt = 1) And (Not vTemp1 = "") Or (bt = 1) And (Not vTemp1 = "0") And (Not vTemp1 = "")) _
                                 And CDbl(cellNode.GetAttribute("hm")) = 0 Then
                                 isNull = False
                             End If
-                            If (Not bt = 1) And (Not vTemp1 = "") Or ((bt = 1) And (Not vTemp1 = "0")) Then
+                            If (Not bt = 1) And (Not vTemp1 = "") Or ((bt = 1) And (Not vTemp1 = "0") And (Not vTemp1 = "")) Then
                                 isNull_1 = False
                             ElseIf needChkNull And CDbl(cellNode.GetAttribute("nn")) = 1 Then
-                                cellPos = row.ToString + ":" + col.ToString
+                                cellPos = row.ToString + ":" + col.ToString + ":" + _val
                                 ' A position already queued in pConRAll is not queued again,
                                 ' because header cells repeat across combinations.
                                 If ("," + pConRAll + ",").IndexOf("," + cellPos + ",") < 0 Then
@@ -734,11 +737,13 @@ Public Class ReportToFill
                         tempTbl.Add("r", Split(CStr(arrTemp(J3)), ":")(0))
                         tempTbl.Add("c", Split(CStr(arrTemp(J3)), ":")(1))
                         tempTbl.Add("err", "*")
-                        If Not CStr(cellNode.GetAttribute("pp")) = "" Then
-                            tempTbl.Add("pp", CStr(cellNode.GetAttribute("pp")))
+                        Dim errCell As XmlElement = DirectCast(tblNode.SelectSingleNode("f[@i='" + Split(CStr(arrTemp(J3)), ":")(2) + "']"), XmlElement)
+                        If Not CStr(errCell.GetAttribute("pp")) = "" Then
+                            tempTbl.Add("pp", CStr(errCell.GetAttribute("pp")))
                         End If
                         errSpec.Add(tempTbl)
                     Next
+                    pConRAll = ""
                 End If
                 tblData1.SetAttribute("rn", CStr(J2))
             End If
@@ -975,7 +980,7 @@ Public Class ReportToFill
                                     End If
                                 Else
                                     If CStr(temp1) <> "" Then
-                                        temp1 = """" + CStr(temp1) + """"
+                                        temp1 = """" + CStr(temp1).Replace("""", """""") + """"
                                     End If
                                 End If
                             Else
@@ -1218,6 +1223,7 @@ Public Class ReportToFill
 
         oMgr = New ESMgr
         If Not oMgr.connect(thisOp.ServerName, thisOp.DBName, "") Then
+            Throw New AutoFillingException(oMgr.errNumber.ToString + oMgr.ErrDescription)
         End If
         strFBuf = tpRoot.OuterXml
         strRBuf = rcRoot.OuterXml
