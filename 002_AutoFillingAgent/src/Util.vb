@@ -30,7 +30,7 @@ Public Class Util
 		If Len(result) = 0 Then
 			Return ""
 		End If
-		If Left(result, 1) = Chr(34) And Right(result, 1) = Chr(34) Then
+		If Len(result) > 1 And Left(result, 1) = Chr(34) And Right(result, 1) = Chr(34) Then
 			result = Mid(result, 2, Len(result) - 2)
 		End If
 		If IsNumeric(result) Then
