@@ -163,7 +163,7 @@ Partial Public Class haveDone
         aepUrl = "../Appfunc/haveDone.aspx"
 
         If Session("conn") Is Nothing Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)          '未成功连接到系统,不能进行操作.
+            If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)          '未成功连接到系统,不能进行操作.
             If Not mRm Is Nothing Then Page.DataBind()
         Else
             If System.Configuration.ConfigurationSettings.AppSettings("noCopy") IsNot Nothing Then
@@ -376,7 +376,7 @@ Partial Public Class haveDone
         End If
 
         If iNull <= 1 Then '单个表
-            Exit Sub
+            GoTo exitHandle
         End If
         '只有在指定Card的情况下才显示主表的相应的数据
 
