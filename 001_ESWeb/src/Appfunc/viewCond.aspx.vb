@@ -330,6 +330,8 @@ Public Class viewCond
     End Sub
 
     Private Sub btnQry_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnQry.ServerClick
+        Me.Validate()
+        If Not Me.IsValid Then Exit Sub
         newXML()
         ' ifHasCond=1 tells view.aspx to apply the saved conditions. The back button sends 0.
         Response.Redirect((Me.ViewState("aepUrl") & "?ifHasCond=1&" & Me.ViewState("para")))
