@@ -252,11 +252,11 @@ Partial Public Class Main1
                     oInputVar = xml.CreateElement("InputVar")
                     Dim k As Integer
                     k = InStr(1, a(j), "[")
+                    If k = 0 Then k = Len(a(j)) + 1
 
                     ' Each entry is a name, then "[", then one character. "X[3]" gives name
                     ' "X" and bt "3". Only one character after the bracket is kept, so "X[12]"
-                    ' gives bt "1". An entry without "[" makes k 0 and Mid fails on the
-                    ' negative length.
+                    ' gives bt "1". An entry without "[" is all name, with an empty bt.
                     sR = Mid(a(j), 1, k - 1)
                     sC = Mid(a(j), k + 1, 1)
                     oInputVar.SetAttribute("name", sR)
