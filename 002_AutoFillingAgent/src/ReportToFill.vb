@@ -1178,17 +1178,17 @@ Public Class ReportToFill
     End Function
 
     Private Function ApplyRules()
-        Dim needSave As Boolean
-        Dim allInputVars As New ArrayList
+        Dim hasOps As Boolean
+        Dim arrResult As New ArrayList
         Dim InputRoot As XmlElement = moRcXml.CreateElement("allInputVars")
         Dim expanded As Boolean, fldLst As String = ""
-        needSave = False
+        hasOps = False
 
         ' The content XML is rebuilt from the data array, including on-load formula results,
         ' before AppRules sends it out.
         MakeRcXml(moReportDataArray.ArrV, moRcRoot, moTpRoot)
 
-        Call AppRules(msRules, InputRoot, moTpRoot, moRcRoot, moReportDataArray.ArrV, allInputVars, needSave, expanded, fldLst)
+        Call AppRules(msRules, InputRoot, moTpRoot, moRcRoot, moReportDataArray.ArrV, arrResult, hasOps, expanded, fldLst)
     End Function
 
     'if expandThenReturn=true then need expand and return
