@@ -884,9 +884,8 @@ Public Class ReportToFill
         'values returned by the function
         Dim sId As Integer
 
-        Dim iIsString As Integer = esTypeNone
+        Dim cellBt As Integer = esTypeNone
         Dim bt As Integer = esTypeNone
-        Dim tCell As XmlElement = tpRoot
 
         Dim i As Long, j As Long
         Dim value As String
@@ -894,30 +893,30 @@ Public Class ReportToFill
         Dim dblV As Double
         Dim Temp As Object
 
-        Dim j1 As Long, j2 As Long, c1 As Long, r1 As Long
+        Dim c2 As Long, r2 As Long, c1 As Long, r1 As Long
 
         Dim oCal As Calculator
         Dim queryCTpCell As String
         Dim paTypeNode As XmlElement, pTypeNode As XmlElement
-        Dim tTable As XmlElement, formulaDef As XmlElement, pArray As XmlElement
+        Dim tpField As XmlElement, formulaDef As XmlElement, formulaNode As XmlElement
 
         'get cell type
         queryCTpCell = "ts/t/f[@sh='" & Sheet & "' and @r1<=" & r & " and @r2>=" & r & " and @c1<=" & c & " and @c2>=" & c & "]"
         ' The covering template cell's bt is passed to the Calculator as the result type; it stays
         ' esTypeNone when no cell covers (r,c).
-        tTable = DirectCast(tCell.SelectSingleNode(queryCTpCell), XmlElement)
+        tpField = DirectCast(tpRoot.SelectSingleNode(queryCTpCell), XmlElement)
 
-        If Not tTable Is Nothing Then
-            bt = CInt(tTable.GetAttribute("bt"))
+        If Not tpField Is Nothing Then
+            bt = CInt(tpField.GetAttribute("bt"))
         End If
 
         'get formula and parameters
         formulaDef = DirectCast(fsRoot.SelectSingleNode("fm/rcs/rc[@sh='" & Sheet.ToString & "' and @r1<=" & r.ToString & " and @r2>=" & r.ToString & " and @c1<=" & c.ToString & " and @c2>=" & c.ToString & "]"), XmlElement)
         ' The cell must lie inside some rc range, or formulaDef is Nothing and this line throws.
         ' The range's grandparent holds the formula text txt1 and the parameter list pas.
-        pArray = CType(formulaDef.ParentNode.ParentNode, XmlElement)
-        sFomula = pArray.SelectSingleNode("txt1").InnerText
-        paTypeNode = DirectCast(pArray.SelectSingleNode("pas"), XmlElement)
+        formulaNode = CType(formulaDef.ParentNode.ParentNode, XmlElement)
+        sFomula = formulaNode.SelectSingleNode("txt1").InnerText
+        paTypeNode = DirectCast(formulaNode.SelectSingleNode("pas"), XmlElement)
 
         'resolve parameters in order
         For Each pTypeNode In paTypeNode.ChildNodes
@@ -928,19 +927,19 @@ Public Class ReportToFill
             sId = CInt(pTypeNode.GetAttribute("sh"))
             param = DirectCast(formulaDef.SelectSingleNode("pc[@i=" & pTypeNode.GetAttribute("i") & "]"), XmlElement)
 
-            GetParamsRng(formulaDef, param, pTypeNode, r, c, r1, c1, j2, j1)
+            GetParamsRng(formulaDef, param, pTypeNode, r, c, r1, c1, r2, c2)
             'what if param is not a ConstValue????
             If sId = 0 Then
             Else
                 Dim temp1 As String
                 cReplaced = ""
-                For j = r1 To j2
-                    For i = c1 To j1
+                For j = r1 To r2
+                    For i = c1 To c2
                         ' Range values are joined row by row, left to right, with commas. Blank
                         ' cells stay empty, so cells 5, -2 and blank become "5,(-2),".
                         temp1 = CType(CType(arrV(sId - 1), Object)(j)(i), String)
-                        iIsString = IsString(sId, j, i, tpRoot)
-                        If iIsString = 1 Then
+                        cellBt = GetCellBt(sId, j, i, tpRoot)
+                        If cellBt = 1 Then
                             If IsNumeric(temp1) Then
                                 dblV = CDbl(temp1)
                                 temp1 = dblV.ToString
@@ -968,9 +967,9 @@ Public Class ReportToFill
                                 End If
                             End If
                         Else
-                            ' iIsString 0 means no template cell covers the position: numbers are
+                            ' cellBt 0 means no template cell covers the position: numbers are
                             ' handled as for numeric cells, and other text is quoted.
-                            If iIsString = 0 Then
+                            If cellBt = 0 Then
                                 If IsNumeric(temp1) Then
                                     dblV = CDbl(temp1)
                                     temp1 = dblV.ToString
@@ -1037,7 +1036,7 @@ Public Class ReportToFill
     End Function
 
     'Returns the data type (bt) of the template cell at the specified position, or 0 if there is none
-    Private Function IsString(ByVal index As Integer, ByVal r As Long, ByVal c As Long, ByVal tpRoot As XmlElement) As Integer
+    Private Function GetCellBt(ByVal index As Integer, ByVal r As Long, ByVal c As Long, ByVal tpRoot As XmlElement) As Integer
         If tpRoot Is Nothing Then
             Return 0
         End If
