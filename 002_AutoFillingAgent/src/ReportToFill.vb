@@ -360,7 +360,7 @@ Public Class ReportToFill
         If moRcRoot Is Nothing Then
             Exit Function
         End If
-        Dim I4 As Boolean = False
+        Dim isNewNode As Boolean = False
         Dim bt As Integer
 
         Dim J1 As Long, J2 As Long, J3 As Long, J4 As Long
@@ -380,7 +380,7 @@ Public Class ReportToFill
         Dim colNode As XmlElement
         Dim sheetNo As Integer
 
-        Dim tp_paRc As String
+        Dim hm As String
 
         rcDoc = moRcRoot.OwnerDocument
         pConR = ""
@@ -394,7 +394,7 @@ Public Class ReportToFill
             moRcRoot.AppendChild(dataNode)
             'data node has been created 
             'Thus all pColln have been created to add cells
-            I4 = True
+            isNewNode = True
         End If
         'Has to check both table type and cell data type and so on
         Dim tblNode As XmlElement
@@ -406,9 +406,9 @@ Public Class ReportToFill
             _val = tblNode.GetAttribute("i")
             tblData1 = DirectCast(dataNode.SelectSingleNode("t[@i='" + _val + "']"), XmlElement)
             If tblData1 Is Nothing Then
-                I4 = True
+                isNewNode = True
             Else
-                I4 = False
+                isNewNode = False
                 If tblType = 3 Then
                     cellNode = DirectCast(tblNode.SelectSingleNode("f[@hm=1]"), XmlElement)
                     ' For a cross table rn1 is the row span of the hm=1 header and rn2 the column
@@ -418,7 +418,7 @@ Public Class ReportToFill
                     tblData1.SetAttribute("rn2", CStr(CLng(cellNode.GetAttribute("c2")) - CLng(cellNode.GetAttribute("c1")) + 1))
                 End If
             End If
-            If I4 Then
+            If isNewNode Then
                 tblData1 = rcDoc.CreateElement("t")
                 dataNode.AppendChild(tblData1)
                 tblData1.SetAttribute("i", _val)
@@ -431,11 +431,11 @@ Public Class ReportToFill
             End If
 
             If tblType = esStyleSimple Then
-                If Not I4 And tblData1.ChildNodes.Count > 0 Then
+                If Not isNewNode And tblData1.ChildNodes.Count > 0 Then
                     'there maybe problems because the empty rows may contain some data
                     rowData = DirectCast(tblData1.FirstChild, XmlElement)
                 Else
-                    I4 = True
+                    isNewNode = True
                     rowData = rcDoc.CreateElement("r")
                     rowData.SetAttribute("n", CStr(1))
                     tblData1.AppendChild(rowData)
@@ -515,7 +515,7 @@ Public Class ReportToFill
                     ' Existing rows are reused by their position J2, not matched by their n
                     ' attribute, and are renumbered here.
                     If J2 > tblData1.ChildNodes.Count - 1 Then
-                        I4 = True
+                        isNewNode = True
                         rowData = rcDoc.CreateElement("r")
                         tblData1.AppendChild(rowData)
                         ' n follows the sheet offset J1+1, not the count of kept rows, so dropped
@@ -523,7 +523,7 @@ Public Class ReportToFill
                         ' and empty leave rows n=1 and n=3, with rn=2.
                         rowData.SetAttribute("n", CStr(J1 + 1))
                     Else
-                        I4 = False
+                        isNewNode = False
                         rowData = DirectCast(tblData1.ChildNodes(CInt(J2)), XmlElement)
                         rowData.SetAttribute("n", CStr(J1 + 1))
                     End If
@@ -548,10 +548,10 @@ Public Class ReportToFill
                         ElseIf needChkNull And CDbl(cellNode.GetAttribute("nn")) = 1 Then
                             pConR = pConR + "," + row.ToString + ":" + col.ToString + ":" + _val
                         End If
-                        If Not I4 Then
+                        If Not isNewNode Then
                             colNode = DirectCast(rowData.SelectSingleNode("f[@i='" + _val + "']"), XmlElement)
                         End If
-                        If colNode Is Nothing Or I4 Then
+                        If colNode Is Nothing Or isNewNode Then
                             colNode = rcDoc.CreateElement("f")
                             rowData.AppendChild(colNode)
                             With colNode
@@ -576,7 +576,7 @@ Public Class ReportToFill
                     End If
                     ' Only newly created empty rows are dropped; an existing row that is now empty
                     ' stays with nu=1.
-                    If isNull And I4 Then
+                    If isNull And isNewNode Then
                         tblData1.RemoveChild(rowData)
                         J2 = J2 - 1
                     End If
@@ -636,12 +636,12 @@ Public Class ReportToFill
                         isNull = True
                         isNull_1 = True
                         If J2 > tblData1.ChildNodes.Count - 1 Then
-                            I4 = True
+                            isNewNode = True
                             rowData = rcDoc.CreateElement("r")
                             tblData1.AppendChild(rowData)
                             rowData.SetAttribute("n", CStr(J2 + 1))
                         Else
-                            I4 = False
+                            isNewNode = False
                             rowData = DirectCast(tblData1.ChildNodes(CInt(J2)), XmlElement)
                             rowData.SetAttribute("n", CStr(J2 + 1))
                         End If
@@ -654,14 +654,14 @@ Public Class ReportToFill
                             ' hm=0 cells move with both J1 and J7, hm=1 cells with J1 only (column
                             ' fixed at c1), hm=2 cells with J7 only (row fixed at r1). Any other
                             ' hm keeps row and col from the previous cell.
-                            tp_paRc = cellNode.GetAttribute("hm")
-                            If tp_paRc = CStr(0) Then
+                            hm = cellNode.GetAttribute("hm")
+                            If hm = CStr(0) Then
                                 row = J6 + J1
                                 col = J5 + J7
-                            ElseIf tp_paRc = CStr(1) Then
+                            ElseIf hm = CStr(1) Then
                                 row = J6 + J1
                                 col = CLng(cellNode.GetAttribute("c1"))
-                            ElseIf tp_paRc = CStr(2) Then
+                            ElseIf hm = CStr(2) Then
                                 row = CLng(cellNode.GetAttribute("r1"))
                                 col = J5 + J7
                             End If
@@ -685,10 +685,10 @@ Public Class ReportToFill
                                     pConRTemp = True
                                 End If
                             End If
-                            If Not I4 Then
+                            If Not isNewNode Then
                                 colNode = DirectCast(rowData.SelectSingleNode("f[@i='" + _val + "']"), XmlElement)
                             End If
-                            If (I4) Or (colNode Is Nothing) Then
+                            If (isNewNode) Or (colNode Is Nothing) Then
                                 colNode = rcDoc.CreateElement("f")
                                 rowData.AppendChild(colNode)
                                 With colNode
