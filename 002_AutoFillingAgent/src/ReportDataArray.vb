@@ -34,7 +34,7 @@ Public Class ReportDataArray
     Public Sub Clear()
         Dim liCount As Integer
         Dim rows, cols As Long
-        Dim tableElement As XmlElement
+        Dim sheetElement As XmlElement
         Dim arrC, arrR As ArrayList
         Dim iR, iC As Object
         Dim liR, liC As Integer
@@ -44,11 +44,11 @@ Public Class ReportDataArray
             moArrV.Clear()
             For liCount = 0 To moReport.moBkRoot.ChildNodes.Count - 1
                 ' Sheets are looked up by a 1-based i attribute, one for each child of moBkRoot.
-                tableElement = moReport.moBkRoot.SelectSingleNode("sh[@i=" & liCount + 1 & "]")
+                sheetElement = moReport.moBkRoot.SelectSingleNode("sh[@i=" & liCount + 1 & "]")
                 ' Last used column is first plus count minus one. For example, c1=2 and cn=5 give
                 ' column 6.
-                cols = CType(tableElement.GetAttribute("c1"), Long) + CType(tableElement.GetAttribute("cn"), Long) - 1
-                rows = CType(tableElement.GetAttribute("r1"), Long) + CType(tableElement.GetAttribute("rn"), Long) - 1
+                cols = CType(sheetElement.GetAttribute("c1"), Long) + CType(sheetElement.GetAttribute("cn"), Long) - 1
+                rows = CType(sheetElement.GetAttribute("r1"), Long) + CType(sheetElement.GetAttribute("rn"), Long) - 1
 
                 ' A sheet with zero rows or columns gets an empty grid, so later sheets keep their
                 ' indexes.
@@ -137,24 +137,24 @@ Public Class ReportDataArray
         Dim rows As Long
         Dim iSheet As Integer
         Dim valueTable As XmlElement = moReport.moTpRoot.SelectSingleNode("WebContent/cs")
-        Dim sectionTypeE, reportDefE As XmlElement
-        Dim sectionTypeElement, cell As XmlElement
+        Dim fieldElement, fixedCellElement As XmlElement
+        Dim sheetCellsElement, cell As XmlElement
         Dim processMode As Integer
-        Dim fieldExpectedElement As XmlElement
+        Dim templateTable As XmlElement
         Dim blockInstance As Integer
         Dim id, value As String
-        Dim sectionTypeElementL As XmlNodeList
+        Dim recordTables As XmlNodeList
         Dim removedCells As ArrayList
 
         If valueTable IsNot Nothing Then
 
-        For Each sectionTypeElement In valueTable.ChildNodes
-            iSheet = CInt(sectionTypeElement.GetAttribute("i") - 1)
-            For Each reportDefE In sectionTypeElement.ChildNodes
-                rows = CType(reportDefE.GetAttribute("r1"), Long)
-                cols = CType(reportDefE.GetAttribute("c1"), Long)
-                If reportDefE.SelectSingleNode("val") IsNot Nothing Then
-                    value = CType(reportDefE.SelectSingleNode("val"), XmlElement).GetAttribute("v")
+        For Each sheetCellsElement In valueTable.ChildNodes
+            iSheet = CInt(sheetCellsElement.GetAttribute("i") - 1)
+            For Each fixedCellElement In sheetCellsElement.ChildNodes
+                rows = CType(fixedCellElement.GetAttribute("r1"), Long)
+                cols = CType(fixedCellElement.GetAttribute("c1"), Long)
+                If fixedCellElement.SelectSingleNode("val") IsNot Nothing Then
+                    value = CType(fixedCellElement.SelectSingleNode("val"), XmlElement).GetAttribute("v")
                     ' Fixed values are stored as given, with no date or number formatting.
                     moArrV.Item(iSheet).Item(rows).Item(cols) = value
                 End If
@@ -163,24 +163,24 @@ Public Class ReportDataArray
         Next
         End If
 
-        sectionTypeElementL = moReport.moRcRoot.GetElementsByTagName("t")
-        For Each reportRowE As XmlElement In sectionTypeElementL
-            id = reportRowE.GetAttribute("i")
+        recordTables = moReport.moRcRoot.GetElementsByTagName("t")
+        For Each recordTable As XmlElement In recordTables
+            id = recordTable.GetAttribute("i")
 
-            fieldExpectedElement =
+            templateTable =
                 CType(moReport.moTsNode.SelectSingleNode("t[@i='" & id & "']"), XmlElement)
-            iSheet = CInt(fieldExpectedElement.GetAttribute("sh") - 1)
-            processMode = CInt(fieldExpectedElement.GetAttribute("s"))
+            iSheet = CInt(templateTable.GetAttribute("sh") - 1)
+            processMode = CInt(templateTable.GetAttribute("s"))
 
             ' Process mode s: 0 keeps the field at its defined cell, 1 repeats blocks downward, 2
             ' repeats blocks rightward, and 3 is a cross table placed by x/y coordinates.
             If processMode = 3 Then
-                UpdateForCrossTable(reportRowE, fieldExpectedElement, iSheet,
+                UpdateForCrossTable(recordTable, templateTable, iSheet,
                                     moReport.msRules)
                 Continue For
             End If
 
-            For Each blockInstanceElem As XmlElement In reportRowE.ChildNodes
+            For Each blockInstanceElem As XmlElement In recordTable.ChildNodes
                 blockInstance = CInt(blockInstanceElem.GetAttribute("n"))
                 ' Cells whose field id has no definition are collected here and removed after the
                 ' loop. Removing them while enumerating ChildNodes would disturb the For Each. The
@@ -190,14 +190,14 @@ Public Class ReportDataArray
                 For Each cell In blockInstanceElem.ChildNodes
 
                     id = cell.GetAttribute("i")
-                    sectionTypeE = CType(moReport.moTsNode.SelectSingleNode("t/f[@i='" & id & "']"),
+                    fieldElement = CType(moReport.moTsNode.SelectSingleNode("t/f[@i='" & id & "']"),
                                          XmlElement)
-                    If sectionTypeE Is Nothing Then
+                    If fieldElement Is Nothing Then
                         removedCells.Add(cell)
                         Continue For
                     End If
-                    rows = CType(sectionTypeE.GetAttribute("r1"), Long)
-                    cols = CType(sectionTypeE.GetAttribute("c1"), Long)
+                    rows = CType(fieldElement.GetAttribute("r1"), Long)
+                    cols = CType(fieldElement.GetAttribute("c1"), Long)
                     Select Case processMode
                         Case 0 ' set value 
                         Case 1
@@ -217,7 +217,7 @@ Public Class ReportDataArray
                 Next
             Next
 
-        Next reportRowE
+        Next recordTable
 
     End Sub
 
@@ -358,21 +358,21 @@ Public Class ReportDataArray
         Dim rowNodeSet1, rowNodeSet2 As XmlNodeList
         Dim blkN1, blkN2 As XmlElement
         Dim value As String
-        For Each oTNode As XmlElement In idNodeSet
+        For Each oFNode As XmlElement In idNodeSet
 
-            id = oTNode.GetAttribute("i")
-            blockMode = CInt(CType(oTNode.ParentNode, XmlElement).GetAttribute("s"))
+            id = oFNode.GetAttribute("i")
+            blockMode = CInt(CType(oFNode.ParentNode, XmlElement).GetAttribute("s"))
             sheetNo = CInt(
-                CType(CType(oTNode, XmlElement).ParentNode, XmlElement).GetAttribute("sh") - 1)
-            row1 = CInt(oTNode.GetAttribute("r1"))
-            col1 = CInt(oTNode.GetAttribute("c1"))
-            row2 = CInt(oTNode.GetAttribute("r2"))
-            col2 = CInt(oTNode.GetAttribute("c2"))
+                CType(CType(oFNode, XmlElement).ParentNode, XmlElement).GetAttribute("sh") - 1)
+            row1 = CInt(oFNode.GetAttribute("r1"))
+            col1 = CInt(oFNode.GetAttribute("c1"))
+            row2 = CInt(oFNode.GetAttribute("r2"))
+            col2 = CInt(oFNode.GetAttribute("c2"))
             r = row1
             r2 = row2
             c = col1
             c2 = col2
-            hm = CInt(oTNode.GetAttribute("hm"))
+            hm = CInt(oFNode.GetAttribute("hm"))
 
             If hm = 1 Then
                 rowNodeSet1 = moReport.moRcRoot.SelectNodes(
