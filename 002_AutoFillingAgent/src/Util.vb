@@ -69,19 +69,19 @@ Public Class Util
 		c = CInt(Split(id, "-")(2))
 	End Function
 	Public Shared Function DateToNum(ByVal s As String) As Double
-		Dim iHour1000 As Long
-		Dim iMinute1000 As Long
-		Dim iHour60000 As Long
-		Dim iDay24_60_60 As Long
+		Dim msPerSecond As Long
+		Dim msPerMinute As Long
+		Dim msPerHour As Long
+		Dim msPerDay As Long
 		Dim r As Double
 		Dim h As Integer
 		Dim m As Integer
 		Dim s2 As Integer
 		dim temp as double
-		iHour1000 = 1000
-		iMinute1000 = 60 * iHour1000
-		iHour60000 = 60 * iMinute1000
-		iDay24_60_60 = 24 * iHour60000
+		msPerSecond = 1000
+		msPerMinute = 60 * msPerSecond
+		msPerHour = 60 * msPerMinute
+		msPerDay = 24 * msPerHour
 		If Not IsDate(s) Then
 			Return 0
 		End If
@@ -99,16 +99,16 @@ Public Class Util
 		Else
 			' The time becomes a fraction of a day in milliseconds, rounded to 10 decimals. For
 			' example, 12:00:00 gives 43200000 / 86400000 = 0.5.
-			temp = CDbl(Format(((((h * iHour60000) + (m * iMinute1000) + (s2 * iHour1000)) / iDay24_60_60)), "0.0000000000"))
+			temp = CDbl(Format(((((h * msPerHour) + (m * msPerMinute) + (s2 * msPerSecond)) / msPerDay)), "0.0000000000"))
 			r = r + temp
 		End If
 		Return r
 	End Function
 	Public Shared Function NumToDate(ByVal x As Double) As String
-		Dim iHour1000 As Long
-		Dim iMinute1000 As Long
-		Dim iHour60000 As Long
-		Dim iDay24_60_60 As Long
+		Dim msPerSecond As Long
+		Dim msPerMinute As Long
+		Dim msPerHour As Long
+		Dim msPerDay As Long
 		
 		Dim c As Integer
 		Dim s As Double
@@ -121,10 +121,10 @@ Public Class Util
 		
 		d = ""
 		t = ""
-		iHour1000 = 1000
-		iMinute1000 = 60 * iHour1000
-		iHour60000 = 60 * iMinute1000
-		iDay24_60_60 = 24 * iHour60000
+		msPerSecond = 1000
+		msPerMinute = 60 * msPerSecond
+		msPerHour = 60 * msPerMinute
+		msPerDay = 24 * msPerHour
 		
 		If Not IsNumeric(x) Then
 			Return ""
@@ -140,9 +140,9 @@ Public Class Util
 			d = DateAdd("d", dayNum - 2, t1.Date).ToShortDateString()
 		End If
 		
-		c = CInt((s * iDay24_60_60) \ iHour60000)
-		p = CInt((s * iDay24_60_60 - c * iHour60000) \ iMinute1000)
-		tt = CInt((s * iDay24_60_60 - c * iHour60000 - p * iMinute1000) \ iHour1000)
+		c = CInt((s * msPerDay) \ msPerHour)
+		p = CInt((s * msPerDay - c * msPerHour) \ msPerMinute)
+		tt = CInt((s * msPerDay - c * msPerHour - p * msPerMinute) \ msPerSecond)
 		If c = 0 And p = 0 And tt = 0 Then
 		Else
 			t = CStr(TimeSerial(c, p, tt))
