@@ -125,11 +125,11 @@ Public Class ReportFormula
                 r = CLng(fNode.GetAttribute("r1"))
                 c = CLng(fNode.GetAttribute("c1"))
                 Select Case di
-                    Case 1
+                    Case ReportToFill.esStyleByRow
                         ' n counts records from 1. Record 1 stays at r1, and record 3 lands at
                         ' r1+2.
                         r = r + CLng(oReportDataNode.ParentNode.Attributes("n").Value) - 1
-                    Case 2
+                    Case ReportToFill.esStyleByCol
                         c = c + CLng(oReportDataNode.ParentNode.Attributes("n").Value) - 1
                 End Select
                 GetCellsToCalByParam(sh, r, c, moReport.moFsRoot, mhFormulaCells)

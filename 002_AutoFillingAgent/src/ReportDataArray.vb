@@ -174,7 +174,7 @@ Public Class ReportDataArray
 
             ' Process mode s: 0 keeps the field at its defined cell, 1 repeats blocks downward, 2
             ' repeats blocks rightward, and 3 is a cross table placed by x/y coordinates.
-            If processMode = 3 Then
+            If processMode = ReportToFill.esStyleCross Then
                 UpdateForCrossTable(recordTable, templateTable, iSheet,
                                     moReport.msRules)
                 Continue For
@@ -199,14 +199,14 @@ Public Class ReportDataArray
                     rows = CType(fieldElement.GetAttribute("r1"), Long)
                     cols = CType(fieldElement.GetAttribute("c1"), Long)
                     Select Case processMode
-                        Case 0 ' set value 
-                        Case 1
+                        Case ReportToFill.esStyleSimple ' set value 
+                        Case ReportToFill.esStyleByRow
                             ' Block instance n is 1-based. A field at row 5 in instance 3 lands on
                             ' row 7.
                             rows += blockInstance - 1
-                        Case 2
+                        Case ReportToFill.esStyleByCol
                             cols += blockInstance - 1
-                        Case 3
+                        Case ReportToFill.esStyleCross
 
                     End Select
                     UpdateArrayElement(cell, iSheet, rows, cols, moReport.msRules)
@@ -243,7 +243,7 @@ Public Class ReportDataArray
         ruleExists = False
         ' Both branches test the same thing: rules are gathered only for a non-empty value other
         ' than "0", and only from the incoming value, before any fallback below.
-        If iBT = 1 And value <> "0" And value <> "" Then
+        If iBT = ReportToFill.esTypeNum And value <> "0" And value <> "" Then
             ruleExists = True
         ElseIf value <> "" And value <> "0" Then
             ruleExists = True
@@ -278,12 +278,12 @@ Public Class ReportDataArray
         ' Formatting comes after the fallback so that kept grid values are formatted too. Types 6
         ' and 7 are stored raw. bt 3 turns a numeric serial into a date through Util.NumToDate,
         ' and bt 1 reformats numbers with Format.
-        If value <> "" And iBT <> 7 And
-            iBT <> 6 Then
-            If iBT = 3 And IsNumeric(value) Then
+        If value <> "" And iBT <> ReportToFill.esTypeLink And
+            iBT <> ReportToFill.esTypePic Then
+            If iBT = ReportToFill.esTypeDate And IsNumeric(value) Then
                 value = Util.NumToDate(CType(value, Double))
             Else
-                If iBT = 1 And IsNumeric(value) Then
+                If iBT = ReportToFill.esTypeNum And IsNumeric(value) Then
                     value = Format(CType(value, Double), "")
                 End If
             End If
@@ -393,22 +393,22 @@ Public Class ReportDataArray
                 ' Mode 1 takes the row from x, or else from r1 plus n minus 1, and keeps the
                 ' field's column span. Mode 2 does the same for the column from y.
                 Select Case blockMode
-                    Case 0
-                    Case 1
+                    Case ReportToFill.esStyleSimple
+                    Case ReportToFill.esStyleByRow
                         If blkN1.Attributes.GetNamedItem("x") IsNot Nothing Then
                             r = CInt(blkN1.GetAttribute("x"))
                         Else
                             r = CInt(row1 + CType(blkN1.GetAttribute("n"), Double) - 1)
                         End If
                         r2 = r
-                    Case 2
+                    Case ReportToFill.esStyleByCol
                         If blkN1.Attributes.GetNamedItem("y") IsNot Nothing Then
                             c = CInt(blkN1.GetAttribute("y"))
                         Else
                             c = CInt(col1 + CType(blkN1.GetAttribute("n"), Double) - 1)
                         End If
                         c2 = c
-                    Case 3
+                    Case ReportToFill.esStyleCross
                         If hm = 1 Then
                             r = CInt(blkN1.GetAttribute("x"))
                             r2 = r
@@ -428,19 +428,19 @@ Public Class ReportDataArray
                 bt = CInt(cN.GetAttribute("bt"))
                 id = cN.GetAttribute("i")
 
-                If value <> "" And bt <> 7 And
-                    bt <> 6 Then
-                    If bt = 3 And IsNumeric(value) Then
+                If value <> "" And bt <> ReportToFill.esTypeLink And
+                    bt <> ReportToFill.esTypePic Then
+                    If bt = ReportToFill.esTypeDate And IsNumeric(value) Then
                         value = Util.NumToDate(CType(value, Double))
                     Else
-                        If bt = 1 And IsNumeric(value) Then
+                        If bt = ReportToFill.esTypeNum And IsNumeric(value) Then
                             value = Format(CType(value, Double), "")
                         End If
                     End If
                 End If
 
                 Dim blNum As Boolean = False
-                If bt = 1 Then
+                If bt = ReportToFill.esTypeNum Then
                     blNum = True
                 End If
                 ' A bt 1 field always stores a number, so a non-numeric value becomes 0.

@@ -38,8 +38,7 @@ Public Class ReportToFill
     Public Const esBeforeSave = 5
 
     ''' <summary>
-    ''' bt attributes use these numbers; MakeRcXml and GetVal use the literals 1 and 3 for esTypeNum
-    ''' and esTypeDate.
+    ''' bt attributes use these numbers.
     ''' </summary>
     Public Const esTypeNum = 1
     Public Const esTypeString = 2
@@ -51,8 +50,7 @@ Public Class ReportToFill
     Public Const esTypeLink = 7
 
     ''' <summary>
-    ''' The s attribute of template tables uses these; MakeRcXml compares with the literal 3 for
-    ''' esStyleCross.
+    ''' The s attribute of template tables uses these.
     ''' </summary>
     Public Const esStyleSimple = 0
     Public Const esStyleByRow = 1
@@ -409,7 +407,7 @@ Public Class ReportToFill
                 isNewNode = True
             Else
                 isNewNode = False
-                If tblType = 3 Then
+                If tblType = esStyleCross Then
                     cellNode = DirectCast(tblNode.SelectSingleNode("f[@hm=1]"), XmlElement)
                     ' For a cross table rn1 is the row span of the hm=1 header and rn2 the column
                     ' span of the hm=2 header; r1=4 and r2=6 give rn1=3 here.
@@ -422,7 +420,7 @@ Public Class ReportToFill
                 tblData1 = rcDoc.CreateElement("t")
                 dataNode.AppendChild(tblData1)
                 tblData1.SetAttribute("i", _val)
-                If tblType = 3 Then
+                If tblType = esStyleCross Then
                     cellNode = DirectCast(tblNode.SelectSingleNode("f[@hm=1]"), XmlElement)
                     tblData1.SetAttribute("rn1", CStr(CLng(cellNode.GetAttribute("r2")) - CLng(cellNode.GetAttribute("r1")) + 1))
                     cellNode = DirectCast(tblNode.SelectSingleNode("f[@hm=2]"), XmlElement)
@@ -449,15 +447,15 @@ Public Class ReportToFill
                     ' And binds tighter than Or, so a cell has data when it is non-blank and, for
                     ' bt=1, also not "0". A numeric 0 therefore counts as empty for required
                     ' checks.
-                    If (Not bt = 1) And (Not vTemp1 = "") _
-                        Or (bt = 1) And (Not vTemp1 = "0") And (Not vTemp1 = "") Then
+                    If (Not bt = esTypeNum) And (Not vTemp1 = "") _
+                        Or (bt = esTypeNum) And (Not vTemp1 = "0") And (Not vTemp1 = "") Then
                         isNull = False
                     ElseIf needChkNull And CDbl(cellNode.GetAttribute("nn")) = 1 Then
                         pConR = pConR + "," + J4.ToString + ":" + J3.ToString
                     End If
                     If needChkNull And CDbl(cellNode.GetAttribute("nn")) = 1 _
-                        And Not ((Not bt = 1 And Not vTemp1 = "") _
-                        Or (bt = 1 And Not vTemp1 = "0" And Not vTemp1 = "")) Then
+                        And Not ((Not bt = esTypeNum And Not vTemp1 = "") _
+                        Or (bt = esTypeNum And Not vTemp1 = "0" And Not vTemp1 = "")) Then
                         If Not hasError Then
                             hasError = True
                             errSheetNo = sheetNo
@@ -486,7 +484,7 @@ Public Class ReportToFill
                     ' Parseable dates are stored as numbers from Util.DateToNum. Unparseable text
                     ' is stored unchanged, and a non-numeric conversion leaves the previous v in
                     ' place.
-                    If bt = 3 And IsDate(vTemp1) Then
+                    If bt = esTypeDate And IsDate(vTemp1) Then
                         vTemp1 = CStr(Util.DateToNum(vTemp1))
                         If IsNumeric(vTemp1) Then
                             colNode.SetAttribute("v", vTemp1)
@@ -542,8 +540,8 @@ Public Class ReportToFill
                         End If
                         bt = CInt(cellNode.GetAttribute("bt"))
                         Dim vTemp1 As String = GetVal(arrV, sheetNo, row, col, hasError, errSheetNo, errSpec, needChkDataType, bt)
-                        If (Not bt = 1) And (Not vTemp1 = "") _
-                            Or (bt = 1) And (Not vTemp1 = "0") And (Not vTemp1 = "") Then
+                        If (Not bt = esTypeNum) And (Not vTemp1 = "") _
+                            Or (bt = esTypeNum) And (Not vTemp1 = "0") And (Not vTemp1 = "") Then
                             isNull = False
                         ElseIf needChkNull And CDbl(cellNode.GetAttribute("nn")) = 1 Then
                             pConR = pConR + "," + row.ToString + ":" + col.ToString + ":" + _val
@@ -560,7 +558,7 @@ Public Class ReportToFill
                                 .SetAttribute("bt", CStr(bt))
                             End With
                         End If
-                        If bt = 3 And IsDate(vTemp1) Then
+                        If bt = esTypeDate And IsDate(vTemp1) Then
                             vTemp1 = CStr(Util.DateToNum(vTemp1))
                             If IsNumeric(vTemp1) Then
                                 colNode.SetAttribute("v", vTemp1)
@@ -668,11 +666,11 @@ Public Class ReportToFill
                             Dim vTemp1 As String = GetVal(arrV, sheetNo, row, col, hasError, errSheetNo, errSpec, needChkDataType, bt)
                             ' isNull looks only at hm=0 cells; isNull_1, which sets nu, looks at
                             ' every cell of the combination.
-                            If ((Not bt = 1) And (Not vTemp1 = "") Or (bt = 1) And (Not vTemp1 = "0") And (Not vTemp1 = "")) _
+                            If ((Not bt = esTypeNum) And (Not vTemp1 = "") Or (bt = esTypeNum) And (Not vTemp1 = "0") And (Not vTemp1 = "")) _
                                 And CDbl(cellNode.GetAttribute("hm")) = 0 Then
                                 isNull = False
                             End If
-                            If (Not bt = 1) And (Not vTemp1 = "") Or ((bt = 1) And (Not vTemp1 = "0") And (Not vTemp1 = "")) Then
+                            If (Not bt = esTypeNum) And (Not vTemp1 = "") Or ((bt = esTypeNum) And (Not vTemp1 = "0") And (Not vTemp1 = "")) Then
                                 isNull_1 = False
                             ElseIf needChkNull And CDbl(cellNode.GetAttribute("nn")) = 1 Then
                                 cellPos = row.ToString + ":" + col.ToString + ":" + _val
@@ -697,7 +695,7 @@ Public Class ReportToFill
                                     .SetAttribute("bt", CStr(bt))
                                 End With
                             End If
-                            If bt = 3 And IsDate(vTemp1) Then
+                            If bt = esTypeDate And IsDate(vTemp1) Then
                                 vTemp1 = CStr(Util.DateToNum(vTemp1))
                                 If IsNumeric(vTemp1) Then
                                     colNode.SetAttribute("v", vTemp1)
@@ -761,7 +759,7 @@ Public Class ReportToFill
     ByRef hasError As Boolean, ByRef errSheetno As Integer, ByRef errSpec As ArrayList, Optional ByVal needChkDataType As Boolean = False, Optional ByVal bt As Integer = 0) As String
         Dim val As String = CType(CType(arrV(sheetNo), Object)(r)(c), String)
 
-        If bt = 1 AndAlso IsNumeric(val) Then
+        If bt = esTypeNum AndAlso IsNumeric(val) Then
             ' Only values strictly between 0 and 1 are reformatted; 0, 1, larger, negative and
             ' text values pass unchanged.
             If CDbl(val) > 0 And CDbl(val) < 1 Then
@@ -775,11 +773,11 @@ Public Class ReportToFill
             ' non-numeric) and bt 3 ("d" when not a date) are checked.
             If Not val.Trim = "" Then
                 Select Case bt
-                    Case 1
+                    Case esTypeNum
                         If Not IsNumeric(val) Then
                             err = "#"
                         End If
-                    Case 3
+                    Case esTypeDate
                         If Not IsDate(val) Then
                             err = "d"
                         End If
@@ -855,7 +853,7 @@ Public Class ReportToFill
                 Throw New AutoFillingException(oTmp.errNumber.ToString + oTmp.errDescription)
             End If
 
-            If Not oTmp.GetAll(msRtId, CStr(2), msWiId) Then
+            If Not oTmp.GetAll(msRtId, CStr(esWhenNew), msWiId) Then
                 Throw New AutoFillingException(oTmp.errNumber.ToString + oTmp.errDescription)
             End If
 
@@ -939,7 +937,7 @@ Public Class ReportToFill
                         ' cells stay empty, so cells 5, -2 and blank become "5,(-2),".
                         temp1 = CType(CType(arrV(sId - 1), Object)(j)(i), String)
                         cellBt = GetCellBt(sId, j, i, tpRoot)
-                        If cellBt = 1 Then
+                        If cellBt = esTypeNum Then
                             If IsNumeric(temp1) Then
                                 dblV = CDbl(temp1)
                                 temp1 = dblV.ToString
@@ -969,7 +967,7 @@ Public Class ReportToFill
                         Else
                             ' cellBt 0 means no template cell covers the position: numbers are
                             ' handled as for numeric cells, and other text is quoted.
-                            If cellBt = 0 Then
+                            If cellBt = esTypeNone Then
                                 If IsNumeric(temp1) Then
                                     dblV = CDbl(temp1)
                                     temp1 = dblV.ToString
