@@ -363,7 +363,7 @@ Public Class ReportDataArray
             id = oFNode.GetAttribute("i")
             blockMode = CInt(CType(oFNode.ParentNode, XmlElement).GetAttribute("s"))
             sheetNo = CInt(
-                CType(CType(oFNode, XmlElement).ParentNode, XmlElement).GetAttribute("sh") - 1)
+                CType(oFNode.ParentNode, XmlElement).GetAttribute("sh") - 1)
             row1 = CInt(oFNode.GetAttribute("r1"))
             col1 = CInt(oFNode.GetAttribute("c1"))
             row2 = CInt(oFNode.GetAttribute("r2"))

@@ -151,7 +151,7 @@ Public Class ReportToFill
 
         Dim oTmp As New Book.ESBook
         oTmp.init(CType(moConn.UserId, Integer), , moConn.Server, moConn.DBName)
-        Dim ret As Boolean = oTmp.SaveCase(CStr(moTpRoot.OuterXml), CStr(moRcRoot.OuterXml))
+        Dim ret As Boolean = oTmp.SaveCase(moTpRoot.OuterXml, moRcRoot.OuterXml)
         If Not ret Then
             Throw New AutoFillingException(oTmp.ErrNumber.ToString + oTmp.ErrDescription)
         End If
@@ -226,7 +226,7 @@ Public Class ReportToFill
                     Dim arr As Object
                     Dim curf As String
                     Dim i As Integer, j As Integer
-                    arr = CType(Split(idxText, ","), Object)
+                    arr = Split(idxText, ",")
                     j = UBound(arr)
                     For i = 0 To j
                         curf = "d/t/r/f[./@i=" & arr(i) & "]"
@@ -465,8 +465,8 @@ Public Class ReportToFill
                         tempTbl.Add("r", J4)
                         tempTbl.Add("c", J3)
                         tempTbl.Add("err", "*")
-                        If CStr(cellNode.GetAttribute("pp")) <> "" Then
-                            tempTbl.Add("pp", CStr(cellNode.GetAttribute("pp")))
+                        If cellNode.GetAttribute("pp") <> "" Then
+                            tempTbl.Add("pp", cellNode.GetAttribute("pp"))
                         End If
                         errSpec.Add(tempTbl)
                     End If
@@ -585,9 +585,9 @@ Public Class ReportToFill
                             hasError = True
                             errSheetNo = sheetNo
                         End If
-                        pConR = CType(pConR, String).Substring(1)
+                        pConR = pConR.Substring(1)
                         Dim arrTemp As Object
-                        arrTemp = CType(pConR, String).Split(CType(",", Char))
+                        arrTemp = pConR.Split(CType(",", Char))
                         For J3 = 0 To UBound(arrTemp)
                             Dim tempTbl As New Hashtable
                             tempTbl.Add("t", sheetNo)
@@ -595,8 +595,8 @@ Public Class ReportToFill
                             tempTbl.Add("c", Split(CStr(arrTemp(J3)), ":")(1))
                             tempTbl.Add("err", "*")
                             Dim errCell As XmlElement = DirectCast(tblNode.SelectSingleNode("f[@i='" + Split(CStr(arrTemp(J3)), ":")(2) + "']"), XmlElement)
-                            If Not CStr(errCell.GetAttribute("pp")) = "" Then
-                                tempTbl.Add("pp", CStr(errCell.GetAttribute("pp")))
+                            If Not errCell.GetAttribute("pp") = "" Then
+                                tempTbl.Add("pp", errCell.GetAttribute("pp"))
                             End If
                             errSpec.Add(tempTbl)
                         Next
@@ -728,7 +728,7 @@ Public Class ReportToFill
                     End If
                     pConRAll = pConRAll.Substring(1)
                     Dim arrTemp As Object
-                    arrTemp = CType(pConRAll, String).Split(CType(",", Char))
+                    arrTemp = pConRAll.Split(CType(",", Char))
                     For J3 = 0 To UBound(arrTemp)
                         Dim tempTbl As New Hashtable
                         tempTbl.Add("t", sheetNo)
@@ -736,8 +736,8 @@ Public Class ReportToFill
                         tempTbl.Add("c", Split(CStr(arrTemp(J3)), ":")(1))
                         tempTbl.Add("err", "*")
                         Dim errCell As XmlElement = DirectCast(tblNode.SelectSingleNode("f[@i='" + Split(CStr(arrTemp(J3)), ":")(2) + "']"), XmlElement)
-                        If Not CStr(errCell.GetAttribute("pp")) = "" Then
-                            tempTbl.Add("pp", CStr(errCell.GetAttribute("pp")))
+                        If Not errCell.GetAttribute("pp") = "" Then
+                            tempTbl.Add("pp", errCell.GetAttribute("pp"))
                         End If
                         errSpec.Add(tempTbl)
                     Next
@@ -946,7 +946,7 @@ Public Class ReportToFill
                                     temp1 = "(" + temp1 + ")"
                                 End If
                             Else
-                                If CStr(temp1) <> "" Then
+                                If temp1 <> "" Then
                                     ' Non-blank text in a numeric cell is substituted as 0.
                                     temp1 = CStr(0)
                                 End If
@@ -955,13 +955,13 @@ Public Class ReportToFill
                             If InStr(sFomula, value + "=0") > 0 Then
                                 ' If the formula compares this parameter with =0, a blank numeric
                                 ' cell becomes 0. If it compares with ="", a 0 becomes "".
-                                If CStr(temp1) = "" Then
+                                If temp1 = "" Then
                                     temp1 = CType(0, String)
                                 End If
                             End If
                             If InStr(sFomula, value + "=""""") > 0 Then
-                                If CStr(temp1) = "0" Then
-                                    temp1 = CType("""""", String)
+                                If temp1 = "0" Then
+                                    temp1 = """"""
                                 End If
                             End If
                         Else
@@ -976,18 +976,18 @@ Public Class ReportToFill
                                     Else
                                     End If
                                 Else
-                                    If CStr(temp1) <> "" Then
-                                        temp1 = """" + CStr(temp1).Replace("""", """""") + """"
+                                    If temp1 <> "" Then
+                                        temp1 = """" + temp1.Replace("""", """""") + """"
                                     End If
                                 End If
                             Else
                                 ' For other types, dates become #...# literals and other text is
                                 ' quoted after Util.Instead.
                                 If IsDate(temp1) Then
-                                    temp1 = "#" + CType(temp1, String) + "#"
+                                    temp1 = "#" + temp1 + "#"
                                 Else
-                                    If CStr(temp1) <> "" Then
-                                        temp1 = """" + Util.Instead(CStr(temp1), 2) + """"
+                                    If temp1 <> "" Then
+                                        temp1 = """" + Util.Instead(temp1, 2) + """"
                                     End If
                                 End If
                             End If
@@ -1162,7 +1162,7 @@ Public Class ReportToFill
         oTmp.init(CType(moConn.UserId, Integer), , moConn.Server, moConn.DBName)
         Dim NextCase As String = ""
         tried = -1
-        Dim ret As Boolean = oTmp.getNextTask(NextCase, msWiId, CStr(moTpXml.OuterXml), CStr(moRcRoot.OuterXml), tried)
+        Dim ret As Boolean = oTmp.getNextTask(NextCase, msWiId, moTpXml.OuterXml, moRcRoot.OuterXml, tried)
 
         If Not ret Then
             Throw New AutoFillingException(oTmp.ErrNumber.ToString + oTmp.ErrDescription)
@@ -1213,8 +1213,8 @@ Public Class ReportToFill
         Dim inVarsStyle As Integer, outVarsStyle As Integer
 
         Dim thisOp As OP
-        thisOp.ServerName = CType(moConn, ConnInfo).Server
-        thisOp.DBName = CType(moConn, ConnInfo).DBName
+        thisOp.ServerName = moConn.Server
+        thisOp.DBName = moConn.DBName
         thisOp.RcId = rcRoot.GetAttribute("i")
         thisOp.UserId = CType(moConn.UserId, Integer)
 
