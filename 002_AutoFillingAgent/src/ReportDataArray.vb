@@ -232,7 +232,6 @@ Public Class ReportDataArray
         Dim iBT As Integer
         Dim value As String, origV As String
         Dim id As String, ruleNode As XmlElement
-        Dim ruleString As String
 
 
         value = oVNode.GetAttribute("v")
@@ -256,9 +255,8 @@ Public Class ReportDataArray
 
             If ruleNode IsNot Nothing Then
 
-                ruleString = ruleNode.GetAttribute("rules")
                 ' Rules are appended to moReport.msRules as a comma-separated list.
-                Util.AppendItemToList(ruleString, moReport.msRules, ",")
+                Util.AppendItemToList(ruleNode.GetAttribute("rules"), moReport.msRules, ",")
             End If
         End If
 

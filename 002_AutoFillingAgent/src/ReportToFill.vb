@@ -145,14 +145,11 @@ Public Class ReportToFill
     ''' see the "i" element inside moRcRoot. A failed SaveCase throws.
     ''' </summary>
     Private Sub Save()
-        Dim oInfo As XmlElement
-        oInfo = GetRcSpec()
-        SetRcSpec(oInfo)
+        SetRcSpec(GetRcSpec())
 
         Dim oTmp As New Book.ESBook
         oTmp.init(CType(moConn.UserId, Integer), , moConn.Server, moConn.DBName)
-        Dim ret As Boolean = oTmp.SaveCase(moTpRoot.OuterXml, moRcRoot.OuterXml)
-        If Not ret Then
+        If Not oTmp.SaveCase(moTpRoot.OuterXml, moRcRoot.OuterXml) Then
             Throw New AutoFillingException(oTmp.ErrNumber.ToString + oTmp.ErrDescription)
         End If
     End Sub
@@ -1162,9 +1159,8 @@ Public Class ReportToFill
         oTmp.init(CType(moConn.UserId, Integer), , moConn.Server, moConn.DBName)
         Dim NextCase As String = ""
         tried = -1
-        Dim ret As Boolean = oTmp.getNextTask(NextCase, msWiId, moTpXml.OuterXml, moRcRoot.OuterXml, tried)
 
-        If Not ret Then
+        If Not oTmp.getNextTask(NextCase, msWiId, moTpXml.OuterXml, moRcRoot.OuterXml, tried) Then
             Throw New AutoFillingException(oTmp.ErrNumber.ToString + oTmp.ErrDescription)
         End If
         If NextCase.Trim = "" Then

@@ -77,7 +77,6 @@ Public Class Util
 		Dim h As Integer
 		Dim m As Integer
 		Dim s2 As Integer
-		dim temp as double
 		msPerSecond = 1000
 		msPerMinute = 60 * msPerSecond
 		msPerHour = 60 * msPerMinute
@@ -99,8 +98,7 @@ Public Class Util
 		Else
 			' The time becomes a fraction of a day in milliseconds, rounded to 10 decimals. For
 			' example, 12:00:00 gives 43200000 / 86400000 = 0.5.
-			temp = CDbl(Format(((((h * msPerHour) + (m * msPerMinute) + (s2 * msPerSecond)) / msPerDay)), "0.0000000000"))
-			r = r + temp
+			r = r + CDbl(Format(((((h * msPerHour) + (m * msPerMinute) + (s2 * msPerSecond)) / msPerDay)), "0.0000000000"))
 		End If
 		Return r
 	End Function
