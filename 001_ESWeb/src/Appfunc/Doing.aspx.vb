@@ -166,7 +166,7 @@ Partial Public Class Doing
         aepUrl = "../Appfunc/Doing.aspx"
         If (Session("conn") Is Nothing) Then
             If Not mRm Is Nothing Then
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Me.Page.DataBind()
             End If
             Exit Sub

@@ -51,7 +51,7 @@ Public Class downLoadXL
         ' Unlike the first-load work, this check runs on every request, and the page is still
         ' bound before leaving.
         If Session("conn") Is Nothing Then
-            errDebug(Me, 3859, mRm.GetString("00272"), True)
+            errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             Me.Page.DataBind()
             Exit Sub
         End If

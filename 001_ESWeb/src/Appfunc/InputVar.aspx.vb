@@ -45,7 +45,7 @@ Namespace Appfunc
             ' The grid is filled only on the first request, not on postbacks.
             If Me.IsPostBack = False Then
                 If Session("conn") Is Nothing Then
-                    Call errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                    Call errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                     Exit Sub
                 End If
                 If Request.QueryString("k") Is Nothing OrElse Request.QueryString("k") = "" Then

@@ -223,7 +223,7 @@ Public Class dataQuery
 
             '没有connection
             If Session("conn") Is Nothing Then
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
 
@@ -236,7 +236,7 @@ Public Class dataQuery
         Else
             If Session("conn") Is Nothing Then
                 '没有connection
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
 

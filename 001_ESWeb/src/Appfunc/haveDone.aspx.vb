@@ -163,7 +163,7 @@ Partial Public Class haveDone
         aepUrl = "../Appfunc/haveDone.aspx"
 
         If Session("conn") Is Nothing Then
-            If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)          '未成功连接到系统,不能进行操作.
+            If Not mRm Is Nothing Then errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)          '未成功连接到系统,不能进行操作.
             If Not mRm Is Nothing Then Page.DataBind()
         Else
             If System.Configuration.ConfigurationSettings.AppSettings("noCopy") IsNot Nothing Then

@@ -124,7 +124,7 @@ Partial Public Class log
         Dim enddate, startdate As String
         '檢查連結的資料庫是否為有效的使用者資料庫  thisConn.workByReplacer 為 false
         If Session.Item("conn") Is Nothing Then
-            If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+            If Not mRm Is Nothing Then errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             If Not mRm Is Nothing Then DataBind()
             Exit Sub
         End If

@@ -115,7 +115,7 @@ Public Class preSave
     End Sub
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Session("conn") Is Nothing Then
-            errWindow.errDebug(Me, "3859", mRm.GetString("00272"), True)
+            errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             Exit Sub
         End If
 

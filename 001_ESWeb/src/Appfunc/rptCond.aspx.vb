@@ -275,7 +275,7 @@ Public Class rcHead
         Dim str As String
         If Not IsPostBack Then
             If Session("conn") Is Nothing Then
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Page.DataBind()     'bind resource
                 btnAdd.Visible = False : Exit Sub
             End If

@@ -149,7 +149,7 @@ Partial Public Class rptQuery
 		End If
 
 		If Session("conn") Is Nothing Then
-			If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+			If Not mRm Is Nothing Then errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
 			If Not mRm Is Nothing Then Me.Page.DataBind()
 			Exit Sub
 		End If

@@ -46,7 +46,7 @@ Public Class saveByXl
         If Not IsPostBack Then
             ' DataBind still runs so the page renders after the error is shown.
             If Session("conn") Is Nothing Then
-                Call errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                Call errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Me.DataBind()
                 Exit Sub
             End If

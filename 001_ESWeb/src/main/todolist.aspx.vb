@@ -155,7 +155,7 @@ Partial Public Class todolist
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Session.Item("conn") Is Nothing Then
-            If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+            If Not mRm Is Nothing Then errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             If Not mRm Is Nothing Then Page.DataBind()
             Exit Sub
         End If

@@ -45,7 +45,7 @@ Public Class chgPwd
         ' With no session connection, the error shows and the OK button is hidden, so no change
         ' can be posted.
         If Session("conn") Is Nothing Then
-            errDebug(Me, 3859, mRm.GetString("00272"), True)
+            errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             Me.DataBind()
             btnOk.Visible = False
             Exit Sub
