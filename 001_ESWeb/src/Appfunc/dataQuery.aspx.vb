@@ -1022,7 +1022,7 @@ showTable:
         '更新表单列表
         Call setdbgrid(Session("repref"))
 
-        If Not essMgr.addLog(subNode.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00183"), repName) Then
+        If Not essMgr.addLog(subNode.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00183"), repName) Then
             errWindow.errDebug(Me, essMgr.errNumber - vbObjectError, essMgr.ErrDescription, True)
             essMgr = Nothing
             Exit Sub
@@ -1067,7 +1067,7 @@ showTable:
 
         setdbgrid(Session("repref"))
 
-        If Not essMgr.addLog(subNode.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00301"), logContent) Then
+        If Not essMgr.addLog(subNode.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00301"), logContent) Then
 
             errWindow.errDebug(Me, essMgr.errNumber - vbObjectError, essMgr.ErrDescription, True)
 
@@ -1143,7 +1143,7 @@ showTable:
                     Exit Sub
                 End If
 
-                If Not essmgr.addLog(subNode.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00291"), wiName) Then
+                If Not essmgr.addLog(subNode.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00291"), wiName) Then
                     errWindow.errDebug(Me, essmgr.errNumber - vbObjectError, essmgr.ErrDescription, True)
                     essmgr = Nothing
                     Exit Sub
@@ -1173,7 +1173,7 @@ showTable:
 
                 Call setdbgrid(Session("repref"))
 
-                If Not essmgr.addLog(subNode.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00292"), wiName) Then
+                If Not essmgr.addLog(subNode.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00292"), wiName) Then
                     errWindow.errDebug(Me, essmgr.errNumber - vbObjectError, essmgr.ErrDescription, True)
                     essmgr = Nothing
                     Exit Sub
@@ -1194,7 +1194,7 @@ showTable:
                 End If
 
                 Call setdbgrid(Session("repref"))
-                If Not essmgr.addLog(subNode.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00347"), wiName) Then
+                If Not essmgr.addLog(subNode.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00347"), wiName) Then
                     errWindow.errDebug(Me, essmgr.errNumber - vbObjectError, essmgr.ErrDescription, True)
                     essmgr = Nothing
                     Exit Sub

@@ -747,7 +747,7 @@ errHandle:
                     oESMgr = Nothing
                     Exit Sub
                 End If
-                If Not oESMgr.addLog(rootElm.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00291"), strDescription) Then
+                If Not oESMgr.addLog(rootElm.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00291"), strDescription) Then
                     errWindow.errDebug(Me, oESMgr.errNumber - vbObjectError, oESMgr.ErrDescription, True)
                     oESMgr = Nothing
                     Exit Sub
@@ -774,7 +774,7 @@ errHandle:
                 End If
                 setDbGrid()
 
-                If Not oESMgr.addLog(rootElm.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00292"), strDescription) Then
+                If Not oESMgr.addLog(rootElm.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00292"), strDescription) Then
                     errWindow.errDebug(Me, oESMgr.errNumber - vbObjectError, oESMgr.ErrDescription, True)
                     oESMgr = Nothing
                     Exit Sub
@@ -793,7 +793,7 @@ errHandle:
                     Exit Sub
                 End If
                 setDbGrid()
-                If Not oESMgr.addLog(rootElm.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00347"), strDescription) Then
+                If Not oESMgr.addLog(rootElm.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00347"), strDescription) Then
                     errWindow.errDebug(Me, oESMgr.errNumber - vbObjectError, oESMgr.ErrDescription, True)
                     oESMgr = Nothing
                     Exit Sub

@@ -483,7 +483,7 @@ Partial Public Class rptQuery
         End If
 
         Call setDbGrid()
-        If Not Mgr.addLog(oneNode.OuterXml, 1, mRm.GetString("00290") + " - " + mRm.GetString("00183"), strLog) Then
+        If Not Mgr.addLog(oneNode.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") + " - " + mRm.GetString("00183"), strLog) Then
             errWindow.errDebug(Me, Mgr.errNumber - vbObjectError, Mgr.ErrDescription, True)
             Mgr = Nothing
             Exit Sub
@@ -533,7 +533,7 @@ Partial Public Class rptQuery
         End If
 
         Call setDbGrid()
-        If Not Mgr.addLog(oneNode.OuterXml, 1, mRm.GetString("00290") + " - " + mRm.GetString("00301"), strLogAdd) Then
+        If Not Mgr.addLog(oneNode.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") + " - " + mRm.GetString("00301"), strLogAdd) Then
             errWindow.errDebug(Me, Mgr.errNumber - vbObjectError, Mgr.ErrDescription, True)
             Mgr = Nothing
             Exit Sub

@@ -51,7 +51,7 @@ Public Class Login
                 thisConn = CType(IIf(Session("conn") Is Nothing, New inc.connInfo, Session("conn")), inc.connInfo)
                 Dim ep As Xml.XmlElement = Session("goOp")
                 Dim sa As New ESSvr.ESMgr
-                If Not sa.addLog(ep.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00211"), mRm.GetString("00210")) Then
+                If Not sa.addLog(ep.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00211"), mRm.GetString("00210")) Then
                 End If
                 sa = Nothing
                 Dim SA2 As New ESSa.Sessions

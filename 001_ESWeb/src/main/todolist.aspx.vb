@@ -808,7 +808,7 @@ clearCollection:
                     GoTo bye
                 End If
                 Call setDbGrid()
-                If Not l_Obj_ESMgr.addLog(l_Xmle_Op.OuterXml, 1, mRm.GetString("00290") & " - " & mRm.GetString("00292"), l_Str_msg) Then
+                If Not l_Obj_ESMgr.addLog(l_Xmle_Op.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00292"), l_Str_msg) Then
                     errWindow.errDebug(Me, l_Obj_ESMgr.errNumber - vbObjectError, l_Obj_ESMgr.ErrDescription, True)
                     l_Obj_ESMgr = Nothing
                     GoTo bye

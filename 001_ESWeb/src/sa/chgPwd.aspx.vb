@@ -94,7 +94,7 @@ Public Class chgPwd
                 mgr.connect(thisConn.Server, thisConn.DBName, "")
                 ' The log is written only after chgPwd succeeds, so a failed log write reports an
                 ' error for a password that has already changed.
-                If Not mgr.addLog(gostr, 1, mRm.GetString("00290") & " - " & mRm.GetString("00044"), mRm.GetString("00044")) Then
+                If Not mgr.addLog(gostr, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00044"), mRm.GetString("00044")) Then
                     errDebug(Me, mgr.errNumber - vbObjectError, mgr.errDescription, True)
                 End If
                 mgr = Nothing
