@@ -348,10 +348,10 @@ Public Class dataQuery
         End If
 
         '如果rst是关闭状态，使用rst.state=0测试是否关闭(在ADO中rst.state=0表示关闭)
-        If rstData.State = 0 OrElse rstData.EOF OrElse rstData.BOF Then
+        If rstData.State = ADODB.ObjectStateEnum.adStateClosed OrElse rstData.EOF OrElse rstData.BOF Then
             tmpTemplate = Nothing
             Tabs = Nothing
-            If rstData.State = 1 Then '如果rst是打开状态，关闭它
+            If rstData.State = ADODB.ObjectStateEnum.adStateOpen Then '如果rst是打开状态，关闭它
                 rstData.Close()
             End If
             rstData = Nothing
@@ -359,7 +359,7 @@ Public Class dataQuery
         End If
 
         showGrid(dbGrid1, rstData, aeCaption, lRecordNum)
-        If rstData.State = 1 Then '如果rst是打开状态，关闭它
+        If rstData.State = ADODB.ObjectStateEnum.adStateOpen Then '如果rst是打开状态，关闭它
             rstData.Close()
         End If
         rstData = Nothing
@@ -863,15 +863,15 @@ showTable:
             If panelMain.Controls.Count > 0 Then
                 panelMain.Controls.Clear()
             End If
-            If Not rs Is Nothing AndAlso rs.State = 1 Then
+            If Not rs Is Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then
                 rs.Close()
             End If
             rs = Nothing
             Exit Sub
         End If
 
-        If rs Is Nothing OrElse rs.State = 0 OrElse rs.EOF OrElse rs.BOF Then
-            If Not rs Is Nothing AndAlso rs.State = 1 Then
+        If rs Is Nothing OrElse rs.State = ADODB.ObjectStateEnum.adStateClosed OrElse rs.EOF OrElse rs.BOF Then
+            If Not rs Is Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then
                 rs.Close()
             End If
             rs = Nothing

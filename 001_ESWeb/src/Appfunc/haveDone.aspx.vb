@@ -365,7 +365,7 @@ Partial Public Class haveDone
             End If
         End If
 
-        If rs.State = 0 OrElse rs.EOF Then
+        If rs.State = ADODB.ObjectStateEnum.adStateClosed OrElse rs.EOF Then
             GoTo errHandle
         End If
 
@@ -626,7 +626,7 @@ errHandle:
         End If
 
 
-        If rs Is Nothing OrElse rs.State = 0 OrElse rs.EOF OrElse rs.BOF Then
+        If rs Is Nothing OrElse rs.State = ADODB.ObjectStateEnum.adStateClosed OrElse rs.EOF OrElse rs.BOF Then
             If Not rs Is Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             rs = Nothing
             panelMain.Controls.Remove(labelView)

@@ -365,7 +365,7 @@ Partial Public Class todolist
         End If
 
         If (Not l_Rs_Taskdata Is Nothing) Then
-            If l_Rs_Taskdata.State = 0 Then
+            If l_Rs_Taskdata.State = ADODB.ObjectStateEnum.adStateClosed Then
                 GoTo gridFailed    'No records returned.
             Else
                 If l_Rs_Taskdata.EOF Then GoTo gridFailed
@@ -395,7 +395,7 @@ bye:
         If Not l_EP_EPR_Process Is Nothing Then l_EP_EPR_Process = Nothing
 
         If Not (l_Rs_Taskdata Is Nothing) Then
-            If l_Rs_Taskdata.State = 1 Then l_Rs_Taskdata.Close()
+            If l_Rs_Taskdata.State = ADODB.ObjectStateEnum.adStateOpen Then l_Rs_Taskdata.Close()
             l_Rs_Taskdata = Nothing
         End If
         Exit Sub
@@ -680,13 +680,13 @@ bye:
             dbGrid1.Visible = False
             If panelMain.Controls.Count > 0 Then panelMain.Controls.Clear()
             If Not (l_Rs_Taskdata Is Nothing) Then
-                If l_Rs_Taskdata.State = 1 Then l_Rs_Taskdata.Close()
+                If l_Rs_Taskdata.State = ADODB.ObjectStateEnum.adStateOpen Then l_Rs_Taskdata.Close()
                 l_Rs_Taskdata = Nothing
             End If
             Exit Sub
         End If
 
-        If l_Rs_Taskdata Is Nothing OrElse l_Rs_Taskdata.State = 0 Then
+        If l_Rs_Taskdata Is Nothing OrElse l_Rs_Taskdata.State = ADODB.ObjectStateEnum.adStateClosed Then
         Else
             If Not l_Rs_Taskdata.EOF Then GoTo getData
         End If
@@ -758,7 +758,7 @@ getData:
         Return
 clearCollection:
         If Not (l_Rs_Taskdata Is Nothing) Then
-            If l_Rs_Taskdata.State = 1 Then l_Rs_Taskdata.Close()
+            If l_Rs_Taskdata.State = ADODB.ObjectStateEnum.adStateOpen Then l_Rs_Taskdata.Close()
             l_Rs_Taskdata = Nothing
         End If
         panelMain.Controls.Remove(l_lbl_SheetName)
