@@ -462,7 +462,7 @@ showTable:
                         ViewState("comByColIndex") = ci
                 End Select
                 dt.Columns(dt.Columns.Count - 1).AllowDBNull = True
-                If rs.Fields(ci).Type = 7 Or rs.Fields(ci).Type = 133 Or rs.Fields(ci).Type = 134 Or rs.Fields(ci).Type = 135 Then
+                If rs.Fields(ci).Type = ADODB.DataTypeEnum.adDate Or rs.Fields(ci).Type = ADODB.DataTypeEnum.adDBDate Or rs.Fields(ci).Type = ADODB.DataTypeEnum.adDBTime Or rs.Fields(ci).Type = ADODB.DataTypeEnum.adDBTimeStamp Then
                     dt.Columns(dt.Columns.Count - 1).DataType = System.Type.GetType("System.DateTime")
                 End If
             Next ci
@@ -884,7 +884,7 @@ showTable:
         For ci = 0 To rs.Fields.Count - 1
             dt.Columns.Add(rs.Fields(ci).Name)
             dt.Columns(dt.Columns.Count - 1).AllowDBNull = True
-            If rs.Fields(ci).Type = 7 Or rs.Fields(ci).Type = 133 Or rs.Fields(ci).Type = 134 Or rs.Fields(ci).Type = 135 Then
+            If rs.Fields(ci).Type = ADODB.DataTypeEnum.adDate Or rs.Fields(ci).Type = ADODB.DataTypeEnum.adDBDate Or rs.Fields(ci).Type = ADODB.DataTypeEnum.adDBTime Or rs.Fields(ci).Type = ADODB.DataTypeEnum.adDBTimeStamp Then
                 dt.Columns(dt.Columns.Count - 1).DataType = System.Type.GetType("System.DateTime")
             ElseIf rs.Fields(ci).Type = 20 Or rs.Fields(ci).Type = 14 Or rs.Fields(ci).Type = 5 Or rs.Fields(ci).Type = 3 Or rs.Fields(ci).Type = 2 Then
                 dt.Columns(dt.Columns.Count - 1).DataType = System.Type.GetType("System.Double")
