@@ -481,7 +481,7 @@ gridFailed:
                 CType(.Columns(0), Web.UI.WebControls.ButtonColumn).Text = mRm.GetString("00086")
                 CType(.Columns(1), Web.UI.WebControls.ButtonColumn).Text = mRm.GetString("00046")
                 CType(.Columns(2), Web.UI.WebControls.HyperLinkColumn).Text = mRm.GetString("00274")
-                CType(.Columns(3), Web.UI.WebControls.ButtonColumn).Text = mRm.GetString("00090")
+                CType(.Columns(colHeader.undo), Web.UI.WebControls.ButtonColumn).Text = mRm.GetString("00090")
                 Call DataStyleSet(g)
                 .DataSource = m_DataView
                 .PageSize = l_Int_Per_Page_No
@@ -562,13 +562,13 @@ gridFailed:
                 If dbItem.Cells(Me.ViewState.Item("state1ColIndex") + miFixCol).Text = 1 Or _
                    dbItem.Cells(Me.ViewState.Item("winoColIndex") + miFixCol).Text = 0 Then l_b_state2 = True
                 If Not l_b_state2 Then
-                    dbItem.Cells(3).Controls.Clear()
+                    dbItem.Cells(colHeader.undo).Controls.Clear()
                 Else
                     l_b_hasData = True
                 End If
             End If
         Next dbItem
-        dbGrid1.Columns(3).Visible = l_b_hasData
+        dbGrid1.Columns(colHeader.undo).Visible = l_b_hasData
     End Sub
 
     Private Sub maskWi_wait()
