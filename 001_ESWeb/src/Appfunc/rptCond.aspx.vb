@@ -77,7 +77,7 @@ Public Class rptCond
                 If Not objDepts.GetAll(-1, "") Then
                     ' The COM error number is offset into the &H80040000 range. For example,
                     ' errNumber 5 gives -2147221499, which is &H80040005.
-                    errWindow.errDebug(Me, CStr(objDepts.errNumber + &H80040000), objDepts.errDescription, True)
+                    errWindow.errDebug(Me, CStr(objDepts.errNumber + vbObjectError), objDepts.errDescription, True)
                     objDepts = Nothing
                     Exit Sub
                 End If
@@ -97,7 +97,7 @@ Public Class rptCond
                 cboItem = New ListItem(mRm.GetString("00107"), -1)
                 cbo.Items.Add(cboItem)
                 If Not objUsers.GetAll("", 0, False, -1, -1) Then
-                    errWindow.errDebug(Me, CStr(objUsers.errNumber + &H80040000), objUsers.errDescription, True)
+                    errWindow.errDebug(Me, CStr(objUsers.errNumber + vbObjectError), objUsers.errDescription, True)
                     objUsers = Nothing
                     Exit Sub
                 End If
@@ -295,7 +295,7 @@ Public Class rcHead
                 If Not svrACMgr.GetUserAclAdv(Session("repref"), thisConn.UserId, readAcl, canUpd, canDel) Then
                     ' The error is reported, but the method continues, so the stored rights are
                     ' whatever the call left in variables that started at 0.
-                    errWindow.errDebug(Me, CStr(svrACMgr.errNumber + &H80040000), svrACMgr.ErrDescription, True)
+                    errWindow.errDebug(Me, CStr(svrACMgr.errNumber + vbObjectError), svrACMgr.ErrDescription, True)
                 End If
                 svrACMgr = Nothing
                 If readAcl = 1 Then
