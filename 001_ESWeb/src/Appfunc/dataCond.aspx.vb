@@ -306,7 +306,7 @@ Public Class dataCond
                     .ControlToValidate = strId & "_a"       ' =="txtv" & cellIdx & "_" & mRowIndex & "_a"
                     .Operator = ValidationCompareOperator.Equal
                     .Type = ValidationDataType.Double
-                    .ValueToCompare = CInt(1)
+                    .ValueToCompare = 1
                     .Enabled = True
                     .Visible = True
                 End With
@@ -334,14 +334,14 @@ Public Class dataCond
                 If xn IsNot Nothing Then
                     CType(tr.FindControl("chkAlias_" & I), CheckBox).Checked = True
                     For J = 0 To xn.Attributes.Count - 1
-                        Select Case xn.Attributes.Item(J).Name.ToString.ToLower
+                        Select Case xn.Attributes.Item(J).Name.ToLower
                             Case "op"
                                 publicCls.SetDropListValue(CType(tr.FindControl("cboop_" & I), DropDownList), _
-                                    xn.Attributes.Item(J).Value.ToString, "[noText]")
+                                    xn.Attributes.Item(J).Value, "[noText]")
                             Case "v1"
-                                CType(tr.FindControl("txtv1_" & I), TextBox).Text = xn.Attributes.Item(J).Value.ToString
+                                CType(tr.FindControl("txtv1_" & I), TextBox).Text = xn.Attributes.Item(J).Value
                             Case "v2"
-                                CType(tr.FindControl("txtv2_" & I), TextBox).Text = xn.Attributes.Item(J).Value.ToString
+                                CType(tr.FindControl("txtv2_" & I), TextBox).Text = xn.Attributes.Item(J).Value
                             Case Else
                         End Select
                     Next

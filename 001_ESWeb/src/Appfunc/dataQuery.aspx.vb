@@ -748,7 +748,7 @@ showTable:
                             .CommandName = "open"
                         End If
                         .CommandArgument = tRow.Cells(ViewState("RcIdColIndex") + miFixCol).Text
-                        With CType(tRow.Cells.Item(lockTabCi).Controls, ControlCollection)
+                        With tRow.Cells.Item(lockTabCi).Controls
                             .Clear()
                             .Add(lbtn)
                         End With
@@ -763,32 +763,32 @@ showTable:
                         .CommandName = "delProc"
                         .ForeColor = System.Drawing.Color.FromName(thisstyle.HbgFontColor)
                         .Attributes.Add("onclick", "javascript:return " & "confirm(""" & mRm.GetString("00306") & """)")
-                        With CType(tRow.Cells.Item(delProcCi).Controls, ControlCollection)
+                        With tRow.Cells.Item(delProcCi).Controls
                             .Clear()
                             .Add(lbtn)
                         End With
                     End With
                 End If
 
-                If Not wiCol Then CType(tRow.Cells(colHeader.proc).Controls, ControlCollection).Clear()
+                If Not wiCol Then tRow.Cells(colHeader.proc).Controls.Clear()
 
                 If Not canOpen Then
-                    CType(tRow.Cells(colHeader.redo).Controls, ControlCollection).Clear()
+                    tRow.Cells(colHeader.redo).Controls.Clear()
                 Else
                     openCol = True
                 End If
                 If Not canUndo Then
-                    CType(tRow.Cells(colHeader.undo).Controls, ControlCollection).Clear()
+                    tRow.Cells(colHeader.undo).Controls.Clear()
                 Else
                     uCol = True
                 End If
                 If Not canAppActUpd Then
-                    CType(tRow.Cells(colHeader.update).Controls, ControlCollection).Clear()
+                    tRow.Cells(colHeader.update).Controls.Clear()
                 Else
                     uadCol = True
                 End If
                 If Not canAppActDel Then
-                    CType(tRow.Cells(colHeader.delete).Controls, ControlCollection).Clear()
+                    tRow.Cells(colHeader.delete).Controls.Clear()
                 Else
                     delCol = True
                 End If

@@ -817,8 +817,8 @@ errHandle:
             Exit Sub
         End If
         If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.SelectedItem Then
-            CType(CType(e.Item.Cells(3).Controls(0), LinkButton), WebControls.WebControl).Attributes.Add("onclick", "javascript:return confirm(""" & mRm.GetString("00304") & """)")
-            CType(CType(e.Item.Cells(4).Controls(0), LinkButton), WebControls.WebControl).Attributes.Add("onclick", "javascript:return confirm(""" & mRm.GetString("00305") & """)")
+            CType(e.Item.Cells(3).Controls(0), LinkButton).Attributes.Add("onclick", "javascript:return confirm(""" & mRm.GetString("00304") & """)")
+            CType(e.Item.Cells(4).Controls(0), LinkButton).Attributes.Add("onclick", "javascript:return confirm(""" & mRm.GetString("00305") & """)")
             If thisConn.User.isProcAdmin Then
                 Dim lbtnDelProc As LinkButton = New LinkButton
                 lbtnDelProc.Text = mRm.GetString("00307")
@@ -831,7 +831,7 @@ errHandle:
             Dim iTempPos As Integer = 2
             Dim lstrHref As String = "main.aspx?repref=" & IIf(CStr(Session("repref")) = "", e.Item.Cells(CInt(ViewState("RepRefColIndex")) + miFixCol).Text, CStr(Session("repref"))) & "&rcId=" & e.Item.Cells(CInt(ViewState("RcIdColIndex")) + miFixCol).Text & "&wiId=" & e.Item.Cells(CInt(ViewState("WiIdColIndex")) + miFixCol).Text & "&flag=" & Session("flag") & "&aepUrl=rcFrame.aspx&isReadOnly=1"
             If miNoCopy = 1 Then
-                With CType(CType(e.Item.Cells(iTempPos).Controls(0), LinkButton), WebControls.WebControl).Attributes
+                With CType(e.Item.Cells(iTempPos).Controls(0), LinkButton).Attributes
                     .Remove("href")
                     .Add("href", "#")
                     .Remove("target")
@@ -840,7 +840,7 @@ errHandle:
                     .Add("onclick", "javascript:window.open('" & lstrHref & "', 'answer', 'scrollbars=1,directories=no,location=no,menubar=no,resizable=1,status=no,toolbar=no');")
                 End With
             Else
-                With CType(CType(e.Item.Cells(iTempPos).Controls(0), LinkButton), WebControls.WebControl).Attributes
+                With CType(e.Item.Cells(iTempPos).Controls(0), LinkButton).Attributes
                     .Remove("href")
                     .Add("href", lstrHref)
                     .Remove("target")

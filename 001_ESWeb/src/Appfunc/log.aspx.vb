@@ -151,7 +151,7 @@ Partial Public Class log
                     nowToday = Today
                     enddate = nowToday.ToShortDateString
                     startdate = nowToday.ToShortDateString
-                    msLogType = msLogType & " " & startdate.ToString
+                    msLogType = msLogType & " " & startdate
                 Case "2"
                     nowToday = Today
                     nowYesterday = nowToday.AddDays(-1)
@@ -159,7 +159,7 @@ Partial Public Class log
                     nowYesterday = Today
                     nowToday = nowYesterday.AddDays(-1)
                     startdate = nowToday.ToShortDateString
-                    msLogType = msLogType & " " & startdate.ToString
+                    msLogType = msLogType & " " & startdate
                 Case "3"
                     nowToday = Today
                     nowThisWeekFirst = nowToday.AddDays(1 - IIf(nowToday.DayOfWeek = DayOfWeek.Sunday, 7, nowToday.DayOfWeek))
@@ -167,7 +167,7 @@ Partial Public Class log
                     nowToday = Today
                     nowThisWeekLast = nowToday.AddDays(7 - IIf(nowToday.DayOfWeek = DayOfWeek.Sunday, 7, nowToday.DayOfWeek))
                     enddate = nowThisWeekLast.ToShortDateString
-                    msLogType = msLogType & " " & startdate.ToString & " " & mRm.GetString("00122") & " " & enddate.ToString
+                    msLogType = msLogType & " " & startdate & " " & mRm.GetString("00122") & " " & enddate
                 Case "4"
                     nowToday = Today
                     nowThisMonthFirst = nowToday.AddDays(1 - Today.Day)
@@ -175,7 +175,7 @@ Partial Public Class log
                     nowToday = Today
                     nowThisMonthLast = nowToday.AddDays(1 - Today.Day).AddMonths(1).AddDays(-1)
                     enddate = nowThisMonthLast.ToShortDateString
-                    msLogType = msLogType & " " & startdate.ToString & " " & mRm.GetString("00122") & " " & enddate.ToString
+                    msLogType = msLogType & " " & startdate & " " & mRm.GetString("00122") & " " & enddate
                 Case "5"
                     startdate = Request.QueryString("startdate")
                     enddate = Request.QueryString("enddate")

@@ -772,9 +772,9 @@ Public Class preSave
     End Sub
     Sub dftIndex()
 
-        txtIndexDefault.Text = CType(Me.cboRtId.SelectedItem, ListItem).Text _
+        txtIndexDefault.Text = Me.cboRtId.SelectedItem.Text _
         & "," & msTimeDesc _
-        & "," & CType(Me.cboDept.SelectedItem, ListItem).Text _
+        & "," & Me.cboDept.SelectedItem.Text _
          & "," & txtUserName.Text
 
     End Sub

@@ -513,10 +513,10 @@ Partial Public Class rptQuery
         Dim strLogAdd As String
         strLogAdd = ""
 
-        If CType(CType(e.Item.Cells(9), TableCell).Controls(0), LinkButton).Text = mRm.GetString("00297") Then
-            strLogAdd = publicCls.rmFunc(mRm.GetString("00299"), CStr(strCaseId))
-        ElseIf CType(CType(e.Item.Cells(9), TableCell).Controls(0), LinkButton).Text = mRm.GetString("00298") Then
-            strLogAdd = publicCls.rmFunc(mRm.GetString("00300"), CStr(strCaseId))
+        If CType(e.Item.Cells(9).Controls(0), LinkButton).Text = mRm.GetString("00297") Then
+            strLogAdd = publicCls.rmFunc(mRm.GetString("00299"), strCaseId)
+        ElseIf CType(e.Item.Cells(9).Controls(0), LinkButton).Text = mRm.GetString("00298") Then
+            strLogAdd = publicCls.rmFunc(mRm.GetString("00300"), strCaseId)
         End If
 
         Dim oneNode As Xml.XmlElement

@@ -310,17 +310,17 @@ Public Class viewCond
                     CType(oRow.FindControl("chkfldName_" & i), CheckBox).Checked = True
 
                     For j = 0 To ixNode.Attributes.Count - 1
-                        strTmp = ixNode.Attributes.Item(j).Name.ToString.ToLower
+                        strTmp = ixNode.Attributes.Item(j).Name.ToLower
 
                         '設定運算子 select
                         If strTmp = "op" Then
                             Dim opDdl As DropDownList = oRow.FindControl("cboop_" & i)
-                            SetDropListValue(opDdl, ixNode.Attributes.Item(j).Value.ToString, "[noText]")
+                            SetDropListValue(opDdl, ixNode.Attributes.Item(j).Value, "[noText]")
                         ElseIf strTmp = "v1" Then
                             '設定 TEXTBOX V1
-                            CType(oRow.FindControl("txtv1_" & i), TextBox).Text = ixNode.Attributes.Item(j).Value.ToString
+                            CType(oRow.FindControl("txtv1_" & i), TextBox).Text = ixNode.Attributes.Item(j).Value
                         ElseIf strTmp = "v2" Then
-                            CType(oRow.FindControl("txtv2_" & i), TextBox).Text = ixNode.Attributes.Item(j).Value.ToString
+                            CType(oRow.FindControl("txtv2_" & i), TextBox).Text = ixNode.Attributes.Item(j).Value
                         End If
 
                     Next

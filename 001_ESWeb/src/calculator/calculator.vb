@@ -705,10 +705,10 @@ Module calculator
                                 value = CDbl(value).ToString
                                 If CDbl(value) < 0 Then value = "(" & value & ")"
                             ElseIf value <> "" Then
-                                value = CInt(0) 'value为非数值类型
+                                value = 0 'value为非数值类型
                             End If
                             If InStr(formulaTxt, paramTxt & "=0") > 0 Then
-                                If value = "" Then value = CInt(0)
+                                If value = "" Then value = 0
                             End If
                             If InStr(formulaTxt, paramTxt & "=""""") > 0 Then
                                 If value = "0" Then value = """"""

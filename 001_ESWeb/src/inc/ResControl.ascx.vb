@@ -77,7 +77,7 @@ Namespace inc
 					Return coordinates
 				End If
 				If Me.fieldCategory = CROSS_TABLE_ROW Or Me.parentTable.tableCategory = Table.ROW_DEATIL_TABLE Then
-					If tId = 0 OrElse CLng(tId) = mlTId Then
+					If tId = 0 OrElse tId = mlTId Then
 						Return _
 							CDbl(CType(moFieldNode.ParentNode, System.Xml.XmlElement).GetAttribute("sh")) - 1 & ":n:" & _
 							moFieldNode.GetAttribute("c1")
@@ -88,7 +88,7 @@ Namespace inc
 					End If
 				End If
 				If Me.fieldCategory = CROSS_TABLE_COLUMN Or Me.parentTable.tableCategory = Table.COL_DEATIL_TABLE Then
-					If tId = 0 OrElse CLng(tId) = mlTId Then
+					If tId = 0 OrElse tId = mlTId Then
 						Return _
 							CDbl(CType(moFieldNode.ParentNode, System.Xml.XmlElement).GetAttribute("sh")) _
 							- 1 & ":" & moFieldNode.GetAttribute("r1") & ":n"

@@ -383,7 +383,7 @@ Partial Public Class todolist
         If Not miTid = 0 And l_Coll_TableDefine.Count > 1 Then
             For i = 2 To l_Coll_TableDefine.Count
                 l_Estb_title = l_Coll_TableDefine.Item(i)
-                newDetailTable(l_Estb_title, CType(dbGrid1.SelectedItem, System.Web.UI.WebControls.TableRow).Cells(Me.ViewState.Item("RcIdColIndex") + miFixCol).Text)
+                newDetailTable(l_Estb_title, dbGrid1.SelectedItem.Cells(Me.ViewState.Item("RcIdColIndex") + miFixCol).Text)
             Next i
         End If
 
@@ -769,13 +769,13 @@ clearCollection:
         Dim l_Xmle_Op As System.Xml.XmlElement
         l_Xmle_Op = Session("goOp")
 
-        Dim l_Str_WiId As String = CType(e.Item, Web.UI.WebControls.TableRow).Cells(Me.ViewState.Item("WiIdColIndex") + miFixCol).Text
+        Dim l_Str_WiId As String = e.Item.Cells(Me.ViewState.Item("WiIdColIndex") + miFixCol).Text
         If l_Str_WiId = "" Then Exit Sub
         Select Case e.CommandName
             Case "dowi"
                 Dim l_Str_Url As String = "../Appfunc/main.aspx?repref=" & _
-                                IIf(Session("repref") = "", CType(e.Item, Web.UI.WebControls.TableRow).Cells(Me.ViewState.Item("RepRefColIndex") + miFixCol).Text, Session("repref")) & _
-                                "&rcId=" & CType(e.Item, Web.UI.WebControls.TableRow).Cells(Me.ViewState.Item("RcIdColIndex") + miFixCol).Text & _
+                                IIf(Session("repref") = "", e.Item.Cells(Me.ViewState.Item("RepRefColIndex") + miFixCol).Text, Session("repref")) & _
+                                "&rcId=" & e.Item.Cells(Me.ViewState.Item("RcIdColIndex") + miFixCol).Text & _
                                 "&wiId=" & l_Str_WiId & _
                                 "&aepUrl=" & aepUrl & "&tid1=" & miTid & "&isReadOnly=0"
                 Session.Item("dowi") = True
