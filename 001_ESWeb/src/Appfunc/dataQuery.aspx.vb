@@ -120,7 +120,6 @@ Public Class dataQuery
     Public Sub dataGridSort(ByVal sender As Object, ByVal e As DataGridSortCommandEventArgs)
         Dim strSort As String = CStr(ViewState("sort" & sender.id))
         Dim asc As String
-        Dim curOrder As String
         If (strSort.ToLower.IndexOf(" desc") = -1 And strSort.ToLower.IndexOf(" asc") = -1) = True Then
             ' No previous sort
             asc = " asc"
@@ -139,8 +138,7 @@ Public Class dataQuery
                 asc = " asc"
             End If
         End If
-        curOrder = e.SortExpression & asc
-        ViewState("sort" & sender.id) = curOrder
+        ViewState("sort" & sender.id) = e.SortExpression & asc
         '对dbgrid1进行排序
         setdbgrid(Session("repref"))
     End Sub
@@ -497,9 +495,7 @@ showTable:
 
             dv = New DataView(dt)
 
-            Dim myGrid As DataGrid = g
-
-            With myGrid
+            With g
                 'Header--设置datagrid上按钮列的文字
                 CType(.Columns(colHeader.detail), System.Web.UI.WebControls.ButtonColumn).Text = mRm.GetString("00086")
                 CType(.Columns(colHeader.proc), System.Web.UI.WebControls.HyperLinkColumn).Text = mRm.GetString("00274")

@@ -60,12 +60,11 @@ Public Class verify
             Dim arrErrSpec As New ArrayList        '返回的错误信息
             Dim isVerify As Boolean = True      '是否校对
             Dim isFmtVerify As Boolean = True
-            Dim arrParams As ArrayList, newData As String
+            Dim arrParams As ArrayList
             iSheetNo = -1
             nErrNum = -1
             Try
-                newData = Request.Form("data")
-                arrParams = inc.mainfunc.joinParamsToArrV(newData, Page, thisBookKey)
+                arrParams = inc.mainfunc.joinParamsToArrV(Request.Form("data"), Page, thisBookKey)
 
                 '装入相关XML，并校验是否通过
                 Dim oRc As New Xml.XmlDocument

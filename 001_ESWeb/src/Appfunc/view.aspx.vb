@@ -121,8 +121,7 @@ Namespace Appfunc
 		End Sub
 
 		Sub PageChange(ByVal sender As Object, ByVal e As CommandEventArgs)
-			Dim thepage As Object = e.CommandArgument
-			Select Case thepage
+			Select Case e.CommandArgument
 				Case "first"
 					lblCurPage.Text = 1
 				Case "pre"
@@ -193,8 +192,7 @@ Namespace Appfunc
 			Dim objView As ESData.View
 			Dim rs As New ADODB.Recordset
 			Dim fieldList As String = ""
-			Dim order_by As String = ViewState("sortdbGrid1")
-			publicCls.getOrderInfo(order_by, sOrdByFld, iOrdBy)
+			publicCls.getOrderInfo(ViewState("sortdbGrid1"), sOrdByFld, iOrdBy)
 			Dim hiddenCols As String = ""
 			lcount = 0
 			Dim sqlWhere As String = ""

@@ -174,8 +174,7 @@ Namespace RequestUrl
                             k = v("r")
                             j = v("c")
 
-                            Dim oDominChart As XmlElement = oCharts
-                            Dim xnkView As XmlNodeList = oDominChart.SelectNodes("chart[descendant::item[@type=0 and @sheet=" & (i - 1) & " and @r1<=" & k & " and @r2>=" & k & " and @c1<=" & j & " and @c2>=" & j & "]]")
+                            Dim xnkView As XmlNodeList = oCharts.SelectNodes("chart[descendant::item[@type=0 and @sheet=" & (i - 1) & " and @r1<=" & k & " and @r2>=" & k & " and @c1<=" & j & " and @c2>=" & j & "]]")
                             Dim xnDominChart As XmlElement
                             For Each xnDominChart In xnkView
                                 s = xnDominChart.GetAttribute("no")
@@ -190,8 +189,7 @@ Namespace RequestUrl
                         Next
                     End If
                     If bPrtAll And hItems.Count < iTotalItem Then
-                        Dim oDominChart As XmlElement = oCharts
-                        Dim xnkView As XmlNodeList = oDominChart.SelectNodes("chart[descendant::item[@type=0 and @sheet=" & (miSh - 1) & " and @r1<=" & miR & " and @r2>=" & miR & " and @c1<=" & miC & " and @c2>=" & miC & "]]")
+                        Dim xnkView As XmlNodeList = oCharts.SelectNodes("chart[descendant::item[@type=0 and @sheet=" & (miSh - 1) & " and @r1<=" & miR & " and @r2>=" & miR & " and @c1<=" & miC & " and @c2>=" & miC & "]]")
                         Dim xnDominChart As XmlElement
                         For Each xnDominChart In xnkView
                             Dim s As String = xnDominChart.GetAttribute("no")

@@ -345,9 +345,8 @@ Module Rules
         Dim newItem As ArrayList, i As Integer
         Dim colsInsert As String = ""
         colsInsert = colsInsert.PadLeft(Math.Max(list(0).Count - 1, 0), ",")
-        Dim vCnt As Integer = insertNum
         If insertAt.ToLower = "r" Then
-            For i = 1 To vCnt
+            For i = 1 To insertNum
                 newItem = New ArrayList
                 newItem.AddRange(Split(colsInsert, ","))
                 list.Insert(baseRC, newItem)

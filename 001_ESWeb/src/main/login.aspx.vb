@@ -139,10 +139,7 @@ Public Class Login
     End Sub
 
     Private Sub btnSubmit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSubmit.Click
-        Dim sPwd As String
-        Dim sUid As String = txtUid.Text
-        sPwd = txtPwd.Text
-        submit(sUid, sPwd, txtServerName.Text)
+        submit(txtUid.Text, txtPwd.Text, txtServerName.Text)
     End Sub
 
     Public Sub submit(ByVal sUid As String, ByVal sPwd As String, Optional ByVal sDBServer As String = "")
