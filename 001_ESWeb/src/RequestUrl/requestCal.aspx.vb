@@ -55,21 +55,21 @@ Namespace RequestUrl
 
 #End Region
         Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-            Dim needClac As Boolean, needPrint As Boolean
+            Dim hasOps As Boolean, expanded As Boolean
             Dim mArrChartImg As ArrayList
             Dim mhOps As Hashtable
             Dim mSReponseContent As String
-            Dim sArrV As String
+            Dim useBy As String
             If Session("conn") Is Nothing OrElse Request.QueryString("k") Is Nothing OrElse Request.QueryString("k") = "" Then
                 mbHasError = True
                 miErrNum = 64
                 msErrMsg = mRm.GetString("00272")
             Else
-                needClac = False
-                needPrint = False
+                hasOps = False
+                expanded = False
 
                 mArrChartImg = New ArrayList
-                sArrV = ""
+                useBy = ""
                 Try
                     thisBookKey = Request.QueryString("k")
                     If mhBookDatas.ContainsKey(thisBookKey) = False Then
@@ -81,7 +81,7 @@ Namespace RequestUrl
                         thisBookData = mhBookDatas.Item(thisBookKey)
                     End If
 
-                    sArrV = Request.Form("useBy")
+                    useBy = Request.Form("useBy")
                     Dim bCalAll As Boolean = False
                     Dim bCalThis As Boolean = False
                     Dim bPrtAll As Boolean = False
@@ -89,7 +89,7 @@ Namespace RequestUrl
 
                     '取参数(文本化后的mArrV)
                     mArrV = mainfunc.joinParamsToArrV(Request.Form("data"), Me.Page, thisBookKey)
-                    If sArrV = "second" Then
+                    If useBy = "second" Then
                         mbFirst = False
                         bCalAll = False
                         bCalThis = True
@@ -134,10 +134,10 @@ Namespace RequestUrl
                         Else
                             If Not oRoot.Attributes.GetNamedItem("rules") Is Nothing Then sRules = oRoot.GetAttribute("rules")
                             If sRules = "" Then Exit Try
-                            Dim iOldVLen As Integer
-                            Dim arrV As Object
-                            publicCls.makeRcXml(mArrV, moRcRoot, moTpRoot, , , mbHasError, iOldVLen, arrV)
-                            Dim sCalRc As String = ""
+                            Dim iErrSheetNo As Integer
+                            Dim arrErrSpec As Object
+                            publicCls.makeRcXml(mArrV, moRcRoot, moTpRoot, , , mbHasError, iErrSheetNo, arrErrSpec)
+                            Dim fldLst As String = ""
                             Dim oCalRc As XmlDocument
                             Dim oLockRoot As XmlElement
                             oCalRc = New XmlDocument
@@ -150,18 +150,18 @@ Namespace RequestUrl
                             End If
                             Dim inputVars As XmlElement = oTp.CreateElement("allInputVars")
 
-                            If Not Rules.Rules.rule_apply(sArrV, Session("conn").user, sRules, inputVars, Me, thisBookKey, moTpRoot, moRcRoot, oLockRoot, msPrintProp, mArrV, mArrResult, needClac, needPrint, sCalRc, mbFirst, miErrNum, msErrMsg) Then
+                            If Not Rules.Rules.rule_apply(useBy, Session("conn").user, sRules, inputVars, Me, thisBookKey, moTpRoot, moRcRoot, oLockRoot, msPrintProp, mArrV, mArrResult, hasOps, expanded, fldLst, mbFirst, miErrNum, msErrMsg) Then
                                 mbHasError = True
                                 Exit Try
                             End If
-                            If needPrint = False And needClac = True Then
+                            If expanded = False And hasOps = True Then
                                 mhOps = mainfunc.getOpsHash(moRcRoot)
                             End If
 
                         End If
                     End If
 
-                    If needPrint Then Exit Try
+                    If expanded Then Exit Try
                     Dim oCharts As XmlElement = moTpRoot.GetElementsByTagName("charts").Item(0)
                     'sheetind,itemIndex, 不同sheet 可能有相同
                     Dim hItems As New Hashtable
@@ -226,14 +226,14 @@ Namespace RequestUrl
                 hRet.Add("errNum", miErrNum)
                 hRet.Add("errMsg", msErrMsg)
             Else
-                If needPrint OrElse sArrV = "second" Then
+                If expanded OrElse useBy = "second" Then
                     hRet.Add("expand", True)
-                    If sArrV = "second" Then
+                    If useBy = "second" Then
                         hRet.Add("postback", True)
                     End If
                 Else
                     hRet.Add("res", mArrResult)
-                    If needClac Then hRet.Add("ops", mhOps)
+                    If hasOps Then hRet.Add("ops", mhOps)
                     If mArrChartImg.Count > 0 Then hRet.Add("charts", mArrChartImg)
                 End If
             End If
@@ -244,14 +244,14 @@ Namespace RequestUrl
         End Sub
 
         Sub appFmtCondition(ByVal hCellAppFmtCondition As Hashtable, ByRef arrResult As ArrayList)
-            Dim iRowNo, iSheetNo, iColNo As Integer, cellID As String, xn As XmlElement
+            Dim iRowNo, iColNo, iSheetNo As Integer, cellID As String, xn As XmlElement
 
             Dim hator As IDictionaryEnumerator = hCellAppFmtCondition.GetEnumerator()
             While hator.MoveNext()
                 cellID = hator.Key
-                calculator.calculator.parseId(cellID, iColNo, iRowNo, iSheetNo)
+                calculator.calculator.parseId(cellID, iSheetNo, iRowNo, iColNo)
                 xn = hator.Value
-                calculator.calculator.calFormatConditions(xn, arrResult, mArrV, moTsNode, thisConn, moRcRoot.GetAttribute("i"), iRowNo, iSheetNo)
+                calculator.calculator.calFormatConditions(xn, arrResult, mArrV, moTsNode, thisConn, moRcRoot.GetAttribute("i"), iRowNo, iColNo)
             End While
         End Sub
 
