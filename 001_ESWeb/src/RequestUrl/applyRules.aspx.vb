@@ -85,17 +85,17 @@ Namespace RequestUrl
         Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
             Dim resultJSON As String
             Dim hOpsByTypes As Hashtable
-            Dim bDebug As Boolean
+            Dim hasOps As Boolean
             Dim bExpand As Boolean
-            Dim sPwd As String
+            Dim fldLst As String
             Dim arrCharts As ArrayList
             ' Both a session connection and a non-empty book key "k" are required; otherwise the
             ' request gets error 60 with the localized message, and no workbook is touched.
             If Not Session("conn") Is Nothing AndAlso Not Request.QueryString("k") Is Nothing AndAlso Request.QueryString("k") <> "" Then
                 resultJSON = "{isOk:false,errNum:-29,errMsg:'error'}"
-                bDebug = False
+                hasOps = False
                 bExpand = False
-                sPwd = ""
+                fldLst = ""
                 arrCharts = New ArrayList
                 Try
                     thisBookKey = Request.QueryString("k")
@@ -162,30 +162,30 @@ Namespace RequestUrl
                         Exit Sub
                     End Try
                     Dim arrInput As String() 'array like[id,name,value]
-                    Dim newInputVars As XmlElement
+                    Dim oInputVar As XmlElement
                     Dim inputArr As Object
                     Dim inputVarId As String
                     Dim inputName As String
                     Dim inputValue As String
-                    Dim ofrCol As Integer
+                    Dim iInput As Integer
                     ' Entries are split on ";" and parts on ",", and each entry needs at least
                     ' three parts or the request fails with 239. Any commas inside a value cut it
                     ' at the third part.
                     If strInput <> "" Then
                         inputArr = Split(strInput, ";")
-                        For ofrCol = 0 To UBound(inputArr)
-                            arrInput = Split(inputArr(ofrCol), ",")
+                        For iInput = 0 To UBound(inputArr)
+                            arrInput = Split(inputArr(iInput), ",")
                             inputVarId = arrInput(0)
                             inputName = arrInput(1)
                             inputValue = arrInput(2)
                             ' An empty value is skipped, so an input can't be cleared to "".
                             If inputValue <> "" Then
-                                newInputVars = findInputVar(xmlAllInputVarsElement, inputVarId, inputName)
-                                If Not newInputVars Is Nothing Then
+                                oInputVar = findInputVar(xmlAllInputVarsElement, inputVarId, inputName)
+                                If Not oInputVar Is Nothing Then
                                     ' The value is set in the in-memory XML that is passed to
                                     ' rule_apply. It is not written back to thisBookData.InputVars
                                     ' here.
-                                    newInputVars.InnerText = inputValue
+                                    oInputVar.InnerText = inputValue
                                 End If
                             End If
                         Next
@@ -193,16 +193,16 @@ Namespace RequestUrl
                     '' end
                     Dim success As Boolean
                     success = Rules.rule_apply(useBy, Session("conn").user, rule_id, xmlAllInputVarsElement, Me, thisBookKey, moTpRoot, moRcRoot, _
-                                               lockAreaElement, msPrintProp, mArrV, mArrResult, bDebug, bExpand, sPwd, False, miErrNum, msErrMsg, 0, 0, 0)
+                                               lockAreaElement, msPrintProp, mArrV, mArrResult, hasOps, bExpand, fldLst, False, miErrNum, msErrMsg, 0, 0, 0)
                     If Not success Then
                         mbHasError = True
                         ' Exit Try skips the chart and format refresh but still reaches the JSON
                         ' output, reporting the current miErrNum and msErrMsg.
                         Exit Try
                     End If
-                    ' The ops table is built only when debugging without expansion, the same case
-                    ' in which it is sent back.
-                    If Not bExpand And bDebug Then
+                    ' The ops table is built only when rule_apply reports ops (hasOps) without
+                    ' expansion, the same case in which it is sent back.
+                    If Not bExpand And hasOps Then
                         hOpsByTypes = mainfunc.getOpsHash(moRcRoot)
                     End If
                     If Not bExpand Then
@@ -302,7 +302,7 @@ Namespace RequestUrl
                     fResult.Add("expand", True)
                 Else
                     fResult.Add("res", mArrResult)
-                    If bDebug Then
+                    If hasOps Then
                         fResult.Add("ops", hOpsByTypes)
                     End If
                     If arrCharts.Count > 0 Then
