@@ -147,22 +147,22 @@ Module Rules
         Dim flds As XmlNodeList, fld As XmlElement, rvs As XmlNodeList, rv As XmlElement
         Dim rowOffsetid As Integer, colOffsetid As Integer
         Dim repleatBaseRow As Integer, repleatBaseCol As Integer, repleatDim As Integer, hmForGroup As Integer
-        Dim rChartName As String, rngChartName As String, cellHm As Integer, rng As Integer, singleCell As Boolean
+        Dim fldId As String, rngChartName As String, cellHm As Integer, rng As Integer, singleCell As Boolean
         Dim fmtId As String = CStr(0)
         Dim shifteR As Integer, shifteC As Integer
         Dim tn As Integer
-        Dim rowOffset As Integer, colOffset As Integer, baseCell_R As Integer, baseCell_C As Integer
+        Dim rowOffset As Integer, colOffset As Integer, sheetNo As Integer, baseCell_C As Integer
         ' Wrapping the list in commas makes ids match whole entries only, e.g. ",3,12," contains
         ' ",12," but not ",1,".
         flds = tpRoot.SelectNodes("ts/t/f[contains('," & fldLst & ",',concat(',',@i,','))]")
         Dim tnForCnt As XmlElement '用于groupby类型中重复行的显示
         For Each fld In flds
-            rChartName = fld.GetAttribute("i")
-            singleCell = ("," & flds_ops & ",").IndexOf("," & rChartName & ",") >= 0
+            fldId = fld.GetAttribute("i")
+            singleCell = ("," & flds_ops & ",").IndexOf("," & fldId & ",") >= 0
             tn = CType(fld.ParentNode, XmlElement).GetAttribute("s")
             ' Sheet numbers in the template start at 1 while arrV is indexed from 0, so one is
             ' subtracted here and added back when pic and link nodes are stamped.
-            baseCell_R = CType(fld.ParentNode, XmlElement).GetAttribute("sh") - 1
+            sheetNo = CType(fld.ParentNode, XmlElement).GetAttribute("sh") - 1
             repleatBaseRow = fld.GetAttribute("r1")
             repleatBaseCol = fld.GetAttribute("c1")
             rowOffset = repleatBaseRow
@@ -181,11 +181,11 @@ Module Rules
             ' For hm=1 only records whose row y equals the column offset are taken, and for hm=2
             ' only those whose x equals the row offset.
             If repleatDim = 1 Then
-                rvs = rcRoot.SelectNodes("d/t/r/f[@i='" & rChartName & "' and ../@y='" & colOffsetid & "']")
+                rvs = rcRoot.SelectNodes("d/t/r/f[@i='" & fldId & "' and ../@y='" & colOffsetid & "']")
             ElseIf repleatDim = 2 Then
-                rvs = rcRoot.SelectNodes("d/t/r/f[@i='" & rChartName & "' and ../@x='" & rowOffsetid & "']")
+                rvs = rcRoot.SelectNodes("d/t/r/f[@i='" & fldId & "' and ../@x='" & rowOffsetid & "']")
             Else
-                rvs = rcRoot.SelectNodes("d/t/r/f[@i='" & rChartName & "']")
+                rvs = rcRoot.SelectNodes("d/t/r/f[@i='" & fldId & "']")
             End If
             shifteR = 0
             shifteC = 0
@@ -223,7 +223,7 @@ Module Rules
                 End Select
                 ' The field's s attribute must be numeric because it is converted with CInt as the
                 ' edit style.
-                Call evalCell(tpRoot, arrV, arrResult, CInt(fmtId), rv, baseCell_R, rowOffset, colOffset, singleCell, rcRoot)
+                Call evalCell(tpRoot, arrV, arrResult, CInt(fmtId), rv, sheetNo, rowOffset, colOffset, singleCell, rcRoot)
             Next
         Next
     End Sub
@@ -234,7 +234,7 @@ Module Rules
         Dim txt As String = oVFNode.GetAttribute("v")
         Dim v As String = txt
         Dim bt As Integer = oVFNode.GetAttribute("bt"), fldId As String = oVFNode.GetAttribute("i")
-        Dim chartWizard As String = ""
+        Dim displayText As String = ""
         Dim miaYear As Integer = 0 '这里没提供mia_quarter
         If Not oVFNode.Attributes.GetNamedItem("mia") Is Nothing Then miaYear = oVFNode.GetAttribute("mia")
         Dim fmt As String = oVFNode.GetAttribute("s")
@@ -290,10 +290,10 @@ Module Rules
             cv = rcRoot.SelectSingleNode("links/link[@name=" & Scratch.xpathLiteral(txt) & "]")
         End If
         If (bt = 6 Or bt = 7) AndAlso (cv IsNot Nothing) Then
-            chartWizard = ""
+            displayText = ""
             path = cv.GetAttribute("path")
             If Not cv.Attributes.GetNamedItem("display") Is Nothing Then
-                chartWizard = cv.GetAttribute("display")
+                displayText = cv.GetAttribute("display")
             End If
             If cv.GetAttribute("type") = "@URL" Then
             Else
@@ -313,10 +313,10 @@ Module Rules
         End If
         If path.Length > 0 Then
             editOption.Add("src", path)
-            If chartWizard.Length > 0 Then
+            If displayText.Length > 0 Then
                 ' Hashtable.Add throws on an existing key, so the old text is removed first.
                 editOption.Remove("txt")
-                editOption.Add("txt", chartWizard)
+                editOption.Add("txt", displayText)
             End If
         End If
         arrResult.Add(editOption)
@@ -326,16 +326,16 @@ Module Rules
         ' Each entry has six colon-separated parts, e.g. "r:2:5:3:1:7" inserts 3 blank rows at
         ' index 5 of sheet 2 and adds the fields of template t 7 to fldLst.
         inserts = insertedRow.Split(",")
-        Dim i As Integer, tnName As String, insertFlg As Integer, match As Boolean, insertNum As Integer, insertId As Integer
+        Dim i As Integer, insertAt As String, baseRC As Integer, match As Boolean, insertNum As Integer, sheetNo As Integer
         Dim er As Object
         For i = 0 To UBound(inserts)
             er = inserts(i).split(":")
-            tnName = er(0)
-            insertId = er(1)
-            insertFlg = er(2)
+            insertAt = er(0)
+            sheetNo = er(1)
+            baseRC = er(2)
             insertNum = er(3)
             match = er(4) = 1
-            expandArrV0(arrV, tnName, insertId, insertFlg, insertNum, match, tpRoot, er(5), fldLst)
+            expandArrV0(arrV, insertAt, sheetNo, baseRC, insertNum, match, tpRoot, er(5), fldLst)
         Next
     End Sub
     Private Sub expandArrV0(ByRef arrV As ArrayList, ByVal insertAt As String, ByVal sheetNo As Integer, ByVal baseRC As Integer, ByVal insertNum As Integer, ByVal match As Boolean, ByVal tpRoot As XmlElement, ByVal tId As Integer, ByRef fldLst As String)
@@ -373,20 +373,20 @@ Module Rules
     ''' </summary>
     Public Sub getFomulaCellsAfterApprules(ByVal fldIds As String, ByVal tpRoot As XmlElement, ByRef hFormulaCells As Hashtable)
         Dim flds As XmlNodeList, fld As XmlElement
-        Dim sheetNo As Integer, rng1, rng2, row_cnt, col_cnt As Long
+        Dim sheetNo As Integer, r1, c1, row_cnt, col_cnt As Long
         Dim ts, fs As XmlElement
         ts = tpRoot.SelectSingleNode("ts")
         fs = tpRoot.SelectSingleNode("WebContent/fs")
         flds = ts.SelectNodes("t/f[contains('," & fldIds & ",',concat(',',@i,','))]")
         For Each fld In flds
             sheetNo = CInt(fld.GetAttribute("sh"))
-            rng1 = CLng(fld.GetAttribute("r1"))
-            rng2 = CLng(fld.GetAttribute("c1"))
+            r1 = CLng(fld.GetAttribute("r1"))
+            c1 = CLng(fld.GetAttribute("c1"))
             Dim r2, c2 As Long
             r2 = CLng(fld.GetAttribute("r2"))
             c2 = CLng(fld.GetAttribute("c2"))
-            For row_cnt = rng1 To r2
-                For col_cnt = rng2 To c2
+            For row_cnt = r1 To r2
+                For col_cnt = c1 To c2
                     Call calculator.calculator.getNeedCalCellsByParam(sheetNo, row_cnt, col_cnt, fs, hFormulaCells)
                 Next
             Next
