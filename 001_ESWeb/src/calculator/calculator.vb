@@ -68,7 +68,7 @@ Module calculator
     ''' </summary>
     Public Sub getFmtConditionByParam(ByVal fcsAllNode As XmlElement, ByVal sh As Integer, ByVal r As Integer, ByVal c As Integer, ByRef hResult As Hashtable)
         Dim fcsNode As XmlElement = fcsAllNode
-        Dim col As Integer, row As Integer, top As Integer, bottom As Integer, nSh As Integer
+        Dim col As Integer, row As Integer, lastCol As Integer, bottom As Integer, nSh As Integer
         Dim fNode As XmlElement, rngNode As XmlElement, pcNode As XmlElement
         Dim pCondition As String, id As String
 
@@ -93,9 +93,9 @@ Module calculator
             rngNode = fNode.SelectSingleNode("rng")
             If CLng(rngNode.GetAttribute("r2")) > CLng(rngNode.GetAttribute("r1")) Or CLng(rngNode.GetAttribute("c2")) > CLng(rngNode.GetAttribute("c1")) Then
                 nSh = CInt(rngNode.GetAttribute("sh"))
-                getResultRng(pcNode, rngNode, r, c, row, col, bottom, top)
+                getResultRng(pcNode, rngNode, r, c, row, col, bottom, lastCol)
                 For ii As Integer = row To bottom
-                    For jj As Integer = col To top
+                    For jj As Integer = col To lastCol
                         id = joinId(nSh, ii, jj)
                         If Not hResult.ContainsKey(id) Then hResult.Add(id, fNode)
                     Next
@@ -116,7 +116,7 @@ Module calculator
     ''' across its block.
     ''' </summary>
     Public Sub getNeedCalCellsByParam(ByVal sh As Integer, ByVal r As Int64, ByVal c As Int64, ByVal fsRoot As XmlElement, ByRef hFormulaCells As Hashtable)
-        Dim col As Int64, row As Int64, top As Int64, bottom As Int64, nSh As Integer
+        Dim col As Int64, row As Int64, lastCol As Int64, bottom As Int64, nSh As Integer
         Dim rcNodes As XmlNodeList, rcNode As XmlElement
         Dim pCondition As String = "", id As String
 
@@ -131,12 +131,12 @@ Module calculator
             rcNode = pNode.ParentNode
             nSh = rcNode.GetAttribute("sh")
             If CLng(rcNode.GetAttribute("r2")) > CLng(rcNode.GetAttribute("r1")) Or CLng(rcNode.GetAttribute("c2")) > CLng(rcNode.GetAttribute("c1")) Then
-                ' row, col, bottom and top receive the first row, first column, last row and last
-                ' column to visit.
-                getResultRng(pNode, rcNode, r, c, row, col, bottom, top)
+                ' row, col, bottom and lastCol receive the first row, first column, last row and
+                ' last column to visit.
+                getResultRng(pNode, rcNode, r, c, row, col, bottom, lastCol)
 
                 For ii As Int64 = row To bottom
-                    For jj As Int64 = col To top
+                    For jj As Int64 = col To lastCol
                         id = joinId(nSh, ii, jj)
                         ' The ContainsKey check bounds the recursion: each cell is expanded once,
                         ' so circular references end. A cell already present keeps the depth it
@@ -332,7 +332,7 @@ Module calculator
     Private Function Calculate(ByVal thisOp As op, ByVal Sheet As String, ByVal r As Int64, ByVal c As Int64, ByVal tpRoot As XmlElement, ByVal fsRoot As XmlElement _
     , ByVal rm As Resources.ResourceManager, ByRef arrV As ArrayList, ByRef v As String, ByRef txt As String) As String
         Dim isF As Integer = 0
-        Dim midr As Int64, curr As Int64, max As Int64, r1 As Int64, r2 As Int64, c1 As Int64, c2 As Int64
+        Dim curC As Int64, curr As Int64, max As Int64, r1 As Int64, r2 As Int64, c1 As Int64, c2 As Int64
         Dim calculator As ESCalculator.Calculator
         Dim rc As XmlElement, rcBaseType As Integer
         Dim formulaTxt As String, formulaCs As XmlElement, formulaSheet As Integer
@@ -383,11 +383,11 @@ Module calculator
                     End If
                     paramValue = ""
                     For curr = r1 To r2
-                        For midr = c1 To c2
-                            value = arrV(formulaSheet - 1)(curr)(midr)
+                        For curC = c1 To c2
+                            value = arrV(formulaSheet - 1)(curr)(curC)
                             ' Base type 1 turns values into numbers: non-numeric text becomes 0,
                             ' and a blank stays blank unless a rule below applies.
-                            isF = isString(formulaSheet, curr, midr, tsRoot)
+                            isF = isString(formulaSheet, curr, curC, tsRoot)
                             If isF = 1 Then '字符串类型
                                 If IsNumeric(value) Then
                                     value = CDbl(value).ToString
@@ -520,7 +520,7 @@ Module calculator
 
     Public Sub calFormatConditions(ByVal oFcsNode As XmlElement, ByVal arrResult As ArrayList, ByVal mArrV As ArrayList, ByVal moTsNode As XmlElement _
                   , ByVal thisConn As ESWeb.inc.connInfo, ByVal rcId As String, Optional ByVal thisR As Integer = 0, Optional ByVal thisC As Integer = 0)
-        Dim include As Object, sheetIndex As Integer, r As Integer, c As Integer, rng As XmlElement, h As Hashtable, sheetIndex2 As String
+        Dim include As Object, sheetIndex As Integer, r As Integer, c As Integer, rng As XmlElement, h As Hashtable, defaultXl As String
         Dim r1 As Integer, r2 As Integer, c1 As Integer, c2 As Integer
         Dim ValueNum As Object, tempValueNum As Object, valueMid As Object
         Dim val2 As String, type2 As Integer, opType As Integer, baseTypeNode As XmlElement
@@ -528,7 +528,7 @@ Module calculator
         With rng
             ' The rng sheet number is one-based while the arrays are zero-based. The rng's xl is
             ' the style used when no condition matches.
-            sheetIndex = .GetAttribute("sh") - 1 : sheetIndex2 = .GetAttribute("xl")
+            sheetIndex = .GetAttribute("sh") - 1 : defaultXl = .GetAttribute("xl")
             ' A positive thisR limits the work to the single cell (thisR, thisC).
             If thisR > 0 Then
                 r1 = thisR : r2 = thisR : c1 = thisC : c2 = thisC
@@ -553,7 +553,7 @@ Module calculator
             For c = c1 To c2
                 h = New Hashtable
                 arrResult.Add(h)
-                h.Add("t", sheetIndex) : h.Add("r", r) : h.Add("c", c) : val2 = sheetIndex2
+                h.Add("t", sheetIndex) : h.Add("r", r) : h.Add("c", c) : val2 = defaultXl
                 type2 = 0
                 baseTypeNode = moTsNode.SelectSingleNode("t/f[@sh='" & sheetIndex + 1 & "' and @r1<=" & r & " and @r2>=" & r & " and @c1<=" & c & " and @c2>=" & c & "]")
                 If Not baseTypeNode Is Nothing Then type2 = CInt(baseTypeNode.GetAttribute("bt"))
@@ -665,7 +665,7 @@ Module calculator
 
         Dim r1 As Int64, c1 As Int64, r2 As Int64, c2 As Int64
         Dim paramSheet As Integer, paramTxt As String, paCs As XmlElement, cpCs As XmlElement
-        Dim midr As Int64, curr As Int64, isF As Integer, value As String, rc As XmlElement
+        Dim curC As Int64, curr As Int64, isF As Integer, value As String, rc As XmlElement
         Dim rRange As Boolean, cRange As Boolean, v As String, max As Int64
 
         Dim calculator As ESCalculator.Calculator
@@ -697,9 +697,9 @@ Module calculator
                 End If
                 v = ""
                 For curr = r1 To r2
-                    For midr = c1 To c2
-                        value = mArrV(paramSheet - 1)(curr)(midr)
-                        isF = isString(paramSheet, curr, midr, moTsNode)
+                    For curC = c1 To c2
+                        value = mArrV(paramSheet - 1)(curr)(curC)
+                        isF = isString(paramSheet, curr, curC, moTsNode)
                         If isF = 1 Then '字符串类型
                             If IsNumeric(value) Then
                                 value = CDbl(value).ToString
