@@ -54,7 +54,7 @@ Public Class verify
             ' An unknown key gets a new bookData, which is stored in the session under that key
             ' below.
             thisBookData = IIf(mhBookDatas(thisBookKey) Is Nothing, New inc.bookData, mhBookDatas(thisBookKey))
-            Dim fret As Boolean = False
+            Dim hasError As Boolean = False
             Dim iSheetNo, nErrNum As Integer
             Dim sErrSpec As String = "error"
             Dim arrErrSpec As New ArrayList        '返回的错误信息
@@ -85,14 +85,14 @@ Public Class verify
                 ElseIf Not Request.Form("verifynull") Is Nothing Then
                     If Request.Form("verifynull") = "false" Then isVerify = False
                 End If
-                makeRcXml(arrParams, oRo, moTpRoot, isVerify, isFmtVerify, fret, iSheetNo, arrErrSpec, False, -1, Nothing)
+                makeRcXml(arrParams, oRo, moTpRoot, isVerify, isFmtVerify, hasError, iSheetNo, arrErrSpec, False, -1, Nothing)
                 ' The updated record XML is encrypted and stored back even when the check fails.
                 thisBookData.RcXml = encrypt(oRo.OuterXml, esSec_op.RcXml)
                 mhBookDatas(thisBookKey) = thisBookData
                 Session("bookDatas") = mhBookDatas
-                ' fret true means errors were found, so isOk is its negation.
-                ht.Add("isOk", Not fret)
-                If fret Then
+                ' makeRcXml sets hasError when the check finds errors, so isOk is its negation.
+                ht.Add("isOk", Not hasError)
+                If hasError Then
                     ht.Add("errSheetNo", iSheetNo)
                     ht.Add("errSpec", arrErrSpec)
                     ht.Add("errNum", nErrNum)
@@ -120,7 +120,7 @@ Public Class verify
     ''' </summary>
     Private Function makeErrMsg(ByVal arrErrSpec) As String
         If arrErrSpec Is Nothing Then Return ("error")
-        Dim rhht As Hashtable
+        Dim errItem As Hashtable
         Dim thisSheet As Hashtable
         Dim hte As IEnumerator
         Dim en As Object
@@ -137,10 +137,10 @@ Public Class verify
         Dim err1 As String = ""
         hte = arrErrSpec.GetEnumerator
         While hte.MoveNext
-            rhht = hte.Current
-            preSheetNo = rhht.Item("t")
-            If rhht.ContainsKey("pp") Then
-                err1 = rhht.Item("pp")
+            errItem = hte.Current
+            preSheetNo = errItem.Item("t")
+            If errItem.ContainsKey("pp") Then
+                err1 = errItem.Item("pp")
                 ' A message already contained in globalmsg, even as part of a longer one, is not
                 ' added again.
                 If globalmsg.IndexOf(err1) < 0 Then globalmsg = globalmsg & err1 & vbCrLf
@@ -160,7 +160,7 @@ Public Class verify
                 ' Each cell is added with a leading comma that Substring(1) strips later; two
                 ' cells give ",x,y", printed as "x,y". An err other than *, # or d is stored but
                 ' never printed.
-                thisSheet.Item(rhht.Item("err")) &= "," & CellCombiner(rhht.Item("r"), rhht.Item("c"))
+                thisSheet.Item(errItem.Item("err")) &= "," & CellCombiner(errItem.Item("r"), errItem.Item("c"))
             End If
         End While
         If globalmsg <> "" Then st = vbCrLf & Space(2) & globalmsg & vbCrLf
