@@ -519,20 +519,20 @@ showTable:
                 Else
                     Dim iCMaxLen As Integer = 0
                     Dim theadlen As Integer
-                    Dim threedfontsize As Integer
-                    Dim twoadfontsize As Integer
+                    Dim iTitleWidth As Integer
+                    Dim iDataGridWidth As Integer
                     For ri = 0 To varrayList.Count - 1
                         If Val(varrayList(ri)) > iCMaxLen Then
                             iCMaxLen = Val(varrayList(ri))
                         End If
                     Next
 
-                    threedfontsize = iCMaxLen * (Val(thisstyle.thbgFontSize) - 1)
-                    twoadfontsize = iCMaxLen * (Val(thisstyle.HbgFontSize) - 1)
-                    If threedfontsize > twoadfontsize Then
-                        .Width = System.Web.UI.WebControls.Unit.Parse(threedfontsize.ToString)
+                    iTitleWidth = iCMaxLen * (Val(thisstyle.thbgFontSize) - 1)
+                    iDataGridWidth = iCMaxLen * (Val(thisstyle.HbgFontSize) - 1)
+                    If iTitleWidth > iDataGridWidth Then
+                        .Width = System.Web.UI.WebControls.Unit.Parse(iTitleWidth.ToString)
                     Else
-                        .Width = System.Web.UI.WebControls.Unit.Parse(twoadfontsize.ToString)
+                        .Width = System.Web.UI.WebControls.Unit.Parse(iDataGridWidth.ToString)
                     End If
                 End If
                 If .AllowSorting Then
