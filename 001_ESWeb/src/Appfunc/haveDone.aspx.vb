@@ -586,7 +586,7 @@ errHandle:
     '当NULL大于1时  定义子表的相关设置
     Public Sub newDetailTable(ByVal Tab As ESData.ESTable, ByVal rcId As String)
         Dim errstr As String
-        Dim ESData As System.Data.DataTable
+        Dim dt As System.Data.DataTable
         Dim dv As System.Data.DataView
         Dim k As Integer
         Dim labelView As System.Web.UI.WebControls.Label = New System.Web.UI.WebControls.Label
@@ -633,19 +633,19 @@ errHandle:
             Exit Sub
         End If
 
-        ESData = New System.Data.DataTable
+        dt = New System.Data.DataTable
 
         For k = 0 To rs.Fields.Count - 1
-            ESData.Columns.Add(rs.Fields(k).Name)
-            ESData.Columns(ESData.Columns.Count - 1).AllowDBNull = True
+            dt.Columns.Add(rs.Fields(k).Name)
+            dt.Columns(dt.Columns.Count - 1).AllowDBNull = True
             If rs.Fields(k).Type = ADODB.DataTypeEnum.adDate Or rs.Fields(k).Type = ADODB.DataTypeEnum.adDBDate Or rs.Fields(k).Type = ADODB.DataTypeEnum.adDBTime Or rs.Fields(k).Type = ADODB.DataTypeEnum.adDBTimeStamp Then
-                ESData.Columns(ESData.Columns.Count - 1).DataType = Type.GetType("System.DateTime")
+                dt.Columns(dt.Columns.Count - 1).DataType = Type.GetType("System.DateTime")
             End If
         Next
 
 
         While rs.EOF = False And rs.BOF = False
-            mDataRow = ESData.NewRow
+            mDataRow = dt.NewRow
             For k = 0 To rs.Fields.Count - 1
                 If IsDBNull(rs.Fields(k).Value) Then
                     mDataRow(k) = System.DBNull.Value
@@ -653,7 +653,7 @@ errHandle:
                     mDataRow(k) = rs.Fields(k).Value
                 End If
             Next
-            ESData.Rows.Add(mDataRow)
+            dt.Rows.Add(mDataRow)
 
             rs.MoveNext()
         End While
@@ -661,7 +661,7 @@ errHandle:
         rs.Close()
         rs = Nothing
 
-        dv = New DataView(ESData)
+        dv = New DataView(dt)
 
         '无数据时不显示
         If dv.Count = 0 Then
