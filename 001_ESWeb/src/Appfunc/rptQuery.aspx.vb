@@ -437,7 +437,7 @@ Partial Public Class rptQuery
         Dim lockStateTmp As Integer
         Dim uidTmp As Integer
         Dim userTmp As String
-        Dim statInfoTmp As Boolean
+        Dim caseLock As Boolean
 
         If Not repCase.GetOne(1, strCaseId) Then
             errWindow.errDebug(Me, repCase.errNumber - vbObjectError, repCase.ErrDescription, True)
@@ -448,7 +448,7 @@ Partial Public Class rptQuery
         Dim strLog As String
         strLog = repCase.RepName & " - " & repCase.description
 
-        If Not repCase.getOpenState(lockStateTmp, uidTmp, userTmp, statInfoTmp, strCaseId) Then
+        If Not repCase.getOpenState(lockStateTmp, uidTmp, userTmp, caseLock, strCaseId) Then
             errWindow.errDebug(Me, repCase.errNumber - vbObjectError, repCase.ErrDescription, True)
             repCase = Nothing
             Exit Sub
@@ -456,7 +456,7 @@ Partial Public Class rptQuery
 
         repCase = Nothing
 
-		If statInfoTmp Then
+		If caseLock Then
 			errWindow.errDebug(Me, 817, mRm.GetString("00309"), True)
 			Exit Sub
 		End If
