@@ -432,8 +432,8 @@ Public Class preSave
                 Dim dsFld As New DataTable
                 Dim newCol As DataColumn
                 'point_of_Index_colum
-                For pockc As Integer = 0 To 3
-                    newCol = New DataColumn("fld" & pockc.ToString)
+                For iCol As Integer = 0 To 3
+                    newCol = New DataColumn("fld" & iCol.ToString)
                     dsFld.Columns.Add(newCol)
                 Next
                 '
