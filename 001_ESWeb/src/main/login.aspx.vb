@@ -50,10 +50,10 @@ Public Class Login
             If Not Session("conn") Is Nothing Then
                 thisConn = CType(IIf(Session("conn") Is Nothing, New inc.connInfo, Session("conn")), inc.connInfo)
                 Dim ep As Xml.XmlElement = Session("goOp")
-                Dim sa As New ESSvr.ESMgr
-                If Not sa.addLog(ep.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00211"), mRm.GetString("00210")) Then
+                Dim oMgr As New ESSvr.ESMgr
+                If Not oMgr.addLog(ep.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") & " - " & mRm.GetString("00211"), mRm.GetString("00210")) Then
                 End If
-                sa = Nothing
+                oMgr = Nothing
                 Dim SA2 As New ESSa.Sessions
                 SA2.connect(thisConn.Server, "")
                 SA2.Terminate(thisConn.ConnId)
