@@ -73,7 +73,7 @@ Partial Public Class Main1
                     End If
                 End If
             End If
-            '由fld帶出fld的tree節點值(提供在kpisub.xml模式下,啟用獨立參考(treeSpec)功能 2012/9/27 for ESUR20120913001
+            '由fld帶出fld的tree節點值(提供在kpisub.xml模式下,啟用獨立參考(treeSpec)功能 2012/9/27
             f = New inc.Field(FNode)
             ' When the field has a tree, this sn replaces any sn copied above with "tree,fieldId".
             If Not f.tree Is Nothing Then

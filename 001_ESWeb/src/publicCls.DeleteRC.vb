@@ -16,7 +16,7 @@ Imports System.Security.Cryptography
 Partial Public Class publicCls
 
 
-#Region "删除行列(Mod 0001)"
+#Region "删除行列"
 
 
 #Region " 删行列 "

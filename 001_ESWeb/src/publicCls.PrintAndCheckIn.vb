@@ -384,7 +384,6 @@ getvale:
                 thisRepCase = Nothing
                 Exit Sub
             End If
-            'BD929
             If state = 1 And userId = thisConn.UserId Then
                 thisRepCase.checkIn(thisBookData.RcIdNeedCheckIn)
             End If
@@ -397,7 +396,6 @@ getvale:
         If Not thisBookData.RcIdNeedClearId Is Nothing AndAlso thisBookData.RcIdNeedClearId <> "" Then
             thisOutAutoId = New ESData.AutoIdClass
             thisOutAutoId.Connect(thisConn.Server, thisConn.DBName)
-            ' BD4748
             thisOutAutoId.clearId("", thisBookData.RcIdNeedClearId)
             thisOutAutoId = Nothing
             thisBookData.RcIdNeedClearId = ""
@@ -411,7 +409,6 @@ getvale:
             itemList = itemName
         Else
             Dim n As Integer
-            'BD929
             n = InStr(1, splitChar + itemList + splitChar, splitChar + itemName + splitChar)
             If n = 0 Then
                 itemList = itemList + splitChar + itemName
@@ -424,7 +421,6 @@ L1:     f_appItemToList = False
         Resume L0
     End Function
 
-    '  BD4323
     Public Shared Function makeGrpFilter(ByVal filter As String, ByVal fldIds As String, ByVal fldVs As String, ByVal server As String, ByVal dbName As String) As String
         Dim i As Integer
         Dim thisGrpFilter As Object, fldIdAry As Object
