@@ -96,14 +96,14 @@ Partial Public Class Main1
         If thisBook.IsNewCase Then
             oRules = New ESCompiler.Rules
             If Not (oRules.Connect(thisConn.Server, thisConn.DBName)) Then
-                ' Subtracting &H80040000 (vbObjectError) turns the COM error into the
+                ' Subtracting vbObjectError turns the COM error into the
                 ' component's own number. For example, &H80040005 becomes 5.
-                errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+                errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
                 oRules = Nothing
                 Exit Sub
             End If
             If Not (oRules.GetAll(thisBook.RtId, CStr(2), thisBook.WiId)) Then
-                errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+                errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
                 oRules = Nothing
                 Exit Sub
             End If
@@ -129,12 +129,12 @@ Partial Public Class Main1
                 If blBind Then
                     oRules = New ESCompiler.Rules
                     If Not (oRules.Connect(thisConn.Server, thisConn.DBName)) Then
-                        errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+                        errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
                         oRules = Nothing
                         Exit Sub
                     End If
                     If Not (oRules.GetAll(thisBook.RtId, CStr(nIsT), thisBook.WiId)) Then
-                        errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+                        errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
                         oRules = Nothing
                         Exit Sub
                     End If
@@ -145,12 +145,12 @@ Partial Public Class Main1
             ElseIf Not thisBook.RcId = "" And thisBook.IsReadOnly Then
                 oRules = New ESCompiler.Rules
                 If Not (oRules.Connect(thisConn.Server, thisConn.DBName)) Then
-                    errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+                    errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
                     oRules = Nothing
                     Exit Sub
                 End If
                 If Not (oRules.GetAll(thisBook.RtId, CStr(4), thisBook.WiId)) Then
-                    errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+                    errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
                     oRules = Nothing
                     Exit Sub
                 End If
@@ -164,12 +164,12 @@ Partial Public Class Main1
         ' gathered in sDoRule above.
         oRules = New ESCompiler.Rules
         If Not (oRules.Connect(thisConn.Server, thisConn.DBName)) Then
-            errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+            errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
             oRules = Nothing
             Exit Sub
         End If
         If Not (oRules.GetAll(thisBook.RtId, CStr(0), thisBook.WiId)) Then
-            errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+            errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
             oRules = Nothing
             Exit Sub
         End If
@@ -223,13 +223,13 @@ Partial Public Class Main1
         moRulesInputsRoot = xml.CreateElement("allInputVars")
         oRules = New ESCompiler.Rules
         If Not (oRules.Connect(thisConn.Server, thisConn.DBName)) Then
-            errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+            errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
             oRules = Nothing
             Exit Sub
         End If
         '查找所有授权用户可编辑的、表达式包含输入变量函数的规则
         If Not (oRules.GetAll(thisBook.RtId, "", thisBook.WiId)) Then
-            errWindow.errDebug(Me, CStr(oRules.errNumber - &H80040000), oRules.errDescription, True)
+            errWindow.errDebug(Me, CStr(oRules.errNumber - vbObjectError), oRules.errDescription, True)
             oRules = Nothing
             Exit Sub
         End If

@@ -125,9 +125,9 @@ Public Class Scratch
         oTree = New ESData.ESTree
         oTree.Connect(thisConn.Server, thisConn.DBName)
         If Not oTree.GetOne(msTreeName, msRtfId) Then
-            ' Subtracting &H80040000 turns a COM-style error number into the component's own code,
+            ' Subtracting vbObjectError turns a COM-style error number into the component's own code,
             ' e.g. &H80040005 becomes 5.
-            errWindow.errDebug(Me, oTree.errNumber - &H80040000, oTree.errDescription, True)
+            errWindow.errDebug(Me, oTree.errNumber - vbObjectError, oTree.errDescription, True)
             oTree = Nothing
             doCancel()
             Exit Sub
@@ -159,7 +159,7 @@ Public Class Scratch
                 Dim sVarXML As String
                 If Not oPubFunc.GetVar(thisConn.UserId, oTree.bookVars, oElem, sVarXML, Nothing, _
                         msTaskName, 0, 0, 0, Nothing) Then
-                    errWindow.errDebug(Me, oPubFunc.errNumber - &H80040000, oPubFunc.errDescription, True)
+                    errWindow.errDebug(Me, oPubFunc.errNumber - vbObjectError, oPubFunc.errDescription, True)
                     oTree = Nothing
                     doCancel()
                     Exit Sub
@@ -170,7 +170,7 @@ Public Class Scratch
 
                 ' Apply2's outcome is read from errNumber, not from a return value.
                 If ru.errNumber <> 0 Then
-                    errWindow.errDebug(Me, ru.errNumber - &H80040000, ru.errDescription, True)
+                    errWindow.errDebug(Me, ru.errNumber - vbObjectError, ru.errDescription, True)
                     oTree = Nothing
                     doCancel()
                     Exit Sub
@@ -179,7 +179,7 @@ Public Class Scratch
         End If
 
         If Not oTree.GetTree(mySql, msTreeXML) Then
-            errWindow.errDebug(Me, oTree.errNumber - &H80040000, oTree.errDescription, True)
+            errWindow.errDebug(Me, oTree.errNumber - vbObjectError, oTree.errDescription, True)
             oTree = Nothing
             doCancel()
             Exit Sub

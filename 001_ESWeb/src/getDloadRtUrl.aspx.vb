@@ -65,7 +65,7 @@ Public Class getDloadRtUrl
         m_ESObjMgr = New ESSvr.ESMgr
         m_ESObjMgr.connect(thisConn.Server, thisConn.DBName, "")
         If (Not m_ESObjMgr.ExportRep(Request.Item("sTid").Trim, strCfgPath & "/" & strExportFileName)) Then
-            errWindow.errDebug(Me, (m_ESObjMgr.errNumber + 2147221504), m_ESObjMgr.ErrDescription, True)
+            errWindow.errDebug(Me, (m_ESObjMgr.errNumber - vbObjectError), m_ESObjMgr.ErrDescription, True)
             m_ESObjMgr = Nothing
             Exit Sub
         End If
