@@ -67,7 +67,7 @@ Public Class DefinedUrl
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         '判断是否登陆已过期
         If Session.Item("conn") Is Nothing Then
-            errDebug(Me, 3859, mRm.GetString("00272"), True)
+            errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             Page.DataBind()
             Exit Sub
         End If

@@ -91,7 +91,7 @@ Public Class Agentset
             End If
 
             If Session("conn") Is Nothing Then
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
 
@@ -124,7 +124,7 @@ Public Class Agentset
             End If
         Else
             If Session("conn") Is Nothing Then
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             Else
 

@@ -97,7 +97,7 @@ Public Class DefinedUrlList
         ' These checks run in order: a missing session shows an error, and then
         ' non-administrators and replacer sessions get an empty response. Response.End stops
         ' all further processing.
-        If Session("conn") Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True) : Exit Sub
+        If Session("conn") Is Nothing Then errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True) : Exit Sub
 
         If (Session("conn") Is Nothing OrElse CType(thisConn.User, ESSa._User).isAdministrator = False) Then
             Response.End()

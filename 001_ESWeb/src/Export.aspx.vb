@@ -79,7 +79,7 @@ Public Class Export
             ' These checks run only on the first request, so a postback skips them. Without a
             ' session connection the ACMgr calls below cannot run.
             If Session("conn") Is Nothing Then
-                errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
 

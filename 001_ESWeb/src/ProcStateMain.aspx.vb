@@ -34,7 +34,7 @@ Public Class ProcStateMain
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'check the session var exist
         If Session.Item("conn") Is Nothing Then
-            If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+            If Not mRm Is Nothing Then errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             Return
         End If
         If Not IsPostBack Then

@@ -77,13 +77,13 @@ Public Class Scratch
         End If
 
         If Session("conn") Is Nothing Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+            errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             Exit Sub
         End If
 
         If Not IsPostBack Then
             If Request.QueryString("k") Is Nothing OrElse Request.QueryString("k") = "" Then
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
             ' The book key is kept in ViewState because postbacks do not carry the query string.

@@ -37,7 +37,7 @@ Public Class SelGrid
             Dim i As Integer
 
             If Session("conn") Is Nothing Then
-                Call errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                Call errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
 

@@ -49,7 +49,7 @@ Public Class ShowRt
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim sScript As String
         If Session.Item("conn") Is Nothing Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+            errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             ' DataBind still runs so the page renders with the error.
             Page.DataBind()
             Exit Sub

@@ -62,7 +62,7 @@ Public Class frmSelectUserS
             End If
 
             If Session("conn") Is Nothing Then
-                errWindow.errDebug(Me, "3859", mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
 
@@ -117,7 +117,7 @@ Public Class frmSelectUserS
             checkbox()
         Else
             If Session("conn") Is Nothing Then
-                errWindow.errDebug(Me, "3859", mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
 

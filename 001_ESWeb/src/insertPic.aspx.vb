@@ -31,7 +31,7 @@ Public Class insertPic
             '檢查連結的資料庫是否為有效的使用者資料庫
 
             If Session.Item("conn") Is Nothing Then
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
             End If
 
         End If

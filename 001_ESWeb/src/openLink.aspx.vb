@@ -40,7 +40,7 @@ Public Class openLink
         oTable = New ESData.ESTable()
         oACmgr = New ESSvr.ACMgr
         If Session("conn") Is Nothing Then
-            errWindow.errDebug(Me, 3859, mRm.GetString("00272"))
+            errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"))
             oACmgr = Nothing
             oTable = Nothing
             Response.Write("<script>window.opener=null;window.close()</script>")

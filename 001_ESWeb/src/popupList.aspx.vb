@@ -144,7 +144,7 @@ Public Class popupList
     End Sub
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Session("conn") Is Nothing Then
-            If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"))
+            If Not mRm Is Nothing Then errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"))
             If Not mRm Is Nothing Then
                 Page.DataBind()
             End If
@@ -152,7 +152,7 @@ Public Class popupList
         End If
         If Not Page.IsPostBack Then
             If Request.QueryString("k") Is Nothing OrElse Request.QueryString("k") = "" Then
-                If Not mRm Is Nothing Then errWindow.errDebug(Me, 3859, mRm.GetString("00272"))
+                If Not mRm Is Nothing Then errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"))
                 If Not mRm Is Nothing Then
                     Page.DataBind()
                 End If

@@ -30,7 +30,7 @@ Public Class procStateFrame
         'check the session var exist
         If Session.Item("conn") Is Nothing Then
             If Not mRm Is Nothing Then
-                errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Page.DataBind()
             End If
             Return

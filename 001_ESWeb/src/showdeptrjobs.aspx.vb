@@ -50,7 +50,7 @@ Public Class ShowDeptRjobs
 		Dim sJScript As String
 
 		If (Session("conn") Is Nothing) Then
-			errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+			errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
 			Me.Page.DataBind()
 			Exit Sub
 		End If

@@ -49,7 +49,7 @@ Public Class ShowRtClass
 	Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 		Dim sJScript As String
 		If (Session("conn") Is Nothing) Then
-			errWindow.errDebug(Me, 3859, mRm.GetString("00272"), True)
+			errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
 			Me.Page.DataBind()
 			Exit Sub
 		End If

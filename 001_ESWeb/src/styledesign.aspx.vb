@@ -153,7 +153,7 @@ Public Class styledesign
         If Not IsPostBack Then
             If Not (mRm Is Nothing) Then Page.DataBind()
             If Session("conn") Is Nothing Then
-                errWindow.errDebug(Me, CStr(3859), mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             End If
             DBTitle()
@@ -166,7 +166,7 @@ Public Class styledesign
             Call Data_itemload()
         Else
             If Session("conn") Is Nothing Then
-                errWindow.errDebug(Me, CStr(3859), mRm.GetString("00272"), True)
+                errWindow.errDebug(Me, PridaLio.errCode.DbConNotFound, mRm.GetString("00272"), True)
                 Exit Sub
             Else
                 If Session("tab") = "tabs0" Then
