@@ -177,8 +177,8 @@ Public Class DefinedUrl
         If mPara <> "" Then
             Dim aPara() As String
             aPara = Split(mPara, "|")
-            CType(CType(Me.grd.Items(0).Cells(0), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = True
-            CType(CType(Me.grd.Items(0).Cells(1), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = aPara(0)
+            CType(CType(Me.grd.Items(0).Cells(colHeaderText.colChecked), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = True
+            CType(CType(Me.grd.Items(0).Cells(colHeaderText.paraName), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = aPara(0)
         End If
 
 
@@ -220,7 +220,7 @@ Public Class DefinedUrl
         Dim dr As DataRow
 
         dr = dt.NewRow
-        dr.Item(2) = mRm.GetString("00630")
+        dr.Item(colHeaderText.paraVal) = mRm.GetString("00630")
         dt.Rows.Add(dr)
 
         ds = New DataView(dt)
@@ -231,18 +231,18 @@ Public Class DefinedUrl
             .CellSpacing = 0
             .DataBind()
             ' Items exist only after DataBind, so the widths are set here.
-            .Items(0).Cells(0).Width = Unit.Parse("80")
-            .Items(0).Cells(1).Width = Unit.Parse("179")
-            .Items(0).Cells(2).Width = Unit.Parse("179")
+            .Items(0).Cells(colHeaderText.colChecked).Width = Unit.Parse("80")
+            .Items(0).Cells(colHeaderText.paraName).Width = Unit.Parse("179")
+            .Items(0).Cells(colHeaderText.paraVal).Width = Unit.Parse("179")
         End With
 
         ' The checkbox and textbox must stay as Controls(0) of cells 0 and 1. Page_Load, SetSave
         ' and btnClear_Click all cast them by those indexes.
         Dim chk As New WebControls.CheckBox
-        CType(Me.grd.Items(0).Cells(0), WebControls.TableCell).Controls.Add(chk)
+        CType(Me.grd.Items(0).Cells(colHeaderText.colChecked), WebControls.TableCell).Controls.Add(chk)
 
         Dim txt As New WebControls.TextBox
-        CType(Me.grd.Items(0).Cells(1), WebControls.TableCell).Controls.Add(txt)
+        CType(Me.grd.Items(0).Cells(colHeaderText.paraName), WebControls.TableCell).Controls.Add(txt)
 
 
     End Sub
@@ -299,14 +299,14 @@ Public Class DefinedUrl
         End If
         If Me.grd.Items.Count > 0 Then
             For CustomIndex = 0 To Me.grd.Items.Count - 1
-                If CType(CType(Me.grd.Items(CustomIndex).Cells(0), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = True Then
+                If CType(CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.colChecked), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = True Then
                     ' A checked row with an empty name stops the whole save.
-                    If CType(CType(Me.grd.Items(CustomIndex).Cells(1), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = "" Then
+                    If CType(CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.paraName), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = "" Then
                         errDebug(Me, 3859, mRm.GetString("00638"), True)
                         Exit Sub
                     End If
                     Dim strpara As String
-                    strpara = CType(CType(Me.grd.Items(CustomIndex).Cells(1), WebControls.TableCell).Controls(0), WebControls.TextBox).Text + "|" + Me.grd.Items(CustomIndex).Cells(2).Text.Trim
+                    strpara = CType(CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.paraName), WebControls.TableCell).Controls(0), WebControls.TextBox).Text + "|" + Me.grd.Items(CustomIndex).Cells(colHeaderText.paraVal).Text.Trim
                     ' Checked rows are joined as "name|label" pairs separated by "||". Two rows
                     ' give "a|X||b|Y".
                     paras = IIf(paras = "", strpara, paras + "||" + strpara)
@@ -385,8 +385,8 @@ Public Class DefinedUrl
 
         Dim RowIndex As Integer
         For RowIndex = 0 To Me.grd.Items.Count - 1
-            CType(CType(Me.grd.Items(RowIndex).Cells(0), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = False
-            CType(CType(Me.grd.Items(RowIndex).Cells(1), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = ""
+            CType(CType(Me.grd.Items(RowIndex).Cells(colHeaderText.colChecked), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = False
+            CType(CType(Me.grd.Items(RowIndex).Cells(colHeaderText.paraName), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = ""
         Next
     End Sub
     ''' <summary>

@@ -97,7 +97,7 @@ Public Class getImgCode
             subExitPage(False, 484, mRm.GetString("00484"))
             Exit Sub
         End If
-        If Request.QueryString("sType") = 1 Then
+        If Request.QueryString("sType") = SendOprType.GetVerity Then
             If Request.QueryString("sSendVfCode") = Nothing Or Request.QueryString("sSendVfCode") = "" Then
                 subExitPage(False, 479, mRm.GetString("00479"))
                 Exit Sub
