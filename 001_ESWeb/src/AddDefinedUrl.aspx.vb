@@ -73,7 +73,7 @@ Public Class DefinedUrl
         End If
 
         '判断是否具有平台管理员权限
-        If Not (Session.Item("conn") Is Nothing) AndAlso CType(thisConn.User, ESSa.User).isAdministrator Then
+        If Not (Session.Item("conn") Is Nothing) AndAlso thisConn.User.isAdministrator Then
         Else
             ' A non-administrator gets an ended, empty response with no error page.
             Response.End()
@@ -177,8 +177,8 @@ Public Class DefinedUrl
         If mPara <> "" Then
             Dim aPara() As String
             aPara = Split(mPara, "|")
-            CType(CType(Me.grd.Items(0).Cells(colHeaderText.colChecked), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = True
-            CType(CType(Me.grd.Items(0).Cells(colHeaderText.paraName), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = aPara(0)
+            CType(Me.grd.Items(0).Cells(colHeaderText.colChecked).Controls(0), WebControls.CheckBox).Checked = True
+            CType(Me.grd.Items(0).Cells(colHeaderText.paraName).Controls(0), WebControls.TextBox).Text = aPara(0)
         End If
 
 
@@ -239,10 +239,10 @@ Public Class DefinedUrl
         ' The checkbox and textbox must stay as Controls(0) of cells 0 and 1. Page_Load, SetSave
         ' and btnClear_Click all cast them by those indexes.
         Dim chk As New WebControls.CheckBox
-        CType(Me.grd.Items(0).Cells(colHeaderText.colChecked), WebControls.TableCell).Controls.Add(chk)
+        Me.grd.Items(0).Cells(colHeaderText.colChecked).Controls.Add(chk)
 
         Dim txt As New WebControls.TextBox
-        CType(Me.grd.Items(0).Cells(colHeaderText.paraName), WebControls.TableCell).Controls.Add(txt)
+        Me.grd.Items(0).Cells(colHeaderText.paraName).Controls.Add(txt)
 
 
     End Sub
@@ -299,14 +299,14 @@ Public Class DefinedUrl
         End If
         If Me.grd.Items.Count > 0 Then
             For CustomIndex = 0 To Me.grd.Items.Count - 1
-                If CType(CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.colChecked), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = True Then
+                If CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.colChecked).Controls(0), WebControls.CheckBox).Checked = True Then
                     ' A checked row with an empty name stops the whole save.
-                    If CType(CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.paraName), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = "" Then
+                    If CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.paraName).Controls(0), WebControls.TextBox).Text = "" Then
                         errDebug(Me, 3859, mRm.GetString("00638"), True)
                         Exit Sub
                     End If
                     Dim strpara As String
-                    strpara = CType(CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.paraName), WebControls.TableCell).Controls(0), WebControls.TextBox).Text + "|" + Me.grd.Items(CustomIndex).Cells(colHeaderText.paraVal).Text.Trim
+                    strpara = CType(Me.grd.Items(CustomIndex).Cells(colHeaderText.paraName).Controls(0), WebControls.TextBox).Text + "|" + Me.grd.Items(CustomIndex).Cells(colHeaderText.paraVal).Text.Trim
                     ' Checked rows are joined as "name|label" pairs separated by "||". Two rows
                     ' give "a|X||b|Y".
                     paras = IIf(paras = "", strpara, paras + "||" + strpara)
@@ -333,7 +333,7 @@ Public Class DefinedUrl
         ObjDefinedUrl.JobIds = Me.hidReservedDRjobIDs.Value.Trim
         ObjDefinedUrl.ifOpen = CShort(IIf(IsOpen = mRm.GetString("00491"), 1, 0))
         ObjDefinedUrl.Parameters = paras
-        If ObjDefinedUrl.Save(CStr(Me.hidLinkid.Value)) Then
+        If ObjDefinedUrl.Save(Me.hidLinkid.Value) Then
             Response.Write("<script>alert('" + mRm.GetString("00146") + "');</script>")
             ' The save has already succeeded here. An unknown mode only adds an error after it.
             If hidsType.Value = "AddRs" Then
@@ -385,8 +385,8 @@ Public Class DefinedUrl
 
         Dim RowIndex As Integer
         For RowIndex = 0 To Me.grd.Items.Count - 1
-            CType(CType(Me.grd.Items(RowIndex).Cells(colHeaderText.colChecked), WebControls.TableCell).Controls(0), WebControls.CheckBox).Checked = False
-            CType(CType(Me.grd.Items(RowIndex).Cells(colHeaderText.paraName), WebControls.TableCell).Controls(0), WebControls.TextBox).Text = ""
+            CType(Me.grd.Items(RowIndex).Cells(colHeaderText.colChecked).Controls(0), WebControls.CheckBox).Checked = False
+            CType(Me.grd.Items(RowIndex).Cells(colHeaderText.paraName).Controls(0), WebControls.TextBox).Text = ""
         Next
     End Sub
     ''' <summary>

@@ -106,7 +106,7 @@ Public Class Agentset
             ' tb_Tmps gets one "|" separated slot per grid row, taken from the template label in
             ' cell 4. Rows showing "A,B" and "" give "A,B|".
             For i As Integer = 0 To dbGrid1.Items.Count - 1
-                TmpsNamestr += CType(CType(dbGrid1.Items(i), TableRow).Cells(4).Controls(1), Label).Text.Trim
+                TmpsNamestr += CType(dbGrid1.Items(i).Cells(4).Controls(1), Label).Text.Trim
                 If i < dbGrid1.Items.Count - 1 Then
                     TmpsNamestr += "|"
                 End If
@@ -410,7 +410,7 @@ Public Class Agentset
                         ' Deputies and templates are saved by ID, but the grid only shows names.
                         ' Each name is resolved again here, and any failed lookup aborts the whole
                         ' save before Agentstyle.Save is called.
-                        If Uuser.GetOne(2, CType(CType(dbGrid1.Items(i), TableRow).Cells(1).Controls(1), Label).Text.Trim) Then
+                        If Uuser.GetOne(2, CType(dbGrid1.Items(i).Cells(1).Controls(1), Label).Text.Trim) Then
                             xmlEle2.SetAttribute("AgentUserID", Uuser.Id.ToString.Trim)
                         Else
                             Response.Write("<Script>alert('" & mRm.GetString("00555") & "')</script>")
@@ -422,18 +422,18 @@ Public Class Agentset
                     End If
                     ' The scope option 00580 is saved as AgentSphere 1 and anything else as 0.
                     ' grid_itemDataBound preselects 00580 for rows with no template names.
-                    If CType(CType(dbGrid1.Items(i), TableRow).Cells(2).Controls(1), DropDownList).SelectedValue.Trim = mRm.GetString("00580") Then
+                    If CType(dbGrid1.Items(i).Cells(2).Controls(1), DropDownList).SelectedValue.Trim = mRm.GetString("00580") Then
                         xmlEle2.SetAttribute("AgentSphere", "1")
 
                     Else
                         xmlEle2.SetAttribute("AgentSphere", "0")
                     End If
                     If AgentTemplate.connect(thisConn.Server, thisConn.DBName) Then
-                        If CType(CType(dbGrid1.Items(i), TableRow).Cells(4).Controls(1), Label).Text.Trim = "" Then
+                        If CType(dbGrid1.Items(i).Cells(4).Controls(1), Label).Text.Trim = "" Then
                             xmlEle2.SetAttribute("TmpIDs", "")
                         Else
 
-                            Dim TmpNames() As String = Split(CType(CType(dbGrid1.Items(i), TableRow).Cells(4).Controls(1), Label).Text.Trim, ",")
+                            Dim TmpNames() As String = Split(CType(dbGrid1.Items(i).Cells(4).Controls(1), Label).Text.Trim, ",")
                             Dim TmpId As String = ""
                             For j = 0 To TmpNames.Length - 1
                                 If AgentTemplate.GetOne(5, TmpNames(j)) Then

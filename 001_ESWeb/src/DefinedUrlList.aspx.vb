@@ -139,7 +139,7 @@ Public Class DefinedUrlList
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.SelectedItem Then
             ' Cell 1 is the edit ButtonColumn, and its first control is the LinkButton. The
             ' client-side popup replaces the postback for that button.
-            If CType(e.Item, TableRow).Cells(1).Controls.Count > 0 Then
+            If e.Item.Cells(1).Controls.Count > 0 Then
                 Dim lbLink As New Label
                 lbLink = e.Item.FindControl("lbLinkId")
                 Dim sLinkId As String = lbLink.Text.Trim
@@ -148,7 +148,7 @@ Public Class DefinedUrlList
                 ' sSendDgridSortExp, which Page_Load restores on first load. The whole value
                 ' is JavaScript-encoded because it is placed inside a quoted script argument.
                 Dim depth As String = sLinkId & "&sSendDgridCurPage=" & ViewState("CurrentPageIndex") & "&sSendDgridSortExp=" & ViewState("sDgridSortExp")
-                CType(CType(e.Item, TableRow).Cells(1).Controls(0), LinkButton).Attributes.Add("onclick", "javascript:PopShowDUrl('EditRs','" & System.Web.HttpUtility.JavaScriptStringEncode(depth) & "');return false;")
+                CType(e.Item.Cells(1).Controls(0), LinkButton).Attributes.Add("onclick", "javascript:PopShowDUrl('EditRs','" & System.Web.HttpUtility.JavaScriptStringEncode(depth) & "');return false;")
             End If
         End If
 
@@ -277,7 +277,7 @@ Public Class DefinedUrlList
             ' The page count is never below 1, so the clamps below never set a negative index.
             ' For example, 23 records with a page size of 10 give 3 pages, and 0 records give
             ' 1 page.
-            ViewState("PageCount") = Math.Max(1, Math.Ceiling(CStr(Me.lblRecordNum.Text) / iPageSize))
+            ViewState("PageCount") = Math.Max(1, Math.Ceiling(Me.lblRecordNum.Text / iPageSize))
             ' Both the stored index and the passed-in page are clamped. The record count can
             ' shrink after a delete, and DataGrid throws when CurrentPageIndex is past the
             ' last page.

@@ -64,8 +64,8 @@ Public Class FileUpload
     End Sub
 
     Private Function insertLink() As Boolean
-        Dim sToken As String = CStr(ExtraParas.Value)
-        Dim aToken() As String = CType(sToken.Split("|"c), String())
+        Dim sToken As String = ExtraParas.Value
+        Dim aToken() As String = sToken.Split("|"c)
         Dim clickHandler As String
         Dim sRngAddress As String
         Dim sColPre As String
@@ -148,7 +148,7 @@ Public Class FileUpload
             picNode = CType(rcRoot.SelectSingleNode("links"), XmlElement)
         End If
         If Not (picNode Is Nothing) Then
-            Dim sToken As String = CStr(ExtraParas.Value)
+            Dim sToken As String = ExtraParas.Value
             Dim aToken() As String = sToken.Split("|"c)
             Dim i As String = aToken(1)
             Dim rng() As String
@@ -181,7 +181,7 @@ Public Class FileUpload
     End Function
 
     Private Function insertFile() As Boolean
-        Dim sToken As String = CStr(ExtraParas.Value)
+        Dim sToken As String = ExtraParas.Value
         Dim clickHandler As String
         Dim sRngAddress As String
         Dim sColPre As String
@@ -206,7 +206,7 @@ Public Class FileUpload
         Dim fileExt As String
 
         i = sToken.Split("|"c)(0)
-        rng = CStr(ExtraParas.Value).Split("|"c)(1).Split("-"c)
+        rng = ExtraParas.Value.Split("|"c)(1).Split("-"c)
         sSheetNo = rng(0)
         lRow = CLng(rng(1))
         lCol = CLng(rng(2))

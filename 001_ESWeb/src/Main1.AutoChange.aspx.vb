@@ -234,7 +234,7 @@ Partial Class Main1
         If mhFormulaCells.Count > 0 Then
             Dim arrControlResult As New ArrayList
             ' The results come back in arrControlResult, one Hashtable per cell.
-            Call calculator.calculator.doCalculate(mhFormulaCells, Me, moTpRoot, CStr(moRcRoot.GetAttribute("i")), moFsRoot, mArrV, arrControlResult)
+            Call calculator.calculator.doCalculate(mhFormulaCells, Me, moTpRoot, moRcRoot.GetAttribute("i"), moFsRoot, mArrV, arrControlResult)
             '将计算结果写到页面上
             Call eValGrid(arrControlResult)
             ' The list is emptied so that a later call starts from no pending cells.
@@ -274,7 +274,7 @@ Partial Class Main1
                 oRNode = CType(moFsRoot.SelectSingleNode("fm/rcs/rc[@sh='" & iSh.ToString & "' and  @r1<=" & r1.ToString & " and @r2>=" & r1.ToString _
                  & " and @c1<=" & c1.ToString & " and @c2>=" & c1.ToString & "]"), XmlElement)
                 If Not oRNode Is Nothing Then
-                    mhFormulaCells.Add(sId, calculator.calculator.getFormulaDeep(CLng(r1), CLng(c1), oRNode))
+                    mhFormulaCells.Add(sId, calculator.calculator.getFormulaDeep(r1, c1, oRNode))
                 Else
                     s = 1
                 End If
@@ -356,7 +356,7 @@ Partial Class Main1
         Dim row, col As Long
         Dim sId As String
 
-        With CType(oRcNode, XmlElement)
+        With oRcNode
             iSh = CType(.GetAttribute("sh"), Integer)
             c1 = CLng(.GetAttribute("c1"))
             r1 = CLng(.GetAttribute("r1"))
@@ -369,7 +369,7 @@ Partial Class Main1
                     ' is empty or "0". Any other stored value is kept as it is. mArrV is indexed
                     ' from sheet 0.
                     If Not mhFormulaCells.ContainsKey(sId) AndAlso (mArrV(iSh - 1)(row)(col) = "" Or mArrV(iSh - 1)(row)(col) = "0") Then
-                        mhFormulaCells.Add(sId, calculator.calculator.getFormulaDeep(CLng(row), CLng(col), oRcNode))
+                        mhFormulaCells.Add(sId, calculator.calculator.getFormulaDeep(row, col, oRcNode))
                         calculator.calculator.getNeedCalCellsByParam(iSh, row, col, moFsRoot, mhFormulaCells)
                     End If
                 Next

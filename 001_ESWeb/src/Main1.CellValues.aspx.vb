@@ -118,8 +118,8 @@ Partial Public Class Main1
         td = CType(oGrid.Controls(r).Controls(c), HtmlGenericControl)
         editStyle = -1
         Dim sArea As String = ""
-        If Not CType(td, HtmlControl).Attributes("s") Is Nothing Then
-            sArea = CType(td, HtmlControl).Attributes("s")
+        If Not td.Attributes("s") Is Nothing Then
+            sArea = td.Attributes("s")
         End If
 
         isHidden = False
@@ -148,16 +148,16 @@ ContinueCon:
                 ' Style 0 leaves whatever s attribute the cell already had.
                 If editStyle <> 0 Then
                     ' Remove before Add so the attribute is replaced rather than duplicated.
-                    CType(td, HtmlControl).Attributes.Remove("s")
-                    CType(td, HtmlControl).Attributes.Add("s", CType(editStyle, String))
+                    td.Attributes.Remove("s")
+                    td.Attributes.Add("s", CType(editStyle, String))
                     '只有可编辑的修改才更新
                     If editStyle = 1 Or editStyle = 2 Or editStyle = 3 Then
                         If Not oVNode.Attributes.GetNamedItem("mia") Is Nothing Then
                             ' mia is copied only when it is "1"; any other value leaves the cell's
                             ' existing mia in place.
                             If oVNode.GetAttribute("mia") = "1" Then
-                                CType(td, HtmlControl).Attributes.Remove("mia")
-                                CType(td, HtmlControl).Attributes.Add("mia", oVNode.GetAttribute("mia"))
+                                td.Attributes.Remove("mia")
+                                td.Attributes.Add("mia", oVNode.GetAttribute("mia"))
                             End If
                         End If
                     End If
@@ -167,8 +167,8 @@ ContinueCon:
             If Not oVNode.Attributes.GetNamedItem("sn") Is Nothing Then
                 Dim sn As String = oVNode.GetAttribute("sn")
                 If sn <> "" Then
-                    CType(td, HtmlControl).Attributes.Remove("sn")
-                    CType(td, HtmlControl).Attributes.Add("sn", sn)
+                    td.Attributes.Remove("sn")
+                    td.Attributes.Add("sn", sn)
                 End If
             End If
         End If
@@ -207,8 +207,8 @@ m1:
                 ' On the first load of a new case, an empty or zero value is replaced by the value
                 ' already held in mArrV for that cell. Writing it back to v lets later reads of
                 ' the node see it.
-                If CType(mArrV(sheetNo), Object)(r)(c) <> "" And CType(mArrV(sheetNo), Object)(r)(c) <> "0" Then
-                    sOrgV = CType(mArrV(sheetNo), Object)(r)(c)
+                If mArrV(sheetNo)(r)(c) <> "" And mArrV(sheetNo)(r)(c) <> "0" Then
+                    sOrgV = mArrV(sheetNo)(r)(c)
                     sValueTrans = sOrgV
                     oVNode.SetAttribute("v", sOrgV)  '直接修改单元格的V属性以此加载
                 End If
@@ -244,13 +244,13 @@ m1:
             eval_insertLink(sOrgV, td, oGrid, sheetNo, r, c, editStyle)
         Else
             '处理显示问题
-            CType(td, HtmlContainerControl).InnerHtml = HttpUtility.HtmlEncode(sValueTrans).Replace(vbNewLine, "<br>").Replace(" ", cstEmpty)
+            td.InnerHtml = HttpUtility.HtmlEncode(sValueTrans).Replace(vbNewLine, "<br>").Replace(" ", cstEmpty)
 
             If thisBook.LinkFlds <> "" Then
                 ' Both the list and the id are wrapped in commas so that only whole ids match. For
                 ' example, LinkFlds "3,12" gives ",3,12,", which does not contain ",1,".
                 If InStr("," & thisBook.LinkFlds & ",", "," & sFId & ",") > 0 Then
-                    CType(td, HtmlContainerControl).InnerHtml = "<a href='../RequestUrl/openLink.aspx?fld=" & sFId & "&v=" & Server.UrlEncode(sOrgV) & "' target=_blank>" & CType(td, HtmlContainerControl).InnerHtml & "</a>"
+                    td.InnerHtml = "<a href='../RequestUrl/openLink.aspx?fld=" & sFId & "&v=" & Server.UrlEncode(sOrgV) & "' target=_blank>" & td.InnerHtml & "</a>"
                 End If
             End If
         End If
@@ -291,9 +291,9 @@ m1:
             lR = "style='border:0;"
             '获取td的height和width给td内的图片赋值
             sStyleW = ""
-            If Not CType(td, HtmlControl).Attributes("colspan") Is Nothing Then
+            If Not td.Attributes("colspan") Is Nothing Then
                 iNowR = c
-                iNowB = c + CType(CType(td, HtmlControl).Attributes("colspan"), Long) - 1
+                iNowB = c + CType(td.Attributes("colspan"), Long) - 1
                 w = 0
                 For iForJ = iNowR To iNowB
                     sStyleW = CType(t.Controls(0).Controls(iForJ), HtmlControl).Style("width")
@@ -320,9 +320,9 @@ m1:
                 lR = lR & "width:" & sStyleW & ";"
             End If
             sStyleH = ""
-            If Not CType(td, HtmlControl).Attributes("rowspan") Is Nothing Then
+            If Not td.Attributes("rowspan") Is Nothing Then
                 iNowR = r
-                iNowB = r + CType(CType(td, HtmlControl).Attributes("rowspan"), Long) - 1
+                iNowB = r + CType(td.Attributes("rowspan"), Long) - 1
                 h = 0
                 For iForJ = iNowR To iNowB
                     sStyleH = CType(t.Controls(iForJ), HtmlControl).Style("height")
@@ -464,7 +464,7 @@ m1:
                     '跨行列公式
                     '得到最后一项分组公式的UNION，以先判断是否要刷新本公式
                     rcItemNode = CType(formNode.ParentNode.ParentNode.SelectSingleNode("pas/pa[@i='" & fsetNode.GetAttribute("i") & "']"), XmlElement)
-                    With CType(formNode, XmlElement)
+                    With formNode
                         r1 = .GetAttribute("r1") : c1 = .GetAttribute("c1")
                         r2 = .GetAttribute("r2") : c2 = .GetAttribute("c2")
                     End With

@@ -297,14 +297,14 @@ Public Class Number
         If factor < 0 Then factor += 1 'tval = "0.x"
 
         t.l = CStr(IIf(val < 0, "-", "")) & _
-            CStr(CStr(f.Substring(0, f.IndexOf("."))).PadLeft(ldigits, "0"))
+            f.Substring(0, f.IndexOf(".")).PadLeft(ldigits, "0")
 
 
-        t.r = CStr(f.Substring(f.IndexOf(".") + 1))
+        t.r = f.Substring(f.IndexOf(".") + 1)
 
         If factor < 0 Then sign = "-" _
         Else If showsign Then sign = "+"
-        t.s = sign & CStr(Math.Abs(factor).ToString("F0")).PadLeft(scidigits, "0")
+        t.s = sign & Math.Abs(factor).ToString("F0").PadLeft(scidigits, "0")
 
         Return t
     End Function

@@ -45,9 +45,9 @@ Public Class SelGrid
             If Request.QueryString.Item("u") Is Nothing Then
                 roleIds = ""
             Else
-                roleIds = CType(Request.QueryString.Item("u"), String)
+                roleIds = Request.QueryString.Item("u")
             End If
-            s_sDRflag = CType(Request.QueryString.Item("p"), String)
+            s_sDRflag = Request.QueryString.Item("p")
             ' Without p nothing is listed. The flag lives in Session only until Page_Unload clears
             ' it.
             If s_sDRflag Is Nothing Then Exit Sub
@@ -56,7 +56,7 @@ Public Class SelGrid
             If Request.QueryString.Item("m") Is Nothing Then
                 depts = ""
             Else
-                depts = CType(Request.QueryString.Item("m"), String)
+                depts = Request.QueryString.Item("m")
             End If
             If Request.QueryString.Item("n") = "" Then
                 i = 0

@@ -233,7 +233,7 @@ Partial Public Class Main1
             .ID = "rulerTableV" & no.ToString
             .Attributes.Add("CellSpacing", 0)
             .Attributes.Add("CellPadding", 0)
-            .Attributes.Add("style", CType(oTG, System.Web.UI.HtmlControls.HtmlGenericControl).Attributes.Item("style"))
+            .Attributes.Add("style", oTG.Attributes.Item("style"))
             .Attributes.Add("class", cstHeadClassName)
         End With
 
@@ -432,7 +432,7 @@ Partial Public Class Main1
 
                     '修改数据源
                     If v <> "" Then
-                        CType(mArrV(sheetNo)(r1 + i), Object)(c1 + j) = v
+                        mArrV(sheetNo)(r1 + i)(c1 + j) = v
                     End If
 
                 End If
@@ -470,7 +470,7 @@ Partial Public Class Main1
         Dim lvols As XmlNodeList
         Dim lvol As XmlElement
 
-        lvols = CType(moRcRoot.GetElementsByTagName("t"), XmlNodeList)
+        lvols = moRcRoot.GetElementsByTagName("t")
 
         Dim sId As String
         For Each lvol In lvols
@@ -564,7 +564,7 @@ Partial Public Class Main1
 
             For Each oTX In notValList
 
-                CType(oTX, Object).ParentNode.RemoveChild(oTX)
+                oTX.ParentNode.RemoveChild(oTX)
 
             Next
 

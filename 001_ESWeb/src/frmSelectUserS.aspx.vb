@@ -247,15 +247,15 @@ Public Class frmSelectUserS
                     hm.connect(thisConn.Server, thisConn.DBName)
 
                     If hm.allowOuter Then
-                        dr(4) = CInt(0)
+                        dr(4) = 0
                     Else
-                        dr(4) = CInt(1)
+                        dr(4) = 1
                     End If
                 Else
-                    dr(4) = CInt(0)
+                    dr(4) = 0
                 End If
             Else
-                dr(4) = CInt(0)
+                dr(4) = 0
             End If
             dt.Rows.Add(dr)
 

@@ -100,7 +100,7 @@ Partial Public Class Main1
                 If sDirection = "1" Then '行扩展
                     moPNode = moRcRoot.SelectSingleNode("d/t[@i='" & moRNodeA.GetAttribute("i") & "']")
                     If Not moPNode Is Nothing Then
-                        If CType(moPNode.Attributes("rn"), XmlAttribute) Is Nothing Then
+                        If moPNode.Attributes("rn") Is Nothing Then
                             lLastRNum = moPNode.ChildNodes.Count
                             moPNode.SetAttribute("rn", lLastRNum)
                         Else
@@ -118,7 +118,7 @@ Partial Public Class Main1
                 ElseIf sDirection = "2" Then '列扩展
                     moPNode = moRcRoot.SelectSingleNode("d/t[@i='" & moRNodeA.GetAttribute("i") & "']")
                     If Not moPNode Is Nothing Then
-                        If CType(moPNode.Attributes("rn"), XmlAttribute) Is Nothing Then
+                        If moPNode.Attributes("rn") Is Nothing Then
                             lLastRNum = moPNode.ChildNodes.Count
                             moPNode.SetAttribute("rn", lLastRNum)
                         Else
@@ -366,7 +366,7 @@ Partial Public Class Main1
 
         '获取数据
         Dim hstbook As Hashtable = CType(Session("bookDatas"), Hashtable)
-        thisBookData = CType(hstbook.Item(CType(hidCssFile, HtmlInputHidden).Value), inc.bookData)
+        thisBookData = CType(hstbook.Item(hidCssFile.Value), inc.bookData)
         moTpXml.LoadXml(Decrypt(thisBookData.TpXml, esSec_op.Tpxml))
         moTpRoot = moTpXml.DocumentElement
         moRcXml.LoadXml(Decrypt(thisBookData.RcXml, esSec_op.RcXml))

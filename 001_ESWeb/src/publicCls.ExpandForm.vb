@@ -67,7 +67,7 @@ Partial Public Class publicCls
             tNode = tpRoot.SelectSingleNode("ts/t[@i=" & pUID & "]")
             If (CType(tNode.GetAttribute("s"), Double) = 1) Or _
                    CType(tNode.GetAttribute("s"), Double) = 1 Then
-                tNodeRowNum = tNode.GetAttribute(insertAt & "2").ToString()
+                tNodeRowNum = tNode.GetAttribute(insertAt & "2")
                 ' The row span is inclusive, e.g. rows 3 to 7 give 5.
                 oldRowCount = CType(tNode.GetAttribute(insertAt & "2"), Double) - CType(tNode.GetAttribute(insertAt & "1"), Double) + 1
             Else

@@ -178,7 +178,7 @@ getvale:
         Next
         u(0) = "" : u(1) = rm.GetString("00264") : u(2) = rm.GetString("00265")
         u(3) = rm.GetString("00266")
-        v = Math.Abs(CInt(v))
+        v = Math.Abs(v)
         If v = 0 Then Return ns(0)
         sV = CStr(v) : l = Len(sV)
         If l > 4 Then Return CStr(v)
@@ -271,7 +271,7 @@ getvale:
                     prt1.Add(stKey(i), PointsToCentimeters(vT(i)))
                 Next
             End If
-            prt.Add(CStr(oNode.GetAttribute("sh")), prt1)
+            prt.Add(oNode.GetAttribute("sh"), prt1)
         Next
 
         stScript = "<SCRIPT LANGUAGE=javascript>"

@@ -87,8 +87,8 @@ Partial Public Class publicCls
                             Next
                         Else
                             If ProcPc.Attributes.GetNamedItem(insertAt & "2_n") IsNot Nothing Then
-                                If CLng(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "2_n")) > val Then
-                                    CType(ProcPc, System.Xml.XmlElement).SetAttribute(insertAt & "2_n", CStr(CDbl(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "2_n")) - insertRowNum))
+                                If CLng(ProcPc.GetAttribute(insertAt & "2_n")) > val Then
+                                    ProcPc.SetAttribute(insertAt & "2_n", CStr(CDbl(ProcPc.GetAttribute(insertAt & "2_n")) - insertRowNum))
                                 End If
                             End If
                         End If
@@ -102,7 +102,7 @@ Partial Public Class publicCls
                         ' This compares strings. When both ends are equal, the range becomes a
                         ' single position with no end attribute, which is the not(@...2) form the
                         ' queries above expect.
-                        If CStr(ProcPc.GetAttribute(insertAt & "2")) = CStr(ProcPc.GetAttribute(insertAt & "1")) Then
+                        If ProcPc.GetAttribute(insertAt & "2") = ProcPc.GetAttribute(insertAt & "1") Then
                             ProcPc.RemoveAttribute(insertAt & "2")
                             If removeAtt_n = True Then
                                 If isPara = False Then
@@ -144,8 +144,8 @@ Partial Public Class publicCls
                                     Next
                                 Else
                                     If ProcPc.Attributes.GetNamedItem(insertAt & "2_n") IsNot Nothing Then
-                                        If CLng(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "2_n")) > val Then
-                                            CType(ProcPc, System.Xml.XmlElement).SetAttribute(insertAt & "2_n", CStr(CDbl(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "2_n")) - val + lOldR2))
+                                        If CLng(ProcPc.GetAttribute(insertAt & "2_n")) > val Then
+                                            ProcPc.SetAttribute(insertAt & "2_n", CStr(CDbl(ProcPc.GetAttribute(insertAt & "2_n")) - val + lOldR2))
                                         End If
                                     End If
                                 End If
@@ -178,7 +178,7 @@ Partial Public Class publicCls
                     ProcPc.SetAttribute(insertAt & "1", CStr(lOldR2 + 1))
                     ProcPc.SetAttribute(insertAt & "2", CStr(CDbl(ProcPc.GetAttribute(insertAt & "2")) - insertRowNum))
                     If removeAtt2 = True Then
-                        If CStr(ProcPc.GetAttribute(insertAt & "2")) = CStr(ProcPc.GetAttribute(insertAt & "1")) Then
+                        If ProcPc.GetAttribute(insertAt & "2") = ProcPc.GetAttribute(insertAt & "1") Then
                             ProcPc.RemoveAttribute(insertAt & "2")
                             If removeAtt_n = True Then
                                 If isPara = False Then
@@ -220,14 +220,14 @@ Partial Public Class publicCls
                                     Next
                                 Else
                                     If ProcPc.Attributes.GetNamedItem(insertAt & "1_n") IsNot Nothing Then
-                                        If CLng(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "1_n")) > val Then
-                                            CType(ProcPc, System.Xml.XmlElement).SetAttribute(insertAt & "1_n", CStr(CDbl(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "1_n")) - val + lOldR2 + 1))
+                                        If CLng(ProcPc.GetAttribute(insertAt & "1_n")) > val Then
+                                            ProcPc.SetAttribute(insertAt & "1_n", CStr(CDbl(ProcPc.GetAttribute(insertAt & "1_n")) - val + lOldR2 + 1))
                                         End If
                                     End If
 
                                     If ProcPc.Attributes.GetNamedItem(insertAt & "2_n") IsNot Nothing Then
-                                        If CLng(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "2_n")) > CDbl(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "2")) + insertRowNum Then
-                                            CType(ProcPc, System.Xml.XmlElement).SetAttribute(insertAt & "2_n", CStr(CDbl(CType(ProcPc, System.Xml.XmlElement).GetAttribute(insertAt & "2_n")) - insertRowNum))
+                                        If CLng(ProcPc.GetAttribute(insertAt & "2_n")) > CDbl(ProcPc.GetAttribute(insertAt & "2")) + insertRowNum Then
+                                            ProcPc.SetAttribute(insertAt & "2_n", CStr(CDbl(ProcPc.GetAttribute(insertAt & "2_n")) - insertRowNum))
                                         End If
                                     End If
 

@@ -266,22 +266,22 @@ Public Class styledesign
         If txt_titbgcolor.Text = "" Then
             dbgrid.HeaderStyle.BackColor = Drawing.Color.FromName("#c9d7e4")
         Else
-            dbgrid.HeaderStyle.BackColor = Drawing.Color.FromName(txt_titbgcolor.Text.ToString.Trim)
+            dbgrid.HeaderStyle.BackColor = Drawing.Color.FromName(txt_titbgcolor.Text.Trim)
         End If
         If txt_titfontcolor.Text = "" Then
             dbgrid.HeaderStyle.ForeColor = Drawing.Color.FromName("#000000")
         Else
-            dbgrid.HeaderStyle.ForeColor = Drawing.Color.FromName(txt_titfontcolor.Text.ToString.Trim)
+            dbgrid.HeaderStyle.ForeColor = Drawing.Color.FromName(txt_titfontcolor.Text.Trim)
         End If
 
-        dbgrid.HeaderStyle.Font.Name = cbo_fontname.SelectedValue.ToString.Trim
-        dbgrid.HeaderStyle.Font.Size = FontUnit.Parse(cbo_fontsize.SelectedValue.ToString.Trim & "px")
+        dbgrid.HeaderStyle.Font.Name = cbo_fontname.SelectedValue.Trim
+        dbgrid.HeaderStyle.Font.Size = FontUnit.Parse(cbo_fontsize.SelectedValue.Trim & "px")
         ' The height text must be something Unit.Parse accepts, such as 24 or 24px; other text
         ' throws. A bare number is taken as pixels.
         If txt_height.Text = "" Then
             dbgrid.HeaderStyle.Height = Unit.Parse("24")
         Else
-            dbgrid.HeaderStyle.Height = Unit.Parse(txt_height.Text.ToString.Trim)
+            dbgrid.HeaderStyle.Height = Unit.Parse(txt_height.Text.Trim)
         End If
 
         If rdo_boldYes.Checked = True Then
@@ -321,19 +321,19 @@ Public Class styledesign
         If txt_colbgcolor.Text = "" Then
             dbgrid.ItemStyle.BackColor = Drawing.Color.FromName("#ffffff")
         Else
-            dbgrid.ItemStyle.BackColor = Drawing.Color.FromName(txt_colbgcolor.Text.ToString.Trim)
+            dbgrid.ItemStyle.BackColor = Drawing.Color.FromName(txt_colbgcolor.Text.Trim)
         End If
         If txt_colfontcolor.Text = "" Then
             dbgrid.ItemStyle.ForeColor = Drawing.Color.FromName("#000000")
         Else
-            dbgrid.ItemStyle.ForeColor = Drawing.Color.FromName(txt_colfontcolor.Text.ToString.Trim)
+            dbgrid.ItemStyle.ForeColor = Drawing.Color.FromName(txt_colfontcolor.Text.Trim)
         End If
-        dbgrid.ItemStyle.Font.Size = FontUnit.Parse(cbo_hfontsize.SelectedValue.ToString.Trim & "px")
-        dbgrid.ItemStyle.Font.Name = cbo_hfontname.SelectedValue.ToString.Trim
+        dbgrid.ItemStyle.Font.Size = FontUnit.Parse(cbo_hfontsize.SelectedValue.Trim & "px")
+        dbgrid.ItemStyle.Font.Name = cbo_hfontname.SelectedValue.Trim
         If txt_Hheight.Text = "" Then
             dbgrid.ItemStyle.Height = Unit.Parse("24")
         Else
-            dbgrid.ItemStyle.Height = Unit.Parse(txt_Hheight.Text.ToString.Trim)
+            dbgrid.ItemStyle.Height = Unit.Parse(txt_Hheight.Text.Trim)
         End If
 
         If rdo_HBoldYes.Checked = True Then
@@ -380,7 +380,7 @@ Public Class styledesign
             pnl_turn2.Style("display") = "none"
             pnl_turn3.Style("display") = "none"
             pnl_turn4.Style("display") = "none"
-            dbgrid.SelectedItemStyle.BackColor = Drawing.Color.FromName(txt_sel1.Text.ToString.Trim.ToLower)
+            dbgrid.SelectedItemStyle.BackColor = Drawing.Color.FromName(txt_sel1.Text.Trim.ToLower)
         
         End If
 #End Region
@@ -391,7 +391,7 @@ Public Class styledesign
         Else
             ' Val ignores trailing text, and "2.7" becomes 3 on assignment. Text with no leading
             ' digits gives 0, which the DataGrid PageSize setter rejects with an exception.
-            dbgrid.PageSize = Val(txt_rowmax.Text.ToString.Trim)
+            dbgrid.PageSize = Val(txt_rowmax.Text.Trim)
         End If
         ' The handler must be attached before DataBind, or no byte counts are collected and no
         ' hover scripts are written.
@@ -438,9 +438,9 @@ Public Class styledesign
             j = dbgrid1.Items.Count
             For k = 0 To j - 1
                 If k Mod 2 = 0 Then
-                    dbgrid1.Items(k).BackColor = Drawing.Color.FromName(txt_jx1.Text.ToString.Trim)
+                    dbgrid1.Items(k).BackColor = Drawing.Color.FromName(txt_jx1.Text.Trim)
                 Else
-                    dbgrid1.Items(k).BackColor = Drawing.Color.FromName(txt_jx2.Text.ToString.Trim)
+                    dbgrid1.Items(k).BackColor = Drawing.Color.FromName(txt_jx2.Text.Trim)
                 End If
             Next
 
@@ -801,11 +801,11 @@ Public Class styledesign
     ''' </summary>
     Private Sub btn_save_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_save.Click
         Dim dgstyle As New ESWCom.DataGridStyle
-        dgstyle.Tbcolor = txt_titbgcolor.Text.ToString.Trim
-        dgstyle.Tfcolor = txt_titfontcolor.Text.ToString.Trim
-        dgstyle.Tfname = cbo_fontname.SelectedValue.ToString.Trim
-        dgstyle.Tfsize = cbo_fontsize.SelectedValue.ToString.Trim
-        dgstyle.TFheight = txt_height.Text.ToString.Trim
+        dgstyle.Tbcolor = txt_titbgcolor.Text.Trim
+        dgstyle.Tfcolor = txt_titfontcolor.Text.Trim
+        dgstyle.Tfname = cbo_fontname.SelectedValue.Trim
+        dgstyle.Tfsize = cbo_fontsize.SelectedValue.Trim
+        dgstyle.TFheight = txt_height.Text.Trim
         If rdo_boldYes.Checked = True Then
             dgstyle.TFbold = 1
         Else
@@ -836,16 +836,16 @@ Public Class styledesign
         Else
             dgstyle.TFclrj = 0
         End If
-        dgstyle.Cbcolor = txt_colbgcolor.Text.ToString.Trim
-        dgstyle.Cfcolor = txt_colfontcolor.Text.ToString.Trim
-        dgstyle.Cfname = cbo_hfontname.SelectedValue.ToString.Trim
-        dgstyle.Cfsize = cbo_hfontsize.SelectedValue.ToString.Trim
-        dgstyle.CFheight = txt_Hheight.Text.ToString.Trim
-        dgstyle.CFrownum = txt_rowmax.Text.ToString.Trim
-        dgstyle.CFturnOne = txt_jx1.Text.ToString.Trim
-        dgstyle.CFturnTwo = txt_jx2.Text.ToString.Trim
-        dgstyle.CFselect = txt_sel1.Text.ToString.Trim
-        dgstyle.CFover = txt_sel2.Text.ToString.Trim
+        dgstyle.Cbcolor = txt_colbgcolor.Text.Trim
+        dgstyle.Cfcolor = txt_colfontcolor.Text.Trim
+        dgstyle.Cfname = cbo_hfontname.SelectedValue.Trim
+        dgstyle.Cfsize = cbo_hfontsize.SelectedValue.Trim
+        dgstyle.CFheight = txt_Hheight.Text.Trim
+        dgstyle.CFrownum = txt_rowmax.Text.Trim
+        dgstyle.CFturnOne = txt_jx1.Text.Trim
+        dgstyle.CFturnTwo = txt_jx2.Text.Trim
+        dgstyle.CFselect = txt_sel1.Text.Trim
+        dgstyle.CFover = txt_sel2.Text.Trim
         If rdo_HBoldYes.Checked = True Then
             dgstyle.CFbold = 1
         Else
