@@ -321,8 +321,7 @@ Public Class FileUpload
     End Function
 
     Private Function removePicFromXMl(ByRef Root As XmlElement, ByVal sheetNo As String, ByVal rngAddress As String) As Boolean
-        Dim picNode As XmlElement = Root
-        Dim picNodes As XmlNodeList = picNode.SelectNodes(IIf(msOpType = "InsertImage" Or msOpType = "DeleteImage", "pic", "link") & "[@sh='" & (CDbl(sheetNo) + 1) & "' and @rng='" & rngAddress & "']")
+        Dim picNodes As XmlNodeList = Root.SelectNodes(IIf(msOpType = "InsertImage" Or msOpType = "DeleteImage", "pic", "link") & "[@sh='" & (CDbl(sheetNo) + 1) & "' and @rng='" & rngAddress & "']")
         Dim pic As XmlElement
         For Each pic In picNodes
             Root.RemoveChild(pic)

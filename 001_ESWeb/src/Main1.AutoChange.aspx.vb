@@ -167,11 +167,8 @@ Partial Class Main1
                     col2 = onode1.GetAttribute("c2")
                     For rowRng = row1 To row2
                         For colRng = col1 To col2
-                            Dim oRng, oPc As XmlElement
-                            oRng = onode1
-                            oPc = oNode
                             Dim iR1CdtCol, iR1CdtRow, iR1CdtCol2, iR1CdtRow2 As Integer
-                            Call calculator.calculator.getParamsRng(oRng, oPc, rowRng, colRng, _
+                            Call calculator.calculator.getParamsRng(onode1, oNode, rowRng, colRng, _
                                                          iR1CdtRow, iR1CdtCol, _
                                                          iR1CdtRow2, iR1CdtCol2, False, False)
                             For row = iR1CdtRow To iR1CdtRow2

@@ -106,8 +106,7 @@ Partial Public Class Main1
         For j = 0 To moBkRoot.ChildNodes.Count - 1
             If Not (PanelTotal.FindControl("Panel" & j.ToString) Is Nothing) Then
                 Dim CellMap As New Hashtable
-                Dim s As String = "Grid" & j.ToString
-                Dim grdTb As HtmlGenericControl = CType(PanelTotal.FindControl("Panel" & j.ToString).FindControl(s), HtmlGenericControl)
+                Dim grdTb As HtmlGenericControl = CType(PanelTotal.FindControl("Panel" & j.ToString).FindControl("Grid" & j.ToString), HtmlGenericControl)
                 Dim rowsNum As Integer = grdTb.Controls.Count
                 ' The column count comes from row 0, so every row needs at least that many
                 ' children and the grid at least one row.

@@ -33,8 +33,7 @@ Partial Public Class Main1
             ' Encoding comes first, so the <br> and &nbsp; added afterwards reach the browser
             ' as markup and are not escaped. Each space becomes &nbsp; so runs of spaces keep
             ' their width in the cell.
-            Dim txtToHTML As String = HttpUtility.HtmlEncode(txt).Replace(vbCrLf, "<br>").Replace(" ", cstEmpty)
-            td.InnerHtml = txtToHTML
+            td.InnerHtml = HttpUtility.HtmlEncode(txt).Replace(vbCrLf, "<br>").Replace(" ", cstEmpty)
         End If
     End Sub
 
@@ -493,8 +492,7 @@ Partial Public Class Main1
                     ' Nothing inside this branch.
                     If Not moTpRoot.Attributes.GetNamedItem("hasai") Is Nothing Then
                         If CDbl(moTpRoot.GetAttribute("hasai")) = 1 Then
-                            Dim c_id As String = CStr(moRcRoot.GetAttribute("i"))
-                            thisBookData.RcIdNeedClearId = c_id
+                            thisBookData.RcIdNeedClearId = moRcRoot.GetAttribute("i")
                         End If
                     End If
                 End If

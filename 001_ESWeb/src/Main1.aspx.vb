@@ -188,8 +188,7 @@ Partial Public Class Main1
             End If
             ' The catch falls back to Rnd, so hidCssFile always gets a fresh value.
             Try
-                Dim dtNow As Date = Date.Now
-                Dim ranGen As New Random(CInt(dtNow.Ticks And Integer.MaxValue))
+                Dim ranGen As New Random(CInt(Date.Now.Ticks And Integer.MaxValue))
                 hidCssFile.Value = Timer() & "." & ranGen.Next().ToString
             Catch
                 Randomize()

@@ -112,10 +112,7 @@ Public Class ShowRt
                     ' addMenu fills.
                     oMenuRoot = oXml.CreateElement("menus")
                     For Each oRT As Template In oRts
-                        Dim sScmDatabase As String = oRT.directory
-                        Dim sFullDirectory As String = oRT.fullDirectory
-                        Dim sId As String = oRT.Id
-                        addMenu(sScmDatabase, sFullDirectory, imgType.report, oRT.Name, oRT.Id)
+                        addMenu(oRT.directory, oRT.fullDirectory, imgType.report, oRT.Name, oRT.Id)
                     Next
                     oACMgr = Nothing
                     oRts = Nothing
@@ -141,11 +138,10 @@ Public Class ShowRt
                 oMenuRoot.AppendChild(oJ)
                 oJ.SetAttribute("text", sMenu)
             Else
-                Dim sFuLN As String = sFullDirectory
                 ' A comma-separated path is built level by level, reusing each existing folder and
                 ' creating the rest, so oJ ends on the deepest one. For example, "A,B,C" gives
                 ' menus/A/B/C and the template goes under C.
-                Dim oFuLN = sFuLN.Split(",")
+                Dim oFuLN = sFullDirectory.Split(",")
                 Dim k As Integer = UBound(oFuLN)
                 For j As Integer = 0 To k
                     Dim sScmDB As String = oFuLN(j)

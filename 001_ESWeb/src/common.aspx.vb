@@ -35,8 +35,7 @@ Public Class common
             sss.Add("isOk", False)
             sss.Add("errNum", 60)   '60-会话丢失
             sss.Add("errMsg", mRm.GetString("00272"))
-            Dim sssJson As String = publicCls.toJson(sss, False)
-            Response.Write(sssJson)
+            Response.Write(publicCls.toJson(sss, False))
             Response.Flush()
             Response.Close()
             Exit Sub
@@ -65,8 +64,7 @@ Public Class common
                 rnt.Add("isOk", False)
                 rnt.Add("errNum", 71)
                 rnt.Add("errMsg", ex.Message)
-                Dim rntJson As String = publicCls.toJson(rnt, False)
-                Response.Write(rntJson)
+                Response.Write(publicCls.toJson(rnt, False))
                 Response.Flush()
                 Response.Close()
                 Exit Sub

@@ -133,10 +133,7 @@ Public Class frmSelectUserS
         Dim i As Integer, j As Integer
         Dim chk As New System.Web.UI.WebControls.CheckBox
 
-        Dim temname As String
-        temname = tb_name.Text.Trim
-
-        stemp = Split(temname, ",")
+        stemp = Split(tb_name.Text.Trim, ",")
         For i = 0 To dbGrid1.Items.Count - 1
             For j = 0 To stemp.Length - 1
                 If dbGrid1.Items(i).Cells(1).Text.Trim = stemp(j) Then
@@ -298,9 +295,8 @@ Public Class frmSelectUserS
     ''' part walks one level down.
     ''' </summary>
     Private Sub tvTreeView_SelectedIndexChange(ByVal sender As Object, ByVal e As Microsoft.Web.UI.WebControls.TreeViewSelectEventArgs) Handles tvTreeView.SelectedIndexChange
-        Dim st As String = tvTreeView.SelectedNodeIndex
         Dim stemp() As String
-        stemp = Split(st, ".")
+        stemp = Split(tvTreeView.SelectedNodeIndex, ".")
         Dim i As Integer
         Static s As Microsoft.Web.UI.WebControls.TreeNodeCollection = tvTreeView.Nodes
         Dim tn As Microsoft.Web.UI.WebControls.TreeNode = New Microsoft.Web.UI.WebControls.TreeNode

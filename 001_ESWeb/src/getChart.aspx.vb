@@ -52,8 +52,7 @@ Public Class getChart
             thisBookData = CType(mhBookDatas.Item(thisBookKey), inc.bookData)
             Dim sP As String = Request.Form("p")    '需要加上的特征代码
             Dim sT As String = Request.Form("t")    '图表类型
-            Dim sdata As String = Request.Form("data")
-            mArrv = inc.mainfunc.joinParamsToArrV(sdata, Me.Page, thisBookKey)
+            mArrv = inc.mainfunc.joinParamsToArrV(Request.Form("data"), Me.Page, thisBookKey)
             If sP = "" Or sT = "" Then
                 mbHasError = True
                 miErrNum = -69  '-69 未指定图表类型或路径。

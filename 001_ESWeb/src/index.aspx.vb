@@ -227,10 +227,7 @@ Public Class index
     End Sub
 
     Private Sub btnSubmit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSubmit.ServerClick
-        Dim username As String = txtUid.Text
-        Dim userpwd As String = txtPwd.Text
-        Dim otpPwd As String = txtOtpAuth.Text
-        submit(username, userpwd, txtServerName.Text, otpPwd)
+        submit(txtUid.Text, txtPwd.Text, txtServerName.Text, txtOtpAuth.Text)
         Exit Sub
 
     End Sub

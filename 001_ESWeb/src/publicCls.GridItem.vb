@@ -42,8 +42,7 @@ Partial Public Class publicCls
         Dim beishu As Integer = e.Item.Cells.Count
         Dim k As Integer
         For k = 0 To beishu - 1
-            Dim code As Encoding = Encoding.Default
-            tb = tb + code.GetByteCount(e.Item.Cells(k).Text)
+            tb = tb + Encoding.Default.GetByteCount(e.Item.Cells(k).Text)
         Next
         ' Stored as text; the callers' width code reads it back with Val to find the widest row.
         varrayList.Add(tb.ToString)
