@@ -81,17 +81,17 @@ Public Class currentMsg
     Public Sub getMsgNum()
         Dim intMsgSum As Integer = 0
 
-        Dim rAgentSet As ESSvr.ESMgr
-        rAgentSet = New ESSvr.ESMgr
+        Dim oESMgr As ESSvr.ESMgr
+        oESMgr = New ESSvr.ESMgr
         Dim errMsg As String = ""
 
-        rAgentSet.connect(thisConn.Server, thisConn.DBName)
-        intMsgSum = rAgentSet.GetCurrentMsgNum(thisConn.UserId, Session("lastTime"), errMsg)
-        If rAgentSet.errNumber <> 0 Then
-            errDebug(Me, rAgentSet.errNumber - vbObjectError, rAgentSet.ErrDescription, True)
-            rAgentSet = Nothing
+        oESMgr.connect(thisConn.Server, thisConn.DBName)
+        intMsgSum = oESMgr.GetCurrentMsgNum(thisConn.UserId, Session("lastTime"), errMsg)
+        If oESMgr.errNumber <> 0 Then
+            errDebug(Me, oESMgr.errNumber - vbObjectError, oESMgr.ErrDescription, True)
+            oESMgr = Nothing
         Else
-            rAgentSet = Nothing
+            oESMgr = Nothing
             errMsg = errMsg.Replace(vbCr, "<br>")
 
             If intMsgSum > 0 Then
