@@ -62,7 +62,7 @@ Partial Public Class publicCls
         ' The connection info is saved only after the log entry, and before the grid style is
         ' loaded.
         page.Session("conn") = thisConn
-        ReturnStr(thisConn.Server, thisConn.DBName, page, mRm)
+        loadGridStyle(thisConn.Server, thisConn.DBName, page, mRm)
     End Sub
 
     Public Shared Sub logout(ByRef page As System.Web.UI.Page, ByRef mRm As Resources.ResourceManager)
@@ -98,7 +98,7 @@ Partial Public Class publicCls
         oSess = Nothing
     End Sub
 
-    Private Shared Sub ReturnStr(ByVal server As String, ByVal dbName As String, ByRef page As System.Web.UI.Page, ByRef mRm As Resources.ResourceManager)
+    Private Shared Sub loadGridStyle(ByVal server As String, ByVal dbName As String, ByRef page As System.Web.UI.Page, ByRef mRm As Resources.ResourceManager)
 
         Dim structStyle As New inc.styleInfo()
 

@@ -256,7 +256,7 @@ Public Class customLogin
         End If
     End Sub
 
-    Private Function ReturnStr(ByVal sDBServer As String, ByVal sDB As String)
+    Private Function loadGridStyle(ByVal sDBServer As String, ByVal sDB As String)
         Dim GridStyle As ESWCom.DataGridStyle
         Dim Tstyle As inc.styleInfo
         Dim thisConn As inc.connInfo

@@ -257,7 +257,7 @@ Public Class Login
         End If
     End Sub
 
-    Private Function ReturnStr()
+    Private Function loadGridStyle()
         Dim gs As New ESWCom.DataGridStyle
         If Not gs.connect(thisConn.Server, thisConn.DBName) Then Exit Function
         If Not gs.ReturnValue Then Exit Function
