@@ -763,28 +763,8 @@ Public Class Agentset
                 Next
             End If
             tb_agentId.Text = agentIDstr
-            ' tb_deptN carries department names, even though the locals here are called deptIDs.
-            Dim deptIDs() As String = Split(tb_deptN.Text.Trim, ",")
-            Dim deptsIDs As New ArrayList
-            If deptIDs.Length > 0 Then
-                For i = 0 To deptIDs.Length - 1
-                    If i = .Item.DataSetIndex Then
-
-                    Else
-                        deptsIDs.Add(deptIDs(i))
-                    End If
-                Next
-                For i = 0 To deptsIDs.Count - 1
-                    deptIDstr += deptsIDs(i)
-                    If i < deptsIDs.Count - 1 Then
-                        deptIDstr += ","
-                    End If
-                Next
-            End If
-            tb_deptN.Text = deptIDstr
-            Dim deptname() As String = Split(tb_deptId.Text.Trim, ",")
+            Dim deptname() As String = Split(tb_deptN.Text.Trim, ",")
             Dim deptnames As New ArrayList
-
             If deptname.Length > 0 Then
                 For i = 0 To deptname.Length - 1
                     If i = .Item.DataSetIndex Then
@@ -800,7 +780,26 @@ Public Class Agentset
                     End If
                 Next
             End If
-            tb_deptId.Text = deptchangename
+            tb_deptN.Text = deptchangename
+            Dim deptIDs() As String = Split(tb_deptId.Text.Trim, ",")
+            Dim deptsIDs As New ArrayList
+
+            If deptIDs.Length > 0 Then
+                For i = 0 To deptIDs.Length - 1
+                    If i = .Item.DataSetIndex Then
+
+                    Else
+                        deptsIDs.Add(deptIDs(i))
+                    End If
+                Next
+                For i = 0 To deptsIDs.Count - 1
+                    deptIDstr += deptsIDs(i)
+                    If i < deptsIDs.Count - 1 Then
+                        deptIDstr += ","
+                    End If
+                Next
+            End If
+            tb_deptId.Text = deptIDstr
             delTmp = tb_Tmps.Text.Trim
             Dim Tmps() As String = Split(tb_Tmps.Text.Trim, "|")
             ' The padding is counted against tb_agentN after it has already been shortened above,
