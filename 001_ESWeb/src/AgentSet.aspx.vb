@@ -685,13 +685,13 @@ Public Class Agentset
             AllTmps = tb_Tmps.Text.Trim
 
             Dim TmpsNames() As String = Split(tb_Tmps.Text.Trim, "|")
-            Dim DeptsN() As String = Split(tb_agentN.Text.Trim, ",")
+            Dim AgentsN() As String = Split(tb_agentN.Text.Trim, ",")
 
             ' tb_Tmps can hold fewer "|" slots than there are deputies in tb_agentN, so it is
             ' padded with empty slots first. With deputies "A,B,C" and tb_Tmps "x" it becomes
             ' "x||", and slot 2 can then be written.
-            If TmpsNames.Length < DeptsN.Length Then
-                For i As Integer = 0 To DeptsN.Length - TmpsNames.Length - 1
+            If TmpsNames.Length < AgentsN.Length Then
+                For i As Integer = 0 To AgentsN.Length - TmpsNames.Length - 1
                     AllTmps += "|"
                 Next
             End If
