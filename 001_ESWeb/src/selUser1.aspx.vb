@@ -340,25 +340,25 @@ Public Class selUser1
         If Res1 And Res2 Then Exit Sub
         '下面的过程不可能出错了
 
-        Dim oChildNode As nodeValue
         Dim oFatherNode As nodeValue
-        oFatherNode = CType(oHash.Item(sKey), nodeValue)
+        Dim oChildNode As nodeValue
+        oChildNode = CType(oHash.Item(sKey), nodeValue)
 
-        oFatherNode.parent = sFKey
-        oFatherNode.text = sText
-        oChildNode = CType(oHash.Item(sFKey), nodeValue)
-        If oChildNode.children Is Nothing Then
-            ReDim oChildNode.children(0)
+        oChildNode.parent = sFKey
+        oChildNode.text = sText
+        oFatherNode = CType(oHash.Item(sFKey), nodeValue)
+        If oFatherNode.children Is Nothing Then
+            ReDim oFatherNode.children(0)
         Else
             ' The child array grows by one for each link, so a parent with three children holds an
             ' array of length three.
-            ReDim Preserve oChildNode.children(UBound(oChildNode.children) + 1)
+            ReDim Preserve oFatherNode.children(UBound(oFatherNode.children) + 1)
         End If
-        oChildNode.children(UBound(oChildNode.children)) = sKey
+        oFatherNode.children(UBound(oFatherNode.children)) = sKey
         ' Both entries were changed on copies of the structures, so they are written back here;
         ' without this the links would be lost.
-        oHash.Item(sKey) = oFatherNode
-        oHash.Item(sFKey) = oChildNode
+        oHash.Item(sKey) = oChildNode
+        oHash.Item(sFKey) = oFatherNode
     End Sub
     ''' <summary>
     ''' Recurses through children, so the parent links in the table must not form a cycle. A key
