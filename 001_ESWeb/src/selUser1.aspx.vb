@@ -251,13 +251,13 @@ Public Class selUser1
         End If
         Dim oJob As New ESSa.Job
 
-        Dim sDeptInnerIds As String
+        Dim sListedDeptNames As String
         Dim deptNames As String
         Dim tmp1 As String
         Dim aJobId As Array
         Dim sAllRoleIds As String
         Dim aValue As nodeValue
-        sDeptInnerIds = ","
+        sListedDeptNames = ","
 
         deptNames = Session("m_deptNames")
         '如果没有部门，则角色就无
@@ -276,8 +276,8 @@ Public Class selUser1
                     sAllRoleIds = IIf(sAllRoleIds = "", oJob.roleId, sAllRoleIds & "," & oJob.roleId)
                     ' Departments are deduplicated by short name, so two departments with the same
                     ' short name appear once, with the first full name as the value.
-                    If InStr(sDeptInnerIds, "," & oJob.deptName & ",") = 0 Then
-                        sDeptInnerIds = sDeptInnerIds & oJob.deptName & ","
+                    If InStr(sListedDeptNames, "," & oJob.deptName & ",") = 0 Then
+                        sListedDeptNames = sListedDeptNames & oJob.deptName & ","
                         Me.cboDept.Items.Add(oJob.deptName)
                         Me.cboDept.Items.FindByText(oJob.deptName).Value = oJob.deptFullName
                     End If
@@ -297,8 +297,8 @@ Public Class selUser1
                 If InStr(deptNames, "," & oJob.deptFullName & ",") > 0 Then
                     Call buildTree(oHash, "T_" & oJob.roleId, "", oJob.roleName)
                     sAllRoleIds = IIf(sAllRoleIds = "", oJob.roleId, sAllRoleIds & "," & oJob.roleId)
-                    If InStr(sDeptInnerIds, "," & oJob.deptName & ",") = 0 Then
-                        sDeptInnerIds = sDeptInnerIds & oJob.deptName & ","
+                    If InStr(sListedDeptNames, "," & oJob.deptName & ",") = 0 Then
+                        sListedDeptNames = sListedDeptNames & oJob.deptName & ","
                         Me.cboDept.Items.Add(oJob.deptName)
                         Me.cboDept.Items.FindByText(oJob.deptName).Value = oJob.deptFullName
                     End If
