@@ -102,16 +102,16 @@ Public Class SelGrid
     ''' m_deptNames. The current user is left out unless a_me is 1.
     ''' </summary>
     Private Function showDeptGrid(ByVal deptNos As String) As Boolean
-        Dim MyDeptCol As ESSa.User
+        Dim myUser As ESSa.User
         '建立一个Department 对象的集合
-        Dim MyDeptsObj As ESSa.Users
+        Dim MyUsersObj As ESSa.Users
         Dim allName As String
         showDeptGrid = False
         Dim blAll As Integer
         If deptNos = "" Then Exit Function
 
-        MyDeptsObj = New ESSa.Users
-        Call MyDeptsObj.connect(thisConn.Server, thisConn.DBName)
+        MyUsersObj = New ESSa.Users
+        Call MyUsersObj.connect(thisConn.Server, thisConn.DBName)
         '取出记录集
         a_jobId = Session("a_jobId")
         a_org = Session("a_org")
@@ -124,33 +124,33 @@ Public Class SelGrid
             blAll = 1
         End If
         ' A load failure surfaces as the component's own error number and text.
-        If Not MyDeptsObj.getAllForSelUser(a_jobId, thisConn.UserId, a_org) Then
-            Err.Raise(MyDeptsObj.errNumber, , MyDeptsObj.errDescription)
+        If Not MyUsersObj.getAllForSelUser(a_jobId, thisConn.UserId, a_org) Then
+            Err.Raise(MyUsersObj.errNumber, , MyUsersObj.errDescription)
         Else
-            With MyDeptsObj
+            With MyUsersObj
                 If .Count > 0 Then
                     Dim i As Integer
                     ' The collection is 1-based.
                     For i = 1 To .Count
                         '取下一个Department 对象
-                        MyDeptCol = .Item(i)
+                        myUser = .Item(i)
                         If blAll = 1 Then
                             ' Both lists are wrapped in commas so that id 1 cannot match inside
                             ' 12. For example, ",3,12," does not contain ",1,". m_deptNames must
                             ' already start and end with a comma, for example ",Sales,Finance,".
-                            If InStr(allName, "," & MyDeptCol.deptFullName & ",") > 0 And InStr("," & deptNos & ",", "," & MyDeptCol.deptId & ",") > 0 Then
+                            If InStr(allName, "," & myUser.deptFullName & ",") > 0 And InStr("," & deptNos & ",", "," & myUser.deptId & ",") > 0 Then
                                 ' Add creates the item from the name. The value is then set to the
                                 ' user id on the last item.
-                                Me.lstUsers.Items.Add(MyDeptCol.Name)
-                                Me.lstUsers.Items.Item(Me.lstUsers.Items.Count - 1).Text = MyDeptCol.Name
-                                Me.lstUsers.Items.Item(Me.lstUsers.Items.Count - 1).Value = MyDeptCol.Id
+                                Me.lstUsers.Items.Add(myUser.Name)
+                                Me.lstUsers.Items.Item(Me.lstUsers.Items.Count - 1).Text = myUser.Name
+                                Me.lstUsers.Items.Item(Me.lstUsers.Items.Count - 1).Value = myUser.Id
                             End If
                         Else
-                            If MyDeptCol.Id <> thisConn.UserId Then
-                                If InStr(allName, "," & MyDeptCol.deptFullName & ",") > 0 And InStr("," & deptNos & ",", "," & MyDeptCol.deptId & ",") > 0 Then
-                                    Me.lstUsers.Items.Add(MyDeptCol.Name)
-                                    Me.lstUsers.Items.Item(Me.lstUsers.Items.Count - 1).Text = MyDeptCol.Name
-                                    Me.lstUsers.Items.Item(Me.lstUsers.Items.Count - 1).Value = MyDeptCol.Id
+                            If myUser.Id <> thisConn.UserId Then
+                                If InStr(allName, "," & myUser.deptFullName & ",") > 0 And InStr("," & deptNos & ",", "," & myUser.deptId & ",") > 0 Then
+                                    Me.lstUsers.Items.Add(myUser.Name)
+                                    Me.lstUsers.Items.Item(Me.lstUsers.Items.Count - 1).Text = myUser.Name
+                                    Me.lstUsers.Items.Item(Me.lstUsers.Items.Count - 1).Value = myUser.Id
                                 End If
                             End If
                         End If
@@ -159,8 +159,8 @@ Public Class SelGrid
             End With
         End If
         showDeptGrid = True
-        MyDeptsObj = Nothing
-        MyDeptCol = Nothing
+        MyUsersObj = Nothing
+        myUser = Nothing
     End Function
     ''' <summary>
     ''' For each role id, lists that role's users. If selDept is given, the department full name
