@@ -78,7 +78,7 @@ Public Class getDepartRjobs
             objJob = New ESSa.Job
             Dim i, n As Integer
             Dim mStr As String
-            Dim useTimes As ArrayList = New ArrayList
+            Dim useJobs As ArrayList = New ArrayList
             Dim useRoles As ArrayList = New ArrayList
             mStr = ""
             Dim strAry As Array = strSelDepID.Split(",")
@@ -97,7 +97,7 @@ Public Class getDepartRjobs
                 For i = 1 To objJobs.Count
                     objJob = objJobs.Item(i)
                     If objJob.deptId.Equals(mStr) Then
-                        useTimes.Add(objJob.Name & ":" & objJob.Id & ":" & objJob.roleId)
+                        useJobs.Add(objJob.Name & ":" & objJob.Id & ":" & objJob.roleId)
                         If useRoles.IndexOf(objJob.roleName & ":" & objJob.roleId) < 0 Then
                             useRoles.Add(objJob.roleName & ":" & objJob.roleId)
                         End If
@@ -109,7 +109,7 @@ Public Class getDepartRjobs
                     For i = 1 To objJobs.Count
                         objJob = objJobs.Item(i)
                         If objJob.deptId.Equals(mStr) Then
-                            useTimes.Add(objJob.Name & ":" & objJob.Id & ":" & objJob.roleId)
+                            useJobs.Add(objJob.Name & ":" & objJob.Id & ":" & objJob.roleId)
                             If useRoles.IndexOf(objJob.roleName & ":" & objJob.roleId) < 0 Then
                                 useRoles.Add(objJob.roleName & ":" & objJob.roleId)
                             End If
@@ -119,10 +119,10 @@ Public Class getDepartRjobs
             End If
             objJobs = Nothing
             objJob = Nothing
-            useTimes.Sort()
+            useJobs.Sort()
             useRoles.Sort()
             objRtn.Add("isOk", True)
-            objRtn.Add("sDJobs", useTimes)
+            objRtn.Add("sDJobs", useJobs)
             objRtn.Add("sDRoles", useRoles)
             objRtn.Add("sSelDepType", strSelDepType)
             rtnStr = ToJson(objRtn, False)
