@@ -109,7 +109,7 @@ Partial Public Class Main1
                 End If
             ElseIf thisBook.RcId <> "" Then
                 If Not thisBook.IsReadOnly Then
-                    If Not testIsReadOnly() Then
+                    If Not canOpenCase() Then
                         oESBook = Nothing
                         Return False
                     End If
@@ -127,7 +127,7 @@ Partial Public Class Main1
                 End If
             End If
             If bSuccess Then
-                ' testIsReadOnly may already have set RtId from the case. The value from the book
+                ' canOpenCase may already have set RtId from the case. The value from the book
                 ' fills it only when it is empty.
                 If thisBook.RtId = "" Then
                     thisBook.RtId = oESBook.rtId
@@ -380,10 +380,9 @@ Partial Public Class Main1
     End Sub
     ''' <summary>
     ''' Returns True when the page may go on opening the case (it may have just switched the book to
-    ''' read-only) and False when opening must stop after an error was shown. The name does not mean
-    ''' "is read-only".
+    ''' read-only) and False when opening must stop after an error was shown.
     ''' </summary>
-    Private Function testIsReadOnly() As Boolean
+    Private Function canOpenCase() As Boolean
         Dim flag As Boolean
         Dim utState As Integer
         Dim u As Integer
