@@ -74,7 +74,7 @@ Public Class FileUpload
         Dim lCol As Long
         Dim lRow As Long
         Dim sUrl As String
-        Dim thisReport As XmlElement
+        Dim fldNode As XmlElement
         Dim linksNode As XmlElement
         Dim linkNode As XmlElement
         Dim Err As Boolean
@@ -83,7 +83,7 @@ Public Class FileUpload
         Dim docRCxml As XmlDocument
         Dim docTPxml As XmlDocument
         Dim i As Object
-        Dim sFileId As String
+        Dim sFldId As String
 
         i = aToken(0)
         rng = aToken(1).Split("-"c)
@@ -111,10 +111,10 @@ Public Class FileUpload
         docTPxml.LoadXml(sTp)
         thisRoot = docTPxml.DocumentElement
         With thisRoot
-            thisReport = CType(.SelectSingleNode("ts/t/f[@sh=" & (CDbl(sSheetNo) + 1) & " and @r1<=" & lRow & " and @r2>=" & lRow & " and @c1<=" & lCol & " and @c2>=" & lCol & "]"), XmlElement)
+            fldNode = CType(.SelectSingleNode("ts/t/f[@sh=" & (CDbl(sSheetNo) + 1) & " and @r1<=" & lRow & " and @r2>=" & lRow & " and @c1<=" & lCol & " and @c2>=" & lCol & "]"), XmlElement)
         End With
-        If Not thisReport Is Nothing Then
-            sFileId = thisReport.GetAttribute("i")
+        If Not fldNode Is Nothing Then
+            sFldId = fldNode.GetAttribute("i")
         End If
         linkNode = docRC.CreateElement("link")
         linksNode.AppendChild(linkNode)
@@ -125,7 +125,7 @@ Public Class FileUpload
             .SetAttribute("rng", sRngAddress)
             .SetAttribute("path", sUrl)
             .SetAttribute("type", "@URL")
-            .SetAttribute("fId", sFileId)
+            .SetAttribute("fId", sFldId)
             .SetAttribute("display", sUrl)
         End With
         thisBookData.RcXml = Encrypt(rcRoot.OuterXml, esSec_op.RcXml)
@@ -191,7 +191,7 @@ Public Class FileUpload
         Dim lRow As Long
         Dim sTmp As String
         Dim sFilePath As String
-        Dim thisReport As XmlElement
+        Dim fldNode As XmlElement
         Dim picNode As XmlElement
         Dim picr As XmlElement
         Dim Err As Boolean
@@ -200,7 +200,7 @@ Public Class FileUpload
         Dim docRCxml As XmlDocument
         Dim docTPxml As XmlDocument
         Dim i As Object
-        Dim sFileId As String
+        Dim sFldId As String
         Dim fileName As String
         Dim filePath As String
         Dim fileExt As String
@@ -279,10 +279,10 @@ Public Class FileUpload
         docTPxml.LoadXml(sTp)
         thisRoot = docTPxml.DocumentElement
         With thisRoot
-            thisReport = CType(.SelectSingleNode("ts/t/f[@sh=" & (CDbl(sSheetNo) + 1) & " and @r1<=" & lRow & " and @r2>=" & lRow & " and @c1<=" & lCol & " and @c2>=" & lCol & "]"), XmlElement)
+            fldNode = CType(.SelectSingleNode("ts/t/f[@sh=" & (CDbl(sSheetNo) + 1) & " and @r1<=" & lRow & " and @r2>=" & lRow & " and @c1<=" & lCol & " and @c2>=" & lCol & "]"), XmlElement)
         End With
-        If Not thisReport Is Nothing Then
-            sFileId = thisReport.GetAttribute("i")
+        If Not fldNode Is Nothing Then
+            sFldId = fldNode.GetAttribute("i")
         End If
 
         If msOpType = "InsertImage" Then
@@ -297,7 +297,7 @@ Public Class FileUpload
                 .SetAttribute("path", sFilePath)
                 .SetAttribute("type", "." & fileExt)
                 .SetAttribute("state", 1)
-                .SetAttribute("fId", sFileId)
+                .SetAttribute("fId", sFldId)
             End With
         ElseIf msOpType = "InsertFile" Then
             Me.removePicFromXMl(picNode, sSheetNo, sRngAddress)
@@ -310,7 +310,7 @@ Public Class FileUpload
                 .SetAttribute("rng", sRngAddress)
                 .SetAttribute("path", sFilePath)
                 .SetAttribute("type", "." & fileExt)
-                .SetAttribute("fId", sFileId)
+                .SetAttribute("fId", sFldId)
                 .SetAttribute("display", fileName)
             End With
         End If
