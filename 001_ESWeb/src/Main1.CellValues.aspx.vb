@@ -47,7 +47,7 @@ Partial Public Class Main1
     ''' </summary>
     Private Sub eval_CrossTable(ByVal oGrid As HtmlGenericControl, ByVal oValTNode As XmlElement, ByVal oTNode As XmlElement, ByVal sheetNo As Integer, ByRef rules As String)
         Dim nextAvCType As Integer
-        Dim iCol As Integer
+        Dim iFldId As Integer
         Dim lForI As Long
         Dim nextAvLForJ As Long
         Dim nextAvRForJ As Long
@@ -66,13 +66,13 @@ Partial Public Class Main1
             '行列ｆlag
             nextAvCType = CType(oFNode.GetAttribute("hm"), Integer)
             '关键字
-            iCol = CType(oFNode.GetAttribute("i"), Integer)
+            iFldId = CType(oFNode.GetAttribute("i"), Integer)
             ' hm=1 fixes the column from the template, and rows come from values whose row element
             ' has y equal to the anchor column. hm=2 fixes the row, and columns come from values
             ' with x equal to the anchor row. hm=0 takes both from the value.
             If nextAvCType = 1 Then
                 nextAvCForI = CType(oFNode.GetAttribute("c1"), Long)
-                oFNodeList = oValTNode.SelectNodes("r/f[@i='" & CType(iCol, String) & "' and ../@y='" & CType(iC1, String) & "']")
+                oFNodeList = oValTNode.SelectNodes("r/f[@i='" & CType(iFldId, String) & "' and ../@y='" & CType(iC1, String) & "']")
                 For Each fNode As XmlElement In oFNodeList
                     '实际值
                     nextAvLForJ = CType(CType(fNode.ParentNode, XmlElement).GetAttribute("x"), Long)
@@ -82,7 +82,7 @@ Partial Public Class Main1
 
             ElseIf nextAvCType = 2 Then
                 nextAvLForJ = CType(oFNode.GetAttribute("r1"), Long)
-                oFNodeList = oValTNode.SelectNodes("r/f[@i='" & CType(iCol, String) & "' and ../@x='" & CType(iR1, String) & "']")
+                oFNodeList = oValTNode.SelectNodes("r/f[@i='" & CType(iFldId, String) & "' and ../@x='" & CType(iR1, String) & "']")
 
                 For Each fNode As XmlElement In oFNodeList
                     '实际值
@@ -91,7 +91,7 @@ Partial Public Class Main1
                 Next
 
             ElseIf nextAvCType = 0 Then
-                oFNodeList = oValTNode.SelectNodes("r/f[@i='" & CType(iCol, String) & "']")
+                oFNodeList = oValTNode.SelectNodes("r/f[@i='" & CType(iFldId, String) & "']")
                 For Each fNode As XmlElement In oFNodeList
                     '实际值
                     nextAvLForJ = CType(CType(fNode.ParentNode, XmlElement).GetAttribute("x"), Long)
