@@ -401,8 +401,8 @@ Partial Public Class Main1
     Public Function noClear() As Boolean
         Dim iRow As Short
         Dim iCol As Short
-        Dim lFml As Long
-        Dim lRow As Long
+        Dim lFldId As Long
+        Dim lTblId As Long
         Dim iTmp As Short
         Dim moEptr As XmlElement
         Dim moRslist As XmlNodeList
@@ -435,16 +435,16 @@ Partial Public Class Main1
                 moRslist = moTsNode.SelectNodes("t/f[@nc=1]")
                 For Each moRNode In moRslist
                     moRNodeM = moRNode.ParentNode
-                    lRow = CType(moRNodeM.GetAttribute("i"), Long)
+                    lTblId = CType(moRNodeM.GetAttribute("i"), Long)
                     iTmp = CType(moRNodeM.GetAttribute("s"), Short)
                     If iTmp = 0 Then
-                        lFml = CType(moRNode.GetAttribute("i"), Long)
-                        moFNode3 = moLastRoot.SelectSingleNode("d/t/r/f[@i=" & lFml & "]")
+                        lFldId = CType(moRNode.GetAttribute("i"), Long)
+                        moFNode3 = moLastRoot.SelectSingleNode("d/t/r/f[@i=" & lFldId & "]")
 
                         If Not moFNode3 Is Nothing Then
                             sTmp = moFNode3.GetAttribute("v")
                             If sTmp <> "" Then
-                                moEptr = moPNode.SelectSingleNode("t[@i='" & lRow & "']")
+                                moEptr = moPNode.SelectSingleNode("t[@i='" & lTblId & "']")
                                 If moEptr Is Nothing Then
                                     moEptr = CType(moFNode3.ParentNode.ParentNode.CloneNode(False), XmlElement)
                                     moPNode.AppendChild(moEptr)
@@ -455,7 +455,7 @@ Partial Public Class Main1
                                     moEptr.AppendChild(moFNode2)
                                 End If
 
-                                moFNode = moFNode2.SelectSingleNode("f[@i=" & lFml & "]")
+                                moFNode = moFNode2.SelectSingleNode("f[@i=" & lFldId & "]")
                                 If moFNode Is Nothing Then
                                     moFNode = CType(moFNode3.CloneNode(False), XmlElement)
                                     moFNode2.AppendChild(moFNode)
@@ -472,12 +472,12 @@ Partial Public Class Main1
                         End If
 
                         For iRow = 1 To iCol
-                            lFml = CType(moRNode.GetAttribute("i"), Long)
-                            moFNode3 = moLastRoot.SelectSingleNode("d/t/r/f[@i='" & lFml & "' and ../@n='" & iRow & "']")
+                            lFldId = CType(moRNode.GetAttribute("i"), Long)
+                            moFNode3 = moLastRoot.SelectSingleNode("d/t/r/f[@i='" & lFldId & "' and ../@n='" & iRow & "']")
                             If Not moFNode3 Is Nothing Then
                                 sTmp = moFNode3.GetAttribute("v")
                                 If sTmp <> "" Then
-                                    moEptr = moPNode.SelectSingleNode("t[@i='" & lRow & "']")
+                                    moEptr = moPNode.SelectSingleNode("t[@i='" & lTblId & "']")
                                     If moEptr Is Nothing Then
                                         moEptr = CType(moFNode3.ParentNode.ParentNode.CloneNode(False), XmlElement)
                                         moPNode.AppendChild(moEptr)
@@ -489,7 +489,7 @@ Partial Public Class Main1
                                         moEptr.AppendChild(moFNode2)
                                     End If
 
-                                    moFNode = moFNode2.SelectSingleNode("f[@i=" & lFml & "]")
+                                    moFNode = moFNode2.SelectSingleNode("f[@i=" & lFldId & "]")
                                     If moFNode Is Nothing Then
                                         moFNode = CType(moFNode3.CloneNode(False), XmlElement)
                                         moFNode2.AppendChild(moFNode)
@@ -502,10 +502,10 @@ Partial Public Class Main1
                     ElseIf iTmp = 3 Then
                         iCol = CType((CType(moRNodeM.GetAttribute("r2"), Double) - CType(moRNodeM.GetAttribute("r1"), Double) + 1) * (CType(moRNodeM.GetAttribute("c2"), Double) - CType(moRNodeM.GetAttribute("c1"), Double) + 1), Short)
                         For iRow = 1 To iCol
-                            lFml = CType(moRNode.GetAttribute("i"), Long)
-                            moFNode3 = moLastRoot.SelectSingleNode("d/t/r/f[@i='" & lFml & "' and ../@n='" & iRow & "']")
+                            lFldId = CType(moRNode.GetAttribute("i"), Long)
+                            moFNode3 = moLastRoot.SelectSingleNode("d/t/r/f[@i='" & lFldId & "' and ../@n='" & iRow & "']")
                             If Not moFNode3 Is Nothing Then
-                                moEptr = moPNode.SelectSingleNode("t[@i='" & lRow & "']")
+                                moEptr = moPNode.SelectSingleNode("t[@i='" & lTblId & "']")
                                 If moEptr Is Nothing Then
                                     moEptr = CType(moFNode3.ParentNode.ParentNode.CloneNode(False), XmlElement)
                                     moPNode.AppendChild(moEptr)
@@ -520,7 +520,7 @@ Partial Public Class Main1
                                     Next
                                 End If
 
-                                moFNode = moFNode2.SelectSingleNode("f[@i=" & lFml & "]")
+                                moFNode = moFNode2.SelectSingleNode("f[@i=" & lFldId & "]")
                                 If moFNode Is Nothing Then
                                     moFNode = CType(moFNode3.CloneNode(False), XmlElement)
                                     moFNode2.AppendChild(moFNode)
