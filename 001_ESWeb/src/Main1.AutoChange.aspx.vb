@@ -251,7 +251,7 @@ Partial Class Main1
 
         Dim i As Long
         Dim sId As String
-        Dim strSh As String
+        Dim strTId As String
         Dim oTsNode As inc.Table
         Dim sVal As String
         ' Without formula definitions there is nothing to calculate.
@@ -294,10 +294,10 @@ Partial Class Main1
             ' Tables with layout 3 are not scanned here.
             itrNodes = moTsNode.SelectNodes("t[@s!=3]")
             For Each oTNode In itrNodes
-                strSh = oTNode.GetAttribute("i")
+                strTId = oTNode.GetAttribute("i")
                 t = CInt(oTNode.GetAttribute("s"))
                 ' These are the filled values of this table's data rows.
-                oRcNodes = moRcRoot.SelectNodes("d/t/r/f[../../@i=" & strSh & " and @v!='']")
+                oRcNodes = moRcRoot.SelectNodes("d/t/r/f[../../@i=" & strTId & " and @v!='']")
                 For Each oVNode In oRcNodes
                     sId = oVNode.GetAttribute("i")
                     oFNode = CType(oTNode.SelectSingleNode("f[@i=" & sId & "]"), XmlElement)
