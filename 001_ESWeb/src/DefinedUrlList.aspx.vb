@@ -147,8 +147,8 @@ Public Class DefinedUrlList
                 ' expression. This lets the edit page send them back as sSendDgridCurPage and
                 ' sSendDgridSortExp, which Page_Load restores on first load. The whole value
                 ' is JavaScript-encoded because it is placed inside a quoted script argument.
-                Dim depth As String = sLinkId & "&sSendDgridCurPage=" & ViewState("CurrentPageIndex") & "&sSendDgridSortExp=" & ViewState("sDgridSortExp")
-                CType(e.Item.Cells(1).Controls(0), LinkButton).Attributes.Add("onclick", "javascript:PopShowDUrl('EditRs','" & System.Web.HttpUtility.JavaScriptStringEncode(depth) & "');return false;")
+                Dim sEditArg As String = sLinkId & "&sSendDgridCurPage=" & ViewState("CurrentPageIndex") & "&sSendDgridSortExp=" & ViewState("sDgridSortExp")
+                CType(e.Item.Cells(1).Controls(0), LinkButton).Attributes.Add("onclick", "javascript:PopShowDUrl('EditRs','" & System.Web.HttpUtility.JavaScriptStringEncode(sEditArg) & "');return false;")
             End If
         End If
 
