@@ -31,11 +31,11 @@ Public Class common
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim sKey, sOp As String
         If Session("conn") Is Nothing OrElse Request.QueryString("k") Is Nothing OrElse Request.QueryString("k") = "" Then
-            Dim sss As New System.Collections.Hashtable
-            sss.Add("isOk", False)
-            sss.Add("errNum", 60)   '60-会话丢失
-            sss.Add("errMsg", mRm.GetString("00272"))
-            Response.Write(publicCls.toJson(sss, False))
+            Dim errRtn As New System.Collections.Hashtable
+            errRtn.Add("isOk", False)
+            errRtn.Add("errNum", 60)   '60-会话丢失
+            errRtn.Add("errMsg", mRm.GetString("00272"))
+            Response.Write(publicCls.toJson(errRtn, False))
             Response.Flush()
             Response.Close()
             Exit Sub

@@ -35,12 +35,12 @@ Public Class getChart
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim StyleName As String
         Dim sR As String = "{" & "isOk:false,errNum:-51,errMsg:'error'}"
-        Dim sss As New System.Collections.Hashtable
+        Dim rtn As New System.Collections.Hashtable
         If Session("conn") Is Nothing OrElse Request.QueryString("k") Is Nothing OrElse Request.QueryString("k") = "" Then
-            sss.Add("isOk", False)
-            sss.Add("errNum", -2)
-            sss.Add("errMsg", mRm.GetString("00272"))   '-2 會話丟失,請重新登入
-            sR = publicCls.toJson(sss, False)
+            rtn.Add("isOk", False)
+            rtn.Add("errNum", -2)
+            rtn.Add("errMsg", mRm.GetString("00272"))   '-2 會話丟失,請重新登入
+            sR = publicCls.toJson(rtn, False)
             Response.Write(sR)
             Response.Flush()
             Response.Close()
@@ -72,12 +72,12 @@ Public Class getChart
             msErrMsg = ex.Message
         End Try
 
-        sss.Add("isOk", Not mbHasError) '-84 操作失败
+        rtn.Add("isOk", Not mbHasError) '-84 操作失败
         If mbHasError Then
-            sss.Add("errNum", miErrNum)
-            sss.Add("errMsg", msErrMsg)
+            rtn.Add("errNum", miErrNum)
+            rtn.Add("errMsg", msErrMsg)
         End If
-        sR = publicCls.toJson(sss, False)
+        sR = publicCls.toJson(rtn, False)
         Response.Write(sR)
         Response.Flush()
         Response.Close()
