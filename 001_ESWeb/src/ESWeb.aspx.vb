@@ -539,7 +539,7 @@ Partial Public Class Main1
                                 Next
                             Case 1  '行
                                 ' Row-wise blocks keep ev and use "0" in place of eh. The column
-                                ' case at 481 does the reverse.
+                                ' case below does the reverse.
                                 evh = ev & "0"
                                 For i = r1 To r2
                                     tr = CType(gr.Controls(i), HtmlGenericControl)

@@ -380,7 +380,6 @@ m1:
     Private Sub eval_insertLink(ByVal v As String, ByVal td As HtmlGenericControl, ByVal t As HtmlGenericControl, ByVal sheetNo As Integer, ByVal r As Long, ByVal c As Long, Optional ByVal editStyle As Integer = -1)
         Dim linkNode As XmlElement
         linkNode = CType(moLinkRoot.SelectSingleNode("link[@name=" & Scratch.xpathLiteral(v) & "]"), XmlElement)
-        linkNode = CType(moLinkRoot.SelectSingleNode("link[@name=" & Scratch.xpathLiteral(v) & "]"), XmlElement)
         If linkNode IsNot Nothing Then
             ' Only the second child control is removed; the first one stays.
             If td.Controls.Count > 1 Then
