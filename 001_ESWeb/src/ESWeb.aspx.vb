@@ -234,11 +234,11 @@ Partial Public Class Main1
                 weight = oBNode.GetAttribute("weight")
                 ' Weight 2 -> .5pt, -4138 -> 1.5pt, 4 -> 2pt. Any other weight also falls back to
                 ' .5pt.
-                If CDbl(weight) = 2 Then
+                If CDbl(weight) = Excel.XlBorderWeight.xlThin Then
                     weight = ".5pt"
-                ElseIf CDbl(weight) = -4138 Then
+                ElseIf CDbl(weight) = Excel.XlBorderWeight.xlMedium Then
                     weight = "1.5pt"
-                ElseIf CDbl(weight) = 4 Then
+                ElseIf CDbl(weight) = Excel.XlBorderWeight.xlThick Then
                     weight = "2pt"
                 Else
                     weight = ".5pt"

@@ -109,7 +109,7 @@ Public Class [Global]
 		If Not (thisConn.ConnId Is Nothing) Then
 
 			Dim oMgr As New ESSvr.ESMgr
-			If Not oMgr.addLog(oElem.OuterXml, 1, mRm.GetString("00290") + " - " + mRm.GetString("00211"), mRm.GetString("00210")) Then
+			If Not oMgr.addLog(oElem.OuterXml, ESServerLogType.Normal, mRm.GetString("00290") + " - " + mRm.GetString("00211"), mRm.GetString("00210")) Then
 			End If
 			oMgr = Nothing
 

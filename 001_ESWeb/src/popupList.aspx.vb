@@ -277,7 +277,7 @@ Public Class popupList
         '*******************************
         If o.errNumber <> 0 Then
             errWindow.errDebug(Me, o.errNumber, o.errDescription)
-            If Not rs Is Nothing AndAlso rs.State = 1 Then rs.Close()
+            If Not rs Is Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             rs = Nothing
             o = Nothing
             Exit Sub
