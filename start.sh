@@ -6,7 +6,7 @@ top=$(cd "$(dirname "$0")" && pwd)
 PORT=${PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-$((PORT + 1000))}
 RUN=${RUN:-/tmp/esweb-$PORT}
-web="$top/001_ESWeb/src"
+web="$top/ESWeb/src"
 if [ "${BUILD:-1}" != 0 ]; then
   dotnet build "$web/ESWeb.vbproj" -nologo -v q
 fi

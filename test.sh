@@ -5,8 +5,8 @@ set -eu
 top=$(cd "$(dirname "$0")" && pwd)
 cd "$top"
 export MONO_IOMAP=all
-dotnet build 003_PridaLioPridaLio/src/PridaLioPridaLio.vbproj -nologo -v q
-dotnet build 002_AutoFillingAgent/example/FillExample.vbproj -nologo -v q
+dotnet build PridaLioPridaLio/src/PridaLioPridaLio.vbproj -nologo -v q
+dotnet build AutoFillingAgent/example/FillExample.vbproj -nologo -v q
 dotnet build tests/ESWeb.Tests/ESWeb.Tests.vbproj -nologo -v q
 runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 rc=0

@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
-''' 002_AutoFillingAgent through the README's example (002_AutoFillingAgent/example, built by
+''' AutoFillingAgent through the README's example (AutoFillingAgent/example, built by
 ''' test.sh), run as its user runs it: Fill on a template for alice, over the stand-in's store. The
 ''' host's registry (AppPath, where Fill logs a failure) is a registry of Mono's own in a temporary
 ''' folder (MONO_REGISTRY_PATH).
@@ -15,12 +15,12 @@ Public Class AutoFillingTests
         Dim top As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
         Dim host As String = Path.Combine(Path.GetTempPath(), "afa-" & Guid.NewGuid().ToString("N"))
         ' The key AppPath opens, as Mono keeps it: a folder of the key's path in lower case.
-        Dim src As String = File.ReadAllText(Path.Combine(top, "002_AutoFillingAgent/src/AutoFillingAgent.vb"))
+        Dim src As String = File.ReadAllText(Path.Combine(top, "AutoFillingAgent/src/AutoFillingAgent.vb"))
         Dim name As String = Regex.Match(src, "OpenSubKey\(""([^""]*)""").Groups(1).Value.ToLower()
         Dim key As String = Path.Combine(host, "LocalMachine", String.Join("/", name.Split(New Char() {"\"c}, StringSplitOptions.RemoveEmptyEntries)))
         Directory.CreateDirectory(key)
         File.WriteAllText(Path.Combine(key, "values.xml"), "<values><value name=""AppPath"" type=""string"">" & host & "</value></values>")
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(top, "002_AutoFillingAgent/example/bin/Debug/net48/FillExample.exe") & """ " & rtId)
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(top, "AutoFillingAgent/example/bin/Debug/net48/FillExample.exe") & """ " & rtId)
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         psi.EnvironmentVariables("MONO_REGISTRY_PATH") = host

@@ -17,7 +17,7 @@ Public Class ChartTests
 
     ''' <summary>The picture's size and its pixels in bar blue (the legend's mark too) and in the pie's second (red) colour.</summary>
     Private Shared Function Pixels(ByVal file As String, ByRef blue As Integer, ByRef red As Integer) As Size
-        Dim web As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../001_ESWeb/src/chart")
+        Dim web As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../ESWeb/src/chart")
         blue = 0 : red = 0
         Using bmp As New Bitmap(Path.Combine(web, file))
             For x As Integer = 0 To bmp.Width - 1

@@ -11,7 +11,7 @@ Imports Xunit
 <Collection("site")>
 Public Class ExportTests
 
-    Private Shared ReadOnly Chart As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../001_ESWeb/src/chart/")
+    Private Shared ReadOnly Chart As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../ESWeb/src/chart/")
 
     Private Shared Function LogIn(ByVal user As String) As Browser
         Dim b As Browser = Sessions.LogIn(user)

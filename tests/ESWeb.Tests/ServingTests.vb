@@ -12,7 +12,7 @@ Public Class ServingTests
 
     <Fact>
     Public Sub ExportedSpreadsheetsDownloadOnlyFromAPage()
-        Dim chart As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../001_ESWeb/src/chart/")
+        Dim chart As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../ESWeb/src/chart/")
         File.WriteAllText(chart & "0.5serving.xls", "a" & vbTab & "b")
         File.WriteAllText(chart & "0.5serving.htm", "<p>chart page</p>")
         Dim b As New Browser

@@ -1,4 +1,4 @@
-' The README's example of 002_AutoFillingAgent: Fill opens, fills, calculates, applies the rules to
+' The README's example of AutoFillingAgent: Fill opens, fills, calculates, applies the rules to
 ' and saves a new case of a template for alice (user 2); the example then reads the saved case
 ' back through the application server's stand-in (stubs/) and prints its values.
 ' Usage: mono FillExample.exe [template id, 5 (Purchase request) when not given]
