@@ -73,10 +73,11 @@ Public Class mySocket
         strReceived = strReceived & New String(charBuffer, 0, charCount)
 
         ' 残りのデータもすべて受信し、文字列に変換する。
-        Do While (serverSock.Available > 0)
-            ' Only data that has already arrived is read here; the loop ends as soon as Available
-            ' is 0.
+        Do While serverSock.Poll(1000000, SelectMode.SelectRead)
+            ' Parts that arrive within a second of the last one are read too; the loop ends when
+            ' the server closes the connection or sends nothing more for a second.
             receiveSize = serverSock.Receive(receiveBuffer, receiveBuffer.Length, SocketFlags.None)
+            If receiveSize = 0 Then Exit Do
             charCount = dec.GetChars(receiveBuffer, 0, receiveSize, charBuffer, 0)
             strReceived = strReceived & New String(charBuffer, 0, charCount)
         Loop

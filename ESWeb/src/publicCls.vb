@@ -3,7 +3,7 @@ Imports System.Xml
 Imports Microsoft
 Imports System.Resources
 Partial Public Class publicCls
-	Public Declare Function GetComputerName Lib "kernel32" Alias "GetComputerNameA" (ByVal lpBuffer As String, ByVal nSize As Long) As Long
+	Public Declare Function GetComputerName Lib "kernel32" Alias "GetComputerNameA" (ByVal lpBuffer As String, ByRef nSize As Integer) As Integer
 
 	Public Shared Sub funcBanner(ByVal funcList As String, ByVal bgColor As String, ByVal fontColor As String, ByVal w As Integer, ByRef tr As System.Web.UI.WebControls.TableRow, ByVal hand As System.Web.UI.WebControls.CommandEventHandler)
 		tr.Controls.Clear()

@@ -276,12 +276,13 @@ Partial Public Class main1 : Inherits System.Web.UI.Page
                     If mt = "textbox" Then
                         CType(oControl, TextBox).Text = strDspVal
                     ElseIf mt = "dropdownlist" Then
-                        ' FindByText returns Nothing when no item matches. The resulting
+                        ' The item with the text is selected by its value, which clears the old
+                        ' selection. FindByText returns Nothing when no item matches; the resulting
                         ' NullReferenceException is swallowed, which leaves the current selection
                         ' unchanged.
                         Try
 
-                            CType(CType(oControl, DropDownList).Items.FindByText(strDspVal), ListItem).Selected = True
+                            CType(oControl, DropDownList).SelectedValue = CType(oControl, DropDownList).Items.FindByText(strDspVal).Value
                         Catch
                         End Try
                     End If
@@ -473,7 +474,7 @@ Partial Public Class main1 : Inherits System.Web.UI.Page
                         Try
 
 
-                            CType(CType(oControl, DropDownList).Items.FindByText(strDspVal), ListItem).Selected = True
+                            CType(oControl, DropDownList).SelectedValue = CType(oControl, DropDownList).Items.FindByText(strDspVal).Value
                         Catch
                         End Try
                     End If

@@ -302,15 +302,16 @@ Partial Public Class main1
                 Response.End()
             End If
             Dim objCalFs As New ESCalculator.calculateFsClass
+            Dim sMsgKey As String = System.Configuration.ConfigurationSettings.AppSettings.Item("MessageKey")
             If Session("TpXml") <> "" Then
-                moTpXml.LoadXml(objCalFs.DecryptMessage(Session("TpXml").ToString(), "ChangeMe"))
+                moTpXml.LoadXml(objCalFs.DecryptMessage(Session("TpXml").ToString(), sMsgKey))
                 moTpRoot = moTpXml.DocumentElement()
 
                 moFsRoot = moTpRoot.SelectSingleNode("fs")
                 moChartsRoot = moTpRoot.SelectSingleNode("charts")
                 moBkRoot = moTpRoot.SelectSingleNode("bk")
                 If Session("RcXml") <> "" Then
-                    moRcXml.LoadXml(objCalFs.DecryptMessage(Session("RcXml").ToString(), "ChangeMe"))
+                    moRcXml.LoadXml(objCalFs.DecryptMessage(Session("RcXml").ToString(), sMsgKey))
                     moRcRoot = moRcXml.DocumentElement()
                     If Not moRcRoot Is Nothing Then
                         moPicRoot = moRcRoot.SelectSingleNode("pics")
@@ -327,7 +328,7 @@ Partial Public Class main1
                 End If
             End If
             If Session("LockArea") <> "" Then
-                moLockAreaXml.LoadXml(objCalFs.DecryptMessage(Session("LockArea").ToString(), "ChangeMe"))
+                moLockAreaXml.LoadXml(objCalFs.DecryptMessage(Session("LockArea").ToString(), sMsgKey))
                 moLockAreaRoot = moLockAreaXml.DocumentElement
             End If
         End If

@@ -69,19 +69,20 @@ Namespace Appfunc
                 End If
 
                 mycls = New ESCalculator.calculateFsClass
+                Dim sMsgKey As String = System.Configuration.ConfigurationSettings.AppSettings.Item("MessageKey")
 
                 If Not moTpRoot Is Nothing Then
-                    Session("TpXml") = mycls.EncryptMessage(moTpRoot.OuterXml, "ENCRYPTION_KEY")
+                    Session("TpXml") = mycls.EncryptMessage(moTpRoot.OuterXml, sMsgKey)
                 End If
 
                 If Not moRcRoot Is Nothing Then
-                    Session("rcXml") = mycls.EncryptMessage(moRcRoot.OuterXml, "ENCRYPTION_KEY")
+                    Session("rcXml") = mycls.EncryptMessage(moRcRoot.OuterXml, sMsgKey)
                     Session("lastRcXml") = Session("rcXml")
                     Session("lastRepref") = ViewState("repref")
                 End If
 
                 If Not moLockAreaRoot Is Nothing Then
-                    Session("LockArea") = mycls.EncryptMessage(moLockAreaRoot.OuterXml, "ENCRYPTION_KEY")
+                    Session("LockArea") = mycls.EncryptMessage(moLockAreaRoot.OuterXml, sMsgKey)
                 End If
                 mycls = Nothing
 

@@ -45,7 +45,7 @@ Function noClear() As Boolean
     objCalc = New ESCalculator.calculateFsClass
     ' The session value must be present, because ToString on a missing item throws outside the
     ' Try. The decrypted report replaces moRcXml's content and is the source for every copy below.
-    moRcXml.loadXML(objCalc.DecryptMessage(Session.Item("lastRcXml").ToString(), "CHANGEME"))
+    moRcXml.loadXML(objCalc.DecryptMessage(Session.Item("lastRcXml").ToString(), System.Configuration.ConfigurationSettings.AppSettings.Item("MessageKey")))
     RcRoot = moRcXml.documentElement
 
 

@@ -112,19 +112,20 @@ Namespace Appfunc
             '写报表模型的XML到Session
             Dim oCalculator1 As ESCalculator.calculateFs
             oCalculator1 = New ESCalculator.calculateFsClass
+            Dim sMsgKey As String = System.Configuration.ConfigurationSettings.AppSettings.Item("MessageKey")
 
             If Not (moTpRoot Is Nothing) Then
                 ' Each root is stored only when it was loaded. A Nothing root leaves the earlier
                 ' session value in place.
-                Session("TpXml") = oCalculator1.EncryptMessage(moTpRoot.OuterXml, "-24Uie9+")
+                Session("TpXml") = oCalculator1.EncryptMessage(moTpRoot.OuterXml, sMsgKey)
             End If
 
             If Not (moRcRoot Is Nothing) Then
-                Session("rcXml") = oCalculator1.EncryptMessage(moRcRoot.OuterXml, "-24Uie9+")
+                Session("rcXml") = oCalculator1.EncryptMessage(moRcRoot.OuterXml, sMsgKey)
             End If
 
             If Not (moLockAreaRoot Is Nothing) Then
-                Session("LockArea") = oCalculator1.EncryptMessage(moLockAreaRoot.OuterXml, "-24Uie9+")
+                Session("LockArea") = oCalculator1.EncryptMessage(moLockAreaRoot.OuterXml, sMsgKey)
             End If
 
             If Not (moFsRoot Is Nothing) Then
@@ -141,7 +142,7 @@ Namespace Appfunc
 
 
                 If moFsRoot.OuterXml <> "" Then
-                    txtFs.Value = oCalculator1.EncryptMessage(moFsRoot.OuterXml, "-24Uie9+")
+                    txtFs.Value = oCalculator1.EncryptMessage(moFsRoot.OuterXml, sMsgKey)
                 End If
                 ' View state is off, so txtFs is not also carried in view state.
                 txtFs.EnableViewState = False
@@ -153,7 +154,7 @@ Namespace Appfunc
                 ' emptied so an earlier value is not posted back.
                 moSsElement = CType(moTpRoot.SelectSingleNode("sts/ss"), XmlElement)
                 If Not moSsElement Is Nothing Then
-                    hidSS.Value = oCalculator1.EncryptMessage(moSsElement.OuterXml, "-24Uie9+")
+                    hidSS.Value = oCalculator1.EncryptMessage(moSsElement.OuterXml, sMsgKey)
                 Else
                     hidSS.Value = ""
                 End If
